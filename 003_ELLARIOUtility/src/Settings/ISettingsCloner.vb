@@ -1,0 +1,11 @@
+Namespace Settings
+	Public Interface ISettingsCloner
+		''' <summary>
+		''' Only the signatures are declared; handling of a null exclude array rests with each
+		''' implementer.
+		''' </summary>
+		Sub MakeClone(ByVal exclude As String())
+		Sub DestroyClone()
+		Sub RestoreClone()
+	End Interface
+End Namespace

@@ -1,0 +1,4 @@
+Imports Microsoft.VisualBasic
+Imports System.IO.Ports
+Imports CALVEREX.FirmwareProgrammer.Logging
+Imports CALVEREX.FirmwareProgrammer.IntelHexRecords

@@ -1,0 +1,44 @@
+Imports System
+Imports System.Reflection
+
+Public Class clsAssemblyInfo
+    Public Shared ReadOnly Property Company() As String
+        Get
+            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyCompanyAttribute)), AssemblyCompanyAttribute).Company.ToString
+        End Get
+    End Property
+    Public Shared ReadOnly Property Version() As String
+        Get
+            If System.Deployment.Application.ApplicationDeployment.IsNetworkDeployed Then
+                Return My.Application.Deployment.CurrentVersion.ToString
+            Else
+                Return My.Application.Info.Version.ToString
+            End If
+        End Get
+    End Property
+    Public Shared ReadOnly Property Copyright() As String
+        Get
+            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyCopyrightAttribute)), AssemblyCopyrightAttribute).Copyright.ToString
+        End Get
+    End Property
+    Public Shared ReadOnly Property Description() As String
+        Get
+            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyDescriptionAttribute)), AssemblyDescriptionAttribute).Description.ToString
+        End Get
+    End Property
+    Public Shared ReadOnly Property Product() As String
+        Get
+            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyProductAttribute)), AssemblyProductAttribute).Product.ToString
+        End Get
+    End Property
+    Public Shared ReadOnly Property Title() As String
+        Get
+            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyTitleAttribute)), AssemblyTitleAttribute).Title.ToString
+        End Get
+    End Property
+    Public Shared ReadOnly Property Trademark() As String
+        Get
+            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyTrademarkAttribute)), AssemblyTrademarkAttribute).Trademark.ToString
+        End Get
+    End Property
+End Class
