@@ -116,7 +116,7 @@ Public Class ChipMemory
         End Get
     End Property
 
-    Public ReadOnly Property NotDetected As String
+    Public Shared ReadOnly Property NotDetected As String
         Get
             Return _strNotDetected
         End Get

@@ -119,7 +119,7 @@ Public NotInheritable Class DataGridViewTarget : Inherits TargetWithLayout
 
     Private Sub CreateColumns(ByVal dgv As DataGridView)
         dgv.DataSource = _logEvents
-        dgv.Columns.AddRange(_columns.GetEnumerator)
+        dgv.Columns.AddRange(CType(New ArrayList(_columns).ToArray(GetType(DataGridViewColumn)), DataGridViewColumn()))
     End Sub
 
     Public Sub Export()
@@ -271,7 +271,7 @@ Public NotInheritable Class DataGridViewTarget : Inherits TargetWithLayout
         If dgv Is Nothing Then Return
         If dgv.ColumnCount = 0 Then
             If _columns Is Nothing Then Return
-            dgv.Columns.AddRange(_columns.GetEnumerator)
+            dgv.Columns.AddRange(CType(New ArrayList(_columns).ToArray(GetType(DataGridViewColumn)), DataGridViewColumn()))
         End If
 
         If _q Is Nothing Then _q = New Queue(Of LogMessage)

@@ -387,7 +387,7 @@ Partial Public Class PicControl
         If HexFile Is Nothing Then
             ' Every command carries -F. When no hex file is loaded, a bundled dummy.hex is
             ' extracted and passed instead, so erase, reset and read run without a user file.
-            hexFilePath = EmbeddedResources.ExtractResource("dummy.hex", "dummy.hex")
+            hexFilePath = ELLARIO.Utility.ApplicationUtility.EmbeddedResources.ExtractResource("dummy.hex", "dummy.hex")
         Else
             hexFilePath = HexFile.FileName
         End If
@@ -805,7 +805,7 @@ Partial Public Class PicControl
 
         ' PicKit2 gets an extra warning on Windows versions older than Vista.
         If t.Tool = PicProgrammerTools.PicKit2 Then
-            If WindowsVersion.IsLessThanWindowsVista Then
+            If ELLARIO.Utility.WindowsUtility.WindowsVersion.IsLessThanWindowsVista Then
                 _box.DisplayLinesIfNeeded(1)
                 _box.DisplayLine(MessageTypes.Warning, "The {0} may not work on this version of Windows", cboTools.Text)
             End If

@@ -13,6 +13,10 @@ Public Class ShellCommand
     Public Message As String
     Public FailureMessage As String
     Public SuccessExitCode As Integer = 0
+    ''' <summary>
+    ''' Exit code of the SiLabs flash utility when called with no command (its version call).
+    ''' </summary>
+    Public Const UnknownCommandExitCode As Integer = 1
     Private _retries As Integer
     Private _retriesRemaining As Integer
     ''' <summary>

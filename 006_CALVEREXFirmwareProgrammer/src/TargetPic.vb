@@ -33,7 +33,7 @@ Public Class TargetPic
 
     Public Overrides ReadOnly Property CheckType As CheckTypes
         Get
-            Return TargetBase.CheckTypes.Checksum
+            Return CheckTypes.Checksum
         End Get
     End Property
 
@@ -69,13 +69,13 @@ Public Class TargetPic
 
     Public Overrides ReadOnly Property TargetChip As TargetChips
         Get
-            Return TargetBase.TargetChips.PIC
+            Return TargetChips.PIC
         End Get
     End Property
 
     Public Overrides ReadOnly Property Name As String
         Get
-            Return System.Enum.GetName(GetType(TargetBase.TargetChips), TargetChip)
+            Return System.Enum.GetName(GetType(TargetChips), TargetChip)
         End Get
     End Property
 

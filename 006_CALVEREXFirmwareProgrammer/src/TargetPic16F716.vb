@@ -11,9 +11,9 @@ Public Class TargetPic16F716
     Private _banksInitialized As Boolean
     Const NUM_BANKS As Integer = 1
 
-    Public Overrides ReadOnly Property TargetChip As TargetBase.TargetChips
+    Public Overrides ReadOnly Property TargetChip As TargetChips
         Get
-            Return TargetBase.TargetChips.PIC16F716
+            Return TargetChips.PIC16F716
         End Get
     End Property
 

@@ -7,15 +7,15 @@ Public Class TargetW77E516
     Const _identifier As String = "W77E516"
     Private _banks As MemoryBank()
 
-    Public Overrides ReadOnly Property TargetChip As TargetBase.TargetChips
+    Public Overrides ReadOnly Property TargetChip As TargetChips
         Get
-            Return TargetBase.TargetChips.W77E516
+            Return TargetChips.W77E516
         End Get
     End Property
 
     Public Overrides ReadOnly Property Name As String
         Get
-            Return System.Enum.GetName(GetType(TargetBase.TargetChips), TargetChip)
+            Return System.Enum.GetName(GetType(TargetChips), TargetChip)
         End Get
     End Property
 
@@ -25,9 +25,9 @@ Public Class TargetW77E516
         End Get
     End Property
 
-    Public Overrides ReadOnly Property CheckType As TargetBase.CheckTypes
+    Public Overrides ReadOnly Property CheckType As CheckTypes
         Get
-            Return TargetBase.CheckTypes.Checksum
+            Return CheckTypes.Checksum
         End Get
     End Property
 

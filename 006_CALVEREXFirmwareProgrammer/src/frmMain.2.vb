@@ -378,7 +378,7 @@ Partial Public Class frmMain
     Private Sub AutoUpdater_StatusChanged(sender As Object, e As EventArgs(Of AutoUpdaterMessage))
         Log.Debug(e.Data.Text)
 
-        If Startup.RunningInDevMode() Then
+        If Startup.RunningInDevMode Then
             _box.DisplayLine(e.Data.Text)
         Else
 

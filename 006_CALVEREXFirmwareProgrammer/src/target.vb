@@ -503,7 +503,7 @@ Public Class TargetC8051F130
                 _banks(3).AddRegion("0x38000-0x3F3FF", rwcp)
                 ' Permission value 0 sets no flag, so this block is neither readable, writable,
                 ' erasable nor checkable. Nothing from 0x3FC00 to 0x3FFFF belongs to any bank.
-                _banks(3).AddRegion("0x3F400-0x3FBFF", 0)
+                _banks(3).AddRegion("0x3F400-0x3FBFF", CType(0, MemoryRegionPermissions))
 
                 MyBase.Banks = _banks
                 _banksInitialized = True

@@ -116,14 +116,6 @@ Namespace My
 #End Region
 
 
-        Private Shared defaultInstance As MySettings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New MySettings), MySettings)
-
-        Public Shared ReadOnly Property [Default]() As MySettings
-            Get
-                Return defaultInstance
-            End Get
-        End Property
-
         <Global.System.Configuration.UserScopedSettingAttribute(), _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute()> _
         Public Property LastCheckedForUpdate() As Date
