@@ -33,5 +33,14 @@ Namespace ApplicationUtility
 		UpgradeStarted ' when updating the system is about to begin
 		UpgradeFailed ' when the upgrading the system has failed
 		RestartingApplication ' When applying update and reseting application
+		Checking ' While checking for updates
+		Closing ' When the autoupdater closes
+		Done = Closing ' The autoupdater has finished
+		CheckingFirst24 ' While checking for the first time in 24 hours
+		CheckingForUpdate ' While checking for a newer version
+		UpdateAvailable ' When a newer version is available
+		DownloadFinishedError ' When a finished download cannot be used
+		ApplicationUpdated ' When the application has been updated
+		FileInUse ' When the file to update is in use
 	End Enum
 End Namespace

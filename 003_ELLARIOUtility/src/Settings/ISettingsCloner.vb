@@ -7,5 +7,7 @@ Namespace Settings
 		Sub MakeClone(ByVal exclude As String())
 		Sub DestroyClone()
 		Sub RestoreClone()
+		Sub DoUpgradeIfNeeded()
+		Sub Upgrade()
 	End Interface
 End Namespace
