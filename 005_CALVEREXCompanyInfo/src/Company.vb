@@ -115,10 +115,10 @@ Public Class Company
 
         Dim pattern As String = "(.*)[.].*"
         Dim repl As String = "$1"
-        retval = Text.RegularExpressions.Regex.Replace(fullAssyName, pattern, repl)
+        retval = Regex.Replace(fullAssyName, pattern, repl)
 
         pattern = "(.*?),.*"
-        retval = Text.RegularExpressions.Regex.Replace(fullAssyName, pattern, repl)
+        retval = Regex.Replace(fullAssyName, pattern, repl)
 
         retval = retval.Replace(" ", "_")
 
