@@ -461,6 +461,65 @@ Partial Public Class frmMain
   End Sub
 
   ''' <summary>
+  ''' Streams the records of the loaded file to the target after the L or V command: each record is
+  ''' queued as an Op and its line written; wProgramming pairs the answers (ReceiveByte) with the
+  ''' queued records in order and ReceiveDone ends the run. True when it ran without a cancel.
+  ''' </summary>
+  Private Function SendProgram_Send(ByVal lbl As Label) As Boolean
+    Dim cancelled As Boolean = False
+    _numBytesTotal = _hexfile.NumDataBytesTotal
+    _numBytesSent = 0
+    _numBytesReceived = 0
+    _numPacketsTotal = 0
+    _numPacketsSent = 0
+    _numPacketsReceived = 0
+    _numProgrammingErrors = 0
+    ' Every code the target can answer gets a tally, and "" for answers it does not know.
+    _programmingResponses = New ResponseResultTally()
+    _programmingResponses.AddResponseCode("")
+    For Each code As String In _target.HexRecordResponses.Keys
+      _programmingResponses.AddResponseCode(code)
+    Next
+    _qOps.Clear()
+    _qStatus.Clear()
+    _qResponses.Clear()
+
+    pbar.Minimum = 0
+    pbar.Maximum = _numBytesTotal
+    pbar.Value = 0
+    pbar.Visible = True
+    tsStart = New TimeSpan(DateTime.Now.Ticks)
+
+    AddHandler comm.DataReceived, AddressOf ReceiveByte
+    wProgramming.RunWorkerAsync(_programType)
+
+    Dim record, lastRecord As HexRecord
+    lastRecord = Nothing
+    _hexfile.Open()
+    Do While Not _hexfile.EOF
+      If gbEscapeKey Or _programState = ProgrammingState.Cancel Then
+        cancelled = True
+        Exit Do
+      End If
+      _hexfile.ReadLine()
+      ' A line that is no record (a blank line) leaves the previous record current.
+      record = _hexfile.CurrentLineRecord
+      If record Is lastRecord Then Continue Do
+      lastRecord = record
+      _qOps.Enqueue(New Op(record, _numPacketsSent + 1))
+      comm.WriteData(record.LineText & vbCrLf)
+      _numPacketsSent += 1
+      _numPacketsTotal += 1
+      _numBytesSent += record.NumDataBytes
+      Application.DoEvents()
+    Loop
+    _hexfile.Close()
+
+    WaitForProgramming()
+    Return Not (cancelled Or gbEscapeKey)
+  End Function
+
+  ''' <summary>
   ''' The reply is split into single characters. Anything that trims to empty (spaces, CR, LF,
   ''' padding) and every '&gt;' is dropped, so "OK\r\n&gt;" queues only "O" and "K".
   ''' </summary>
