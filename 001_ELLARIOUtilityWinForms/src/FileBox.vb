@@ -295,6 +295,8 @@ Public Class FileBox
                                           form = CType(o, Control).FindForm
                                       End If
                                       If form IsNot Nothing Then
+                                          _acceptButton = form.AcceptButton
+                                          _cancelButton = form.CancelButton
                                           form.AcceptButton = Nothing
                                           form.CancelButton = Nothing
                                       End If

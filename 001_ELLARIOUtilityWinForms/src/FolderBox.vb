@@ -227,6 +227,8 @@ Public Class FolderBox : Implements System.ComponentModel.INotifyPropertyChanged
                     form = DirectCast(o, Control).FindForm
                 End If
                 If form IsNot Nothing Then
+                    _acceptButton = DirectCast(form.AcceptButton, Button)
+                    _cancelButton = DirectCast(form.CancelButton, Button)
                     form.AcceptButton = Nothing
                     form.CancelButton = Nothing
                 End If

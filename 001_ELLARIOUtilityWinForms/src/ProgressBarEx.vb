@@ -240,6 +240,7 @@ Public Class ProgressBarEx
         Set(ByVal value As Integer)
             If _value = value Then Exit Property
             _value = value
+            MyBase.Value = value
             SetSoftAnimation(value)
         End Set
     End Property
@@ -651,7 +652,7 @@ Public Class ProgressBarEx
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
 
         Using bmpMain As Image = New Bitmap(Me.Width, Me.Height)
-            Using g As Graphics = Graphics.FromImage(bmpMain)
+            Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(bmpMain)
 
                 Dim rectMain As Rectangle = New Rectangle(0, 0, Me.Width, Me.Height)
 
@@ -770,7 +771,7 @@ Public Class ProgressBarEx
            }
     End Function
 
-    Private Sub DrawHighlights(ByVal g As Graphics, ByVal rect As Rectangle, ByVal left As Boolean, ByVal right As Boolean, ByVal top As Boolean, ByVal bottom As Boolean)
+    Private Sub DrawHighlights(ByVal g As System.Drawing.Graphics, ByVal rect As Rectangle, ByVal left As Boolean, ByVal right As Boolean, ByVal top As Boolean, ByVal bottom As Boolean)
 
         Dim pen As Pen = New Pen(Color.FromArgb(80, Color.White))
         If left Then g.DrawLine(pen, rect.Left, rect.Top, rect.Left, rect.Bottom)

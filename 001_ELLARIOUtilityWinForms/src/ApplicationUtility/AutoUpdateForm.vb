@@ -484,7 +484,7 @@ Public Class AutoUpdateForm
         Catch ex As Exception
             Dim s As String = String.Format("progress = {0}-{1}-{2}",
                                             Me.ProgressBar1.Minimum, Me.ProgressBar1.Value, Me.ProgressBar1.Maximum)
-            OnAutoUpdaterStatusChanged("UpdateUI: " & s & ex.Message, AutoUpdaterDownloadStatus.Error)
+            OnAutoUpdaterStatusChanged("UpdateUI: " & s & ex.Message, AutoUpdaterDownloadStatus.ExceptionOccurred)
         End Try
     End Sub
 
@@ -518,7 +518,7 @@ Public Class AutoUpdateForm
 
             '**** Here, the form stays open -- perhaps idle forever -- awaiting the asynchronous callbacks
         Catch ex As Exception
-            OnAutoUpdaterStatusChanged("StartChecking: " & ex.Message, AutoUpdaterDownloadStatus.Error)
+            OnAutoUpdaterStatusChanged("StartChecking: " & ex.Message, AutoUpdaterDownloadStatus.ExceptionOccurred)
         End Try
     End Sub
 
@@ -539,7 +539,7 @@ Public Class AutoUpdateForm
             ShowWarning(message)
         End If
 
-        OnAutoUpdaterStatusChanged(message, AutoUpdaterDownloadStatus.InfoRequestTimedOut)
+        OnAutoUpdaterStatusChanged(message, AutoUpdaterDownloadStatus.DownloadUpdateInfoFileTimedOut)
 
     End Sub
 
@@ -566,7 +566,7 @@ Public Class AutoUpdateForm
             End If
 
             message = message.T()
-            OnAutoUpdaterStatusChanged(message, AutoUpdaterDownloadStatus.InfoDownloadError)
+            OnAutoUpdaterStatusChanged(message, AutoUpdaterDownloadStatus.DownloadUpdateInfoFileFailed)
 
             If _showUserFeedback And (Not _closing) Then
                 ShowInformation(message)
@@ -592,7 +592,7 @@ Public Class AutoUpdateForm
                     _labelb = ""
                     UpdateUi()
 
-                    OnAutoUpdaterStatusChanged("Requesting confirmation from user to download the udpate.", AutoUpdaterDownloadStatus.AwaitingDownloadConfirmation)
+                    OnAutoUpdaterStatusChanged("Requesting confirmation from user to download the udpate.", AutoUpdaterDownloadStatus.RequestingConfirmationFromUser)
                     If ConfirmDownload(_updateVersion) Then
 
                         message = "Initializing the download of the updater."
@@ -622,14 +622,14 @@ Public Class AutoUpdateForm
                     If _showUserFeedback And (Not _closing) Then
                         ShowInformation(message)
                     End If
-                    OnAutoUpdaterStatusChanged(message, AutoUpdaterDownloadStatus.UpToDate)
+                    OnAutoUpdaterStatusChanged(message, AutoUpdaterDownloadStatus.NoUpdatesNeeded)
                     Me.Close()
 
                 End If
 
 
             Catch exc As Exception
-                OnAutoUpdaterStatusChanged(exc.Message, AutoUpdaterDownloadStatus.Error)
+                OnAutoUpdaterStatusChanged(exc.Message, AutoUpdaterDownloadStatus.ExceptionOccurred)
                 Me.Close()
             End Try
         End If
@@ -648,7 +648,7 @@ Public Class AutoUpdateForm
             _updateVersion = New Version(u(0))
             _updateFileName = u(1)
         Catch ex As Exception
-            OnAutoUpdaterStatusChanged("Could not parse the info file: " + ex.Message, AutoUpdaterDownloadStatus.Error)
+            OnAutoUpdaterStatusChanged("Could not parse the info file: " + ex.Message, AutoUpdaterDownloadStatus.ExceptionOccurred)
         End Try
     End Sub
 
@@ -665,7 +665,7 @@ Public Class AutoUpdateForm
     End Function
 
     Private Sub StartDownload()
-        OnAutoUpdaterStatusChanged("Starting the download", AutoUpdaterDownloadStatus.ConfirmationReceived)
+        OnAutoUpdaterStatusChanged("Starting the download", AutoUpdaterDownloadStatus.DownloadingUpdateSetupFile)
 
         _checking = False
         If Not Me.Visible Then
@@ -700,7 +700,7 @@ Public Class AutoUpdateForm
             _labela = invalidMessage
             _labelb = ""
             UpdateUi()
-            OnAutoUpdaterStatusChanged(invalidMessage, AutoUpdaterDownloadStatus.Error)
+            OnAutoUpdaterStatusChanged(invalidMessage, AutoUpdaterDownloadStatus.ExceptionOccurred)
             Me.Close()
             Return
         End If
@@ -722,7 +722,7 @@ Public Class AutoUpdateForm
                 End If
             End If
         Catch exc As Exception
-            OnAutoUpdaterStatusChanged("Start download (1): " + exc.Message, AutoUpdaterDownloadStatus.Error)
+            OnAutoUpdaterStatusChanged("Start download (1): " + exc.Message, AutoUpdaterDownloadStatus.ExceptionOccurred)
         End Try
 
         'Go download the updater, since a newer version exists on the web server
@@ -744,7 +744,7 @@ Public Class AutoUpdateForm
             _webClient.DownloadFileAsync(New Uri(updaterUrl), _updaterLocalFullFileName)
 
         Catch exc As Exception
-            OnAutoUpdaterStatusChanged("Start download (2): " + exc.Message, AutoUpdaterDownloadStatus.Error)
+            OnAutoUpdaterStatusChanged("Start download (2): " + exc.Message, AutoUpdaterDownloadStatus.ExceptionOccurred)
         End Try
     End Sub
 
@@ -756,7 +756,7 @@ Public Class AutoUpdateForm
             End If
 
         Catch exc As Exception
-            OnAutoUpdaterStatusChanged("Download Updater Timer: " + exc.Message, AutoUpdaterDownloadStatus.Error)
+            OnAutoUpdaterStatusChanged("Download Updater Timer: " + exc.Message, AutoUpdaterDownloadStatus.ExceptionOccurred)
         End Try
         Dim message As String = "The download request timed out before receiving a response"
 
@@ -767,7 +767,7 @@ Public Class AutoUpdateForm
         If _showUserFeedback And Not _closing Then
             ShowWarning(message)
         End If
-        OnAutoUpdaterStatusChanged(message, AutoUpdaterDownloadStatus.DownloadRequestTimedOut)
+        OnAutoUpdaterStatusChanged(message, AutoUpdaterDownloadStatus.DownloadUpdateSetupFileTimedOut)
     End Sub
 
     Private Sub UpdaterDownload_ProgressChanged(ByVal sender As Object, ByVal e As DownloadProgressChangedEventArgs)
@@ -809,7 +809,7 @@ Public Class AutoUpdateForm
 
         If e.Error IsNot Nothing Then
             Const message As String = "An error occurred while attempting to download the file."
-            OnAutoUpdaterStatusChanged(message, AutoUpdaterDownloadStatus.DownloadError)
+            OnAutoUpdaterStatusChanged(message, AutoUpdaterDownloadStatus.DownloadUpdateSetupFileFailed)
             _labela = message
             _labelb = e.Error.Message
             UpdateUi()
@@ -843,7 +843,7 @@ Public Class AutoUpdateForm
             _labelb = ""
             UpdateUi()
 
-            OnAutoUpdaterStatusChanged(message & ": " & ex.Message, AutoUpdaterDownloadStatus.Error)
+            OnAutoUpdaterStatusChanged(message & ": " & ex.Message, AutoUpdaterDownloadStatus.ExceptionOccurred)
         End Try
 
     End Sub
@@ -863,7 +863,7 @@ Public Class AutoUpdateForm
         Try
 
 
-            OnAutoUpdaterStatusChanged(message, AutoUpdaterDownloadStatus.RunningUpdater)
+            OnAutoUpdaterStatusChanged(message, AutoUpdaterDownloadStatus.UpgradeStarted)
             Dim P As Process
 
             P = Process.Start(_updaterLocalFullFileName, Arguments)
@@ -890,10 +890,10 @@ Public Class AutoUpdateForm
                         exitCodeReason = "The Setup process was forcefully terminated by the debugger (Run | Terminate was used in the IDE). "
                 End Select
 
-                OnAutoUpdaterStatusChanged(message, AutoUpdaterDownloadStatus.UpdaterError)
+                OnAutoUpdaterStatusChanged(message, AutoUpdaterDownloadStatus.UpgradeFailed)
                 ShowWarning("The updater was not able to run.")
             Else
-                OnAutoUpdaterStatusChanged("The application is restarting.", AutoUpdaterDownloadStatus.Restart)
+                OnAutoUpdaterStatusChanged("The application is restarting.", AutoUpdaterDownloadStatus.RestartingApplication)
                 System.Windows.Forms.Application.Exit()
             End If
 
@@ -905,13 +905,13 @@ Public Class AutoUpdateForm
             _labelb = ex.Message
             UpdateUi()
 
-            OnAutoUpdaterStatusChanged(exitMessage & ": " & ex.Message, AutoUpdaterDownloadStatus.Error)
+            OnAutoUpdaterStatusChanged(exitMessage & ": " & ex.Message, AutoUpdaterDownloadStatus.ExceptionOccurred)
         End Try
 
     End Sub
 
     Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
-        OnAutoUpdaterStatusChanged("The Cancel button was pressed.", AutoUpdaterDownloadStatus.CancelButtonClicked)
+        OnAutoUpdaterStatusChanged("The Cancel button was pressed.", AutoUpdaterDownloadStatus.Cancelled)
         _checking = False
         _closing = True
 
@@ -1107,7 +1107,7 @@ Public Class AutoUpdateForm
         Dim TimeSpan As TimeSpan
 
         Select Case frequency
-            Case UpdateFrequency.AtEveryStartup
+            Case UpdateFrequency.Always
                 Return True
             Case UpdateFrequency.Never
                 Return False

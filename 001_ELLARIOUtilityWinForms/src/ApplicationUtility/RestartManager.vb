@@ -13,11 +13,11 @@ Namespace ApplicationUtility
         Private Shared WM_ENDSESSION As Integer = _
         &H16
         Public Shared Sub RegisterForApplicationRestart(commandLine As String, Optional flags As Integer = 0)
-            Dim wv As Utility.WindowsUtility.WindowsVersion = WindowsUtility.WindowsVersion.GetWindowsVersion()
+            Dim wv As Utility.WindowsUtility.WindowsVersions = WindowsUtility.WindowsVersion.GetWindowsVersion()
             ' RegisterApplicationRestart exists only from Vista on, so the version check stops
             ' older Windows from failing to find the entry point. On older Windows the call is
             ' skipped without notice.
-            If wv >= Utility.WindowsUtility.WindowsVersion.Vista Then
+            If wv >= Utility.WindowsUtility.WindowsVersions.WindowsVista Then
                 RegisterApplicationRestart(commandLine, flags)
             End If
             ' - calling RegisterApplicationRestart with a null reference or empty string for pszCommandLine removes the application from the restart list.

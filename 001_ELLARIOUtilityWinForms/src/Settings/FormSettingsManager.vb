@@ -14,7 +14,7 @@ Public Class FormSettingsManager
     Private Shared Function GetConfiguration() As Configuration
         Dim fileMap As New ExeConfigurationFileMap
         fileMap.ExeConfigFilename = Path.Combine( _
-                ApplicationUtility.ApplicationInfo.LocalUserAppDataPath, _
+                Utility.ApplicationUtility.ApplicationInfo.LocalUserAppDataPath, _
                 CONFIG_USER)
 
         Return GetConfiguration(fileMap)
