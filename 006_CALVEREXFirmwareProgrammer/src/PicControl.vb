@@ -180,6 +180,13 @@ Partial Public Class PicControl
         _frmMain.frmMain_DragDrop(sender, e)
     End Sub
 
+    ''' <summary>
+    ''' Files are opened by the main form, which hands a PIC file on to this control.
+    ''' </summary>
+    Private Sub btnOpenHexFile_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnOpenHexFile.Click
+        _frmMain.btnOpenFile.PerformClick()
+    End Sub
+
     Private Sub GuardTargetType()
         If Not TypeOf Target Is TargetPic Then Target = New TargetPic
     End Sub

@@ -9,11 +9,8 @@ Public Class clsAssemblyInfo
     End Property
     Public Shared ReadOnly Property Version() As String
         Get
-            If System.Deployment.Application.ApplicationDeployment.IsNetworkDeployed Then
-                Return My.Application.Deployment.CurrentVersion.ToString
-            Else
-                Return My.Application.Info.Version.ToString
-            End If
+            ' ClickOnce (ApplicationDeployment) is not to be had under Mono: the assembly version serves.
+            Return My.Application.Info.Version.ToString
         End Get
     End Property
     Public Shared ReadOnly Property Copyright() As String

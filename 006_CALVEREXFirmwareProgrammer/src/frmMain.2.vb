@@ -179,7 +179,7 @@ Partial Public Class frmMain
         End Get
     End Property
 
-    Protected Friend Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Protected Friend Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim frm As System.Windows.Forms.Form
 
         Icon = Company.Icon
@@ -337,7 +337,7 @@ Partial Public Class frmMain
     End Sub
 
 
-    Private Sub frmMain_Shown(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub frmMain_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
         ' Both checks hang off Application.Idle, so they run only after the form is shown and the
         ' message queue has emptied, and startup is not held up.
         AddHandler Application.Idle, AddressOf AutoUpdateCheck_ApplicationIdle

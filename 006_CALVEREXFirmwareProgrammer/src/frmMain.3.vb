@@ -154,7 +154,7 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub frmMain_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs)
+    Private Sub frmMain_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
         ' Each cleanup step below has its own Try, so a failure in one step does not skip the ones
         ' after it. Pending work is cancelled and the queues are disposed before the port is
@@ -389,7 +389,7 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub btnOpenFile_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpenFile.Click, btnOpenBootloaderFile.Click
+    Private Sub btnOpenFile_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpenFile.Click, btnOpenBootloaderFile.Click, btnLoadFile.Click
 
         ' This handler serves both open buttons. The sender decides whether the program file or
         ' the bootloader file is set to Loading and then reset on cancel.

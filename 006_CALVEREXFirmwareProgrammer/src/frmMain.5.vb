@@ -580,9 +580,8 @@ Partial Public Class frmMain
 
   End Sub
 
-  Private Sub tbrEcho_Transmit_Click(sender As Object, e As EventArgs)
+  Private Sub tbrEcho_Transmit_Click(sender As Object, e As EventArgs) Handles tbrEcho_Transmit.Click
 
-    tbrEcho_Transmit.Checked = Not tbrEcho_Transmit.Checked
     comm.EchoTransmit = tbrEcho_Transmit.Checked
     MessageTypes.Outgoing.Echo = tbrEcho_Transmit.Checked
 
@@ -765,7 +764,7 @@ Partial Public Class frmMain
   End Sub
 
 
-  Private Sub frmMain_KeyDown(sender As Object, e As KeyEventArgs)
+  Private Sub frmMain_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
 
     Select Case e.KeyCode
       Case Keys.Escape
@@ -792,7 +791,7 @@ Partial Public Class frmMain
 
   End Sub
 
-  Private Sub frmMain_KeyPress(sender As Object, e As KeyPressEventArgs)
+  Private Sub frmMain_KeyPress(sender As Object, e As KeyPressEventArgs) Handles Me.KeyPress
 
     If _currentTab Is tabTerminal Then
       If Not comm.IsOpen Then

@@ -87,7 +87,7 @@ Partial Public Class frmMain
     ''' </summary>
     Private Shared _box As DisplayBox
 
-    Private _bootloaderFile As clsIntelHexFile
+    Private _bootloaderFile As New clsIntelHexFile
     Private _target As ITarget
     Private _bootloaderTarget As ITarget
     Private _module As TargetModule
@@ -95,7 +95,7 @@ Partial Public Class frmMain
     Private grpBootloader As ControlGroup
     Private bInitialized As Boolean
     Private comm As clsSerialPort
-    Private _hexfile As clsIntelHexFile
+    Private _hexfile As New clsIntelHexFile
 
     Private _numDataBytes As Integer
 
@@ -103,7 +103,7 @@ Partial Public Class frmMain
     ''' System.Timers.Timer raises Elapsed on a thread-pool thread unless SynchronizingObject is
     ''' set, so its handlers must marshal to the UI thread before touching controls.
     ''' </summary>
-    Private _tmr As System.Timers.Timer
+    Private _tmr As New System.Timers.Timer
     Private _filepath As String
     Private gbEscapeKey As Boolean
     Private gbAuto As Boolean
@@ -123,7 +123,7 @@ Partial Public Class frmMain
     '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
 #End Region
 
-    Private _portWatcher As PortWatcher
+    Private _portWatcher As New PortWatcher(My.Settings.PortWatcherInterval)
     Private _hexfileWatcher As FileSystemWatcher
     Private _bootloaderfileWatcher As FileSystemWatcher
     ''' <summary>
@@ -131,7 +131,7 @@ Partial Public Class frmMain
     ''' </summary>
     Private _filesToLoad As Queue(Of String)
 
-    Private _qOps As WaitableQueue(Of Op)
+    Private _qOps As New WaitableQueue(Of Op)
 
     Private _numBytesTotal As Integer
     Private _numBytesSent As Integer
@@ -149,10 +149,10 @@ Partial Public Class frmMain
     Private _targetRunning As Boolean
     Private _preRunFilterSetting As EchoSetting
     Private _receiveEchoSetting As EchoSetting
-    Private _qResponses As WaitableQueue(Of String)
-    Private _qStatus As WaitableQueue(Of Op)
+    Private _qResponses As New WaitableQueue(Of String)
+    Private _qStatus As New WaitableQueue(Of Op)
     Private _numProgrammingErrors As Integer
-    Private _programmingResponses As ResponseResultTally
+    Private _programmingResponses As New ResponseResultTally
 
     Private _process As ShellExecutor
     Private _shellCommandQueue As ShellCommandQueue
@@ -165,7 +165,15 @@ Partial Public Class frmMain
     ''' Win32 HideCaret only hides a caret owned by the window whose handle is passed, and calls
     ''' must be balanced by ShowCaret before the caret shows again.
     ''' </summary>
-    Public Declare Function HideCaret Lib "user32" (ByVal hwnd As IntPtr) As Long
+    Private Declare Function HideCaretWin32 Lib "user32" Alias "HideCaret" (ByVal hwnd As IntPtr) As Long
+
+    ''' <summary>
+    ''' Only Windows has user32; elsewhere (Mono) the caret is left as it is.
+    ''' </summary>
+    Public Shared Function HideCaret(ByVal hwnd As IntPtr) As Long
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Return 0
+        Return HideCaretWin32(hwnd)
+    End Function
     Private _currentTab As TabPage
 
     Private _oldEchoReceive As EchoSetting

@@ -418,13 +418,8 @@ Public Class NLoggerService
         Try
             Dim sb As New StringBuilder
             Dim Version As String
-            ' The deployment version is read only for network-deployed runs, because it is
-            ' unavailable otherwise. Other runs fall back to the assembly version.
-            If ApplicationDeployment.IsNetworkDeployed Then
-                Version = My.Application.Deployment.CurrentVersion.ToString()
-            Else
-                Version = My.Application.Info.Version.ToString()
-            End If
+            ' ClickOnce (ApplicationDeployment) is not to be had under Mono: the assembly version serves.
+            Version = My.Application.Info.Version.ToString()
 
             AppendSeparatorLine(sb, "Application Info")
 
