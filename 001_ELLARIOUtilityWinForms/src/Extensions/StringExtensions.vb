@@ -29,6 +29,14 @@ TextRenderer.MeasureText("...", font)
         TextRenderer.MeasureText(t1, font, New System.Drawing.Size(width, 0), _
 formatflags Or Windows.Forms.TextFormatFlags.ModifyString)
 
+        ' Where TextRenderer leaves the string unchanged (Mono), cut it by hand until it fits.
+        If t1 = text AndAlso TextRenderer.MeasureText(text, font).Width > width Then
+            Do While t1.Length > 0 AndAlso TextRenderer.MeasureText(t1 & "...", font).Width > width
+                t1 = t1.Substring(0, t1.Length - 1)
+            Loop
+            t1 &= "..."
+        End If
+
         ' If TextRenderer replaced the string with “...” then 
         ' draw the string with “…” as well to t2‘s value 
         ' then compare. If t1=t2 then return t2 (a string with “…”) to target. 
