@@ -1,0 +1,62 @@
+Imports System.Threading
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Runs a test body on an STA thread inside a shown form, as the controls run in a program.
+''' </summary>
+Public Module Ui
+    Public Sub Run(ByVal body As Action(Of Form))
+        Dim failure As Exception = Nothing
+        Dim thread As New Thread(
+            Sub()
+                Using form As New Form With {.StartPosition = FormStartPosition.Manual, .Location = New Point(0, 0), .Size = New Size(500, 300)}
+                    AddHandler form.Shown,
+                        Sub()
+                            Try
+                                Pump(50)
+                                body(form)
+                            Catch ex As Exception
+                                failure = ex
+                            End Try
+                            form.Close()
+                        End Sub
+                    Application.Run(form)
+                End Using
+            End Sub)
+        thread.SetApartmentState(ApartmentState.STA)
+        thread.Start()
+        thread.Join()
+        If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
+    End Sub
+
+    ''' <summary>
+    ''' Lets the form handle its messages and timers for the given time.
+    ''' </summary>
+    Public Sub Pump(ByVal milliseconds As Integer)
+        Dim until = DateTime.Now.AddMilliseconds(milliseconds)
+        Do
+            Application.DoEvents()
+            Thread.Sleep(5)
+        Loop While DateTime.Now < until
+    End Sub
+
+    ''' <summary>
+    ''' Counts the dark pixels on screen inside the control, such as those of a text.
+    ''' </summary>
+    Public Function InkPixels(ByVal ctl As Control) As Integer
+        Dim count As Integer = 0
+        Using bmp As New Bitmap(ctl.Width, ctl.Height)
+            Using g = System.Drawing.Graphics.FromImage(bmp)
+                g.CopyFromScreen(ctl.PointToScreen(Point.Empty), Point.Empty, ctl.Size)
+            End Using
+            For x = 0 To bmp.Width - 1
+                For y = 0 To bmp.Height - 1
+                    Dim c = bmp.GetPixel(x, y)
+                    If (CInt(c.R) + c.G + c.B) \ 3 < 200 Then count += 1
+                Next
+            Next
+        End Using
+        Return count
+    End Function
+End Module
