@@ -180,6 +180,13 @@ Partial Public Class PicControl
         _frmMain.frmMain_DragDrop(sender, e)
     End Sub
 
+    ''' <summary>
+    ''' Files are opened by the main form, which hands a PIC file on to this control.
+    ''' </summary>
+    Private Sub btnOpenHexFile_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnOpenHexFile.Click
+        _frmMain.btnOpenFile.PerformClick()
+    End Sub
+
     Private Sub GuardTargetType()
         If Not TypeOf Target Is TargetPic Then Target = New TargetPic
     End Sub
@@ -387,7 +394,7 @@ Partial Public Class PicControl
         If HexFile Is Nothing Then
             ' Every command carries -F. When no hex file is loaded, a bundled dummy.hex is
             ' extracted and passed instead, so erase, reset and read run without a user file.
-            hexFilePath = EmbeddedResources.ExtractResource("dummy.hex", "dummy.hex")
+            hexFilePath = ELLARIO.Utility.ApplicationUtility.EmbeddedResources.ExtractResource("dummy.hex", "dummy.hex")
         Else
             hexFilePath = HexFile.FileName
         End If
@@ -805,7 +812,7 @@ Partial Public Class PicControl
 
         ' PicKit2 gets an extra warning on Windows versions older than Vista.
         If t.Tool = PicProgrammerTools.PicKit2 Then
-            If WindowsVersion.IsLessThanWindowsVista Then
+            If ELLARIO.Utility.WindowsUtility.WindowsVersion.IsLessThanWindowsVista Then
                 _box.DisplayLinesIfNeeded(1)
                 _box.DisplayLine(MessageTypes.Warning, "The {0} may not work on this version of Windows", cboTools.Text)
             End If
