@@ -25,7 +25,7 @@ Public Class PathBoxTests
     End Class
 
     <Fact>
-    Public Sub FileBox_TypedAndDroppedPaths_MissingShownRed_HintWhileEmpty()
+    Public Sub FileBox_TypedDroppedAndPickedFiles_MissingShownRed_HintWhileEmpty()
         Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "fb-" & Guid.NewGuid().ToString("N"))).FullName
         Dim textFile = Path.Combine(dir, "notes.txt")
         File.WriteAllText(textFile, "x")
@@ -55,11 +55,15 @@ Public Class PathBoxTests
                 box.Filename = ""
                 box.Drop(dataFile, textFile)
                 Assert.Equal(textFile, box.Filename)
+
+                Ui.AnswerDialog("Open", dataFile)
+                Assert.Equal(DialogResult.OK, box.ShowOpenFileDialog())
+                Assert.Equal(dataFile, box.Filename)
             End Sub)
     End Sub
 
     <Fact>
-    Public Sub FolderBox_TypedAndDroppedFolders_MissingShownRed()
+    Public Sub FolderBox_TypedDroppedAndPickedFolders_MissingShownRed()
         Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "fo-" & Guid.NewGuid().ToString("N"))).FullName
         Ui.Run(
             Sub(form)
@@ -70,6 +74,11 @@ Public Class PathBoxTests
                 box.HelpfulText = ""
                 Ui.Pump(50)
                 Assert.True(withHint > Ui.InkPixels(box.TextBox) + 20, "hint text not drawn")
+
+                box.TextBox.Text = dir
+                Ui.AnswerDialog("OK")
+                Assert.Equal(DialogResult.OK, box.ShowOpenFolderDialog())
+                Assert.Equal(dir, box.Folder)
 
                 box.TextBox.Text = Path.Combine(dir, "missing")
                 box.ValidateChildren()

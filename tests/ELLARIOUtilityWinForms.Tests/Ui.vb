@@ -1,3 +1,4 @@
+Imports System.Linq
 Imports System.Threading
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -40,6 +41,34 @@ Public Module Ui
             Thread.Sleep(5)
         Loop While DateTime.Now < until
     End Sub
+
+    ''' <summary>
+    ''' Answers the next dialog as a user would: types fileName into its file name box, if given,
+    ''' and clicks the button with the given text.
+    ''' </summary>
+    Public Sub AnswerDialog(ByVal buttonText As String, Optional ByVal fileName As String = Nothing)
+        Dim timer As New System.Windows.Forms.Timer With {.Interval = 300}
+        AddHandler timer.Tick,
+            Sub()
+                timer.Stop()
+                Dim dialog = Application.OpenForms(Application.OpenForms.Count - 1)
+                Dim all = AllControls(dialog)
+                If fileName IsNot Nothing Then
+                    all.OfType(Of ComboBox)().First(Function(c) c.Visible AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
+                End If
+                all.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = buttonText).PerformClick()
+            End Sub
+        timer.Start()
+    End Sub
+
+    Public Function AllControls(ByVal parent As Control) As List(Of Control)
+        Dim found As New List(Of Control)
+        For Each child As Control In parent.Controls
+            found.Add(child)
+            found.AddRange(AllControls(child))
+        Next
+        Return found
+    End Function
 
     ''' <summary>
     ''' Counts the dark pixels on screen inside the control, such as those of a text.
