@@ -20,7 +20,12 @@ Public Module PathUtility
     
     ' Capacity goes in as the length, so the API writes at most 255 characters into this buffer.
     Dim shortPath As New StringBuilder(255)
-    GetShortPathName(path, shortPath, shortPath.Capacity)
+    Try
+      GetShortPathName(path, shortPath, shortPath.Capacity)
+    Catch ex As TypeLoadException
+      ' No kernel32 (Mono on Linux): paths there have no short or long forms.
+      Return path
+    End Try
     Console.WriteLine(shortPath.ToString())
     Return shortPath.ToString()
 
@@ -29,7 +34,12 @@ Public Module PathUtility
   Public Function GetLongPath(ByVal path As String) As String
     
     Dim longPath As New StringBuilder(255)
-    GetLongPathName(path, longPath, longPath.Capacity)
+    Try
+      GetLongPathName(path, longPath, longPath.Capacity)
+    Catch ex As TypeLoadException
+      ' No kernel32 (Mono on Linux): paths there have no short or long forms.
+      Return path
+    End Try
     Console.WriteLine(longPath.ToString())
     Return longPath.ToString()
 
