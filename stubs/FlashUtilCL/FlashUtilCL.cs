@@ -10,7 +10,7 @@ namespace ToolStandIns
     static class FlashUtilCL
     {
         // Must equal CALVEREX.FirmwareProgrammer.ShellCommand.UnknownCommandExitCode.
-        const int UnknownCommandExitCode = 255;
+        const int UnknownCommandExitCode = 1;
         const int FailureExitCode = 1;
 
         static int Main(string[] args)
