@@ -850,7 +850,7 @@ Public Class TargetC8051F130Bootloader
         ' The Program Executable folder
         Dim locations As New List(Of String)
         locations.Add(DefaultBootLoaderUtilityPath)
-        locations.Add(System.IO.Path.Combine(Application.ExecutablePath, filename))
+        locations.Add(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(Application.ExecutablePath), filename))
 
         ' The first existing path wins. If none exists, the previous value is returned unchanged,
         ' and the setting is not updated.
