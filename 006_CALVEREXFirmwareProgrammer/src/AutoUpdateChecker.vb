@@ -65,7 +65,8 @@ Class AutoUpdateChecker
         _settings.LastCheckedForUpdate = Date.Today
         _settings.Save()
 
-        Dim rootUrl As String = REMOTE_ROOT
+        ' The setting's default is REMOTE_ROOT.
+        Dim rootUrl As String = _settings.UpdateRootUrl
 
         Dim folder As String
 #If DEBUG Then
@@ -74,6 +75,7 @@ Class AutoUpdateChecker
         folder = REMOTE_FOLDER
 #End If
         ELLARIO.Utility.WinForms.ApplicationUtility.AutoUpdateForm.VersionInfoFileName = VERSION_INFO_FILENAME
+        ELLARIO.Utility.WinForms.ApplicationUtility.AutoUpdateForm.ChangelogFileName = CHANGELOG_FILENAME
         ELLARIO.Utility.WinForms.ApplicationUtility.AutoUpdateForm.SetCredentials(CREDENTIALS_USERNAME, CREDENTIALS_PASSWORD)
         ' Errors propagate. CheckForApplicationUpdatesNow shows them in a message box, and
         ' CheckForApplicationUpdates passes them on.

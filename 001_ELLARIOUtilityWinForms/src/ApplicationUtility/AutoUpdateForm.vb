@@ -331,6 +331,7 @@ Public Class AutoUpdateForm
 #Region "Methods"
     Public Shared Sub CheckForUpdate(ByVal form As Form, ByVal remoteFolderUrl As String)
         _owner = form
+        _showUserFeedback = False
 
         OnAutoUpdaterStatusChanged(MESSAGE_INITIALIZING, AutoUpdaterDownloadStatus.Initializing)
         'Call the common method.
@@ -338,6 +339,7 @@ Public Class AutoUpdateForm
     End Sub
 
     Public Shared Sub CheckForUpdate(ByVal remoteFolderUrl As String, ByVal userName As String, ByVal password As String)
+        _showUserFeedback = False
         OnAutoUpdaterStatusChanged(MESSAGE_INITIALIZING, AutoUpdaterDownloadStatus.Initializing)
 
         'Set the credentials
@@ -441,8 +443,8 @@ Public Class AutoUpdateForm
 
     Private _webClient As New WebClient()
 
-    Private Shared _tmrDownloadInfo As Timer
-    Private _tmrDownloadUpdater As New Timer()
+    Private Shared _tmrDownloadInfo As System.Timers.Timer
+    Private _tmrDownloadUpdater As New System.Timers.Timer()
 
 #End Region
 #End Region
@@ -507,9 +509,9 @@ Public Class AutoUpdateForm
             _webClient.Credentials = GetCredentials()
 
             OnAutoUpdaterStatusChanged("Setting timeout for update info file download.", AutoUpdaterDownloadStatus.Checking)
-            _tmrDownloadInfo = New Timer
+            _tmrDownloadInfo = New System.Timers.Timer
             _tmrDownloadInfo.Interval = Timeout
-            AddHandler _tmrDownloadInfo.Tick, AddressOf _tmrDownloadInfo_Tick
+            AddHandler _tmrDownloadInfo.Elapsed, AddressOf _tmrDownloadInfo_Tick
             _tmrDownloadInfo.Start()
 
             OnAutoUpdaterStatusChanged("Downloading update info file.", AutoUpdaterDownloadStatus.Checking)
@@ -522,12 +524,12 @@ Public Class AutoUpdateForm
         End Try
     End Sub
 
-    Private Shared Sub _tmrDownloadInfo_Tick(ByVal sender As Object, ByVal e As EventArgs)
+    Private Shared Sub _tmrDownloadInfo_Tick(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
         Static done As Boolean = False
         Try
             If _tmrDownloadInfo IsNot Nothing Then
                 _tmrDownloadInfo.Stop()
-                RemoveHandler _tmrDownloadInfo.Tick, AddressOf _tmrDownloadInfo_Tick
+                RemoveHandler _tmrDownloadInfo.Elapsed, AddressOf _tmrDownloadInfo_Tick
             End If
         Catch
         End Try
@@ -540,6 +542,8 @@ Public Class AutoUpdateForm
         End If
 
         OnAutoUpdaterStatusChanged(message, AutoUpdaterDownloadStatus.DownloadUpdateInfoFileTimedOut)
+        _frm._webClient.CancelAsync()
+        _frm.Close()
 
     End Sub
 
@@ -548,7 +552,7 @@ Public Class AutoUpdateForm
 
         RemoveHandler _webClient.OpenReadCompleted, AddressOf Info_OpenReadCompleted
         _tmrDownloadInfo.Stop()
-        RemoveHandler _tmrDownloadInfo.Tick, AddressOf _tmrDownloadInfo_Tick
+        RemoveHandler _tmrDownloadInfo.Elapsed, AddressOf _tmrDownloadInfo_Tick
 
         Dim message As String = ""
 
@@ -571,7 +575,7 @@ Public Class AutoUpdateForm
             If _showUserFeedback And (Not _closing) Then
                 ShowInformation(message)
             End If
-
+            Me.Close()
 
         Else
 
@@ -732,7 +736,7 @@ Public Class AutoUpdateForm
             AddHandler _webClient.DownloadProgressChanged, AddressOf UpdaterDownload_ProgressChanged
             AddHandler _webClient.DownloadFileCompleted, AddressOf Updater_DownloadFileCompleted
 
-            AddHandler _tmrDownloadUpdater.Tick, AddressOf _tmrDownloadUpdater_Tick
+            AddHandler _tmrDownloadUpdater.Elapsed, AddressOf _tmrDownloadUpdater_Tick
             _tmrDownloadUpdater.Interval = Timeout
             _tmrDownloadUpdater.Start()
 
@@ -748,10 +752,10 @@ Public Class AutoUpdateForm
         End Try
     End Sub
 
-    Private Sub _tmrDownloadUpdater_Tick(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub _tmrDownloadUpdater_Tick(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
         Try
             If _tmrDownloadUpdater IsNot Nothing Then
-                RemoveHandler _tmrDownloadUpdater.Tick, AddressOf _tmrDownloadUpdater_Tick
+                RemoveHandler _tmrDownloadUpdater.Elapsed, AddressOf _tmrDownloadUpdater_Tick
 
             End If
 
@@ -793,7 +797,7 @@ Public Class AutoUpdateForm
     Private Sub Updater_DownloadFileCompleted(ByVal sender As Object, ByVal e As AsyncCompletedEventArgs)
         Try
             _tmrDownloadUpdater.Stop()
-            RemoveHandler _tmrDownloadUpdater.Tick, AddressOf _tmrDownloadUpdater_Tick
+            RemoveHandler _tmrDownloadUpdater.Elapsed, AddressOf _tmrDownloadUpdater_Tick
 
             RemoveHandler _webClient.DownloadProgressChanged, AddressOf UpdaterDownload_ProgressChanged
             RemoveHandler _webClient.DownloadFileCompleted, AddressOf Updater_DownloadFileCompleted
@@ -1061,11 +1065,11 @@ Public Class AutoUpdateForm
 
         If title = "" Then title = TitleText
 
-        Dim data = {f, msg, title, buttons, icon, defaultButton}
-
 #If DEBUG_AUTOUDATER Then
         msg = msg.Replace("\n", vbNewLine)
 #End If
+
+        Dim data = {f, msg, title, buttons, icon, defaultButton}
 
         If f.InvokeRequired Then
             Dim args = New EventArgsResult(Of Object(), DialogResult)(data)

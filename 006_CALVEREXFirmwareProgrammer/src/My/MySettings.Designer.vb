@@ -294,5 +294,17 @@ Namespace My
                 Me("UsbProgLocation") = value
             End Set
         End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://engineering.vendor.example:8080/updates/"), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute()> _
+        Public Property UpdateRootUrl() As String
+            Get
+                Return CType(Me("UpdateRootUrl"), String)
+            End Get
+            Set(ByVal value As String)
+                Me("UpdateRootUrl") = value
+            End Set
+        End Property
     End Class
 End Namespace
