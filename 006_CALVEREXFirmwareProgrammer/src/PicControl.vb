@@ -807,7 +807,7 @@ Partial Public Class PicControl
             lnkDownloadUtility.Visible = True
             lnkProduct.Visible = True
         Else
-            lnkDownloadUtility.Visible = True
+            lnkDownloadUtility.Visible = False
         End If
 
         ' PicKit2 gets an extra warning on Windows versions older than Vista.

@@ -127,7 +127,9 @@ Public Class ShellExecutor
         If EnableRealTimeErrorOutput Or EnableRealTimeErrorOutput Then
             _process.EnableRaisingEvents = True
         End If
-        _process.StartInfo.FileName = Path
+        ' The full path starts the file that the callers found relative to the current folder (Mono
+        ' does not look for a bare file name there).
+        _process.StartInfo.FileName = IO.Path.GetFullPath(Path)
         _process.StartInfo.Arguments = Arguments
 
         ' The timer is rebuilt from the command's timeout on every Start.
