@@ -844,7 +844,8 @@ Public Class TargetC8051F130Bootloader
     End Function
 
     Public Function GuessDefaultBootloaderPath() As String
-        Dim filename As String = System.IO.Path.GetFileName(DefaultBootLoaderUtilityPath)
+        ' The default path is a Windows path: its "\" separators are made this system's first.
+        Dim filename As String = System.IO.Path.GetFileName(DefaultBootLoaderUtilityPath.Replace("\"c, System.IO.Path.DirectorySeparatorChar))
         ' Now look for the utility in a couple places
         ' The Default Path
         ' The Program Executable folder
