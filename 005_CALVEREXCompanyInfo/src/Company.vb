@@ -325,7 +325,10 @@ Public Class Company
             key = "<" & kvp & ">"
             ' Find selects only the first occurrence, so a placeholder written twice is filled
             ' once.
-            If rtf.Find(key) >= 0 Then
+            Dim at As Integer = rtf.Find(key)
+            If at >= 0 Then
+                ' Find does not select the match everywhere (Mono), so it is selected here.
+                rtf.Select(at, key.Length)
                 ' E-mail values are replaced inside the selection's RTF rather than as plain text.
                 ' The bare key name is replaced in that fragment as well.
                 If kvp.Contains("Email") Then

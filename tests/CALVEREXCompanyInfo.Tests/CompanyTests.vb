@@ -15,7 +15,7 @@ Public Class CompanyTests
         Assert.Equal("icon 16x16", lines(0))
         Assert.Equal("background 8", lines(1))
         Assert.Equal("splash 8", lines(2))
-        Assert.StartsWith("<ApplicationTitle>|Version <Version>", lines(3))
+        Assert.Equal(String.Join("|", "CALVEREXCompanyInfo.Tests", "Version 1.0.0.0", "", Company.FullName, Company.WebURL, ""), lines(3))
         Assert.Equal("CALVEREXCompanyInfo.Tests|CALVEREXCompanyInfo.Tests|1.0.0.0", lines(4))
     End Sub
 

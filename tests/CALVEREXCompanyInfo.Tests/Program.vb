@@ -15,6 +15,7 @@ Public Module Program
         lines.Add("splash " & Company.SplashBackgroundImage.Width)
         Using rtb As New RichTextBox()
             rtb.Rtf = New StreamReader(Company.AboutRTF).ReadToEnd()
+            Company.FillInCompanyInfo(rtb)
             lines.Add(rtb.Text.Replace(vbLf, "|"))
         End Using
         lines.Add(Company.Title & "|" & Company.ProductName & "|" & Company.VersionString)
