@@ -534,6 +534,8 @@ Public Class AutoUpdateForm
         Catch
         End Try
 
+        ' A late answer is not taken after the time-out.
+        _frm._webClient.CancelAsync()
         Dim message As String = "The autoupdate request timed out before receiving a response"
 
         If _showUserFeedback And (Not _closing) And (Not done) Then
@@ -542,7 +544,6 @@ Public Class AutoUpdateForm
         End If
 
         OnAutoUpdaterStatusChanged(message, AutoUpdaterDownloadStatus.DownloadUpdateInfoFileTimedOut)
-        _frm._webClient.CancelAsync()
         _frm.Close()
 
     End Sub
