@@ -1,0 +1,306 @@
+Imports System.IO
+Imports System.Linq
+Imports CALVEREX.FirmwareProgrammer
+
+''' <summary>
+''' The Bootloader and PIC tabs' jobs, run through the started program with the tool stand-ins
+''' (FlashUtilCL.exe, PK3CMD.exe and its sibling names) next to the program, as a user finds them.
+''' </summary>
+Public Class ToolStandInJobsTests
+
+    <Fact>
+    Public Sub Bootloader_ProgramsAndVerifiesEveryBank()
+        Ui.InProgram(Of ToolStandInJobsTests)(NameOf(BootloaderProgram))
+    End Sub
+
+    Private Shared Sub BootloaderProgram()
+        RunWithTools("bootloader-1.2.hex",
+            Sub(f)
+                Assert.Equal(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "FlashUtilCL.exe"), f.txtBLPath.Text)
+                f.btnBLProgram.PerformClick()
+                WaitFor(Function() f.lblBLProgram.Text <> "Running...", 60000)
+                Dim text = f.rtbOutput.Text
+                Assert.Contains("Version 3.40", text)
+                Assert.Contains("Verifying (bank 3)...", text)
+                Assert.Contains("Programmed", text)
+                Assert.Contains(":10800000000102030405060708090A0B0C0D0E0FF8", File.ReadAllText(Environment.GetEnvironmentVariable("FLASHUTIL_STATE")))
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Bootloader_AFailingStepShowsItsExitCodeAndOutput()
+        Ui.InProgram(Of ToolStandInJobsTests)(NameOf(BootloaderFailingStep))
+    End Sub
+
+    Private Shared Sub BootloaderFailingStep()
+        RunWithTools("bootloader-1.2.hex",
+            Sub(f)
+                f.btnBLProgram.PerformClick()
+                WaitFor(Function() f.lblBLProgram.Text <> "Running...", 30000)
+                Dim text = f.rtbOutput.Text
+                Assert.Contains("Erasing...", text)
+                Assert.Contains("Command finished with exit code 1 (failed)", text)
+                Assert.Contains("No USB Debug Adapter connected.", text)
+                Assert.DoesNotContain("Programming (bank 0)...", text)
+            End Sub, adapter:="none")
+    End Sub
+
+    <Fact>
+    Public Sub Pic_ProgramErasesFirstAndReleasesTheReset()
+        Ui.InProgram(Of ToolStandInJobsTests)(NameOf(PicProgram))
+    End Sub
+
+    Private Shared Sub PicProgram()
+        RunWithTools("ptum-1.00.hex",
+            Sub(f)
+                Dim pic = PicControl.GetInstance()
+                pic.btnProgram.PerformClick()
+                WaitFor(Function() f.rtbOutput.Text.Contains("Programmed"), 30000)
+                Assert.Contains("Erase Succeeded", f.rtbOutput.Text)
+                Assert.Contains("Target released from reset.", f.rtbOutput.Text)
+                Assert.Contains(":100020005034543455344D342034463469347234A9", File.ReadAllText(Environment.GetEnvironmentVariable("PICTOOL_STATE")))
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Pic_VerifyPassesOnTheProgrammedTargetAndFailsAfterErase()
+        Ui.InProgram(Of ToolStandInJobsTests)(NameOf(PicVerify))
+    End Sub
+
+    Private Shared Sub PicVerify()
+        RunWithTools("ptum-1.00.hex",
+            Sub(f)
+                Dim pic = PicControl.GetInstance()
+                pic.btnVerify.PerformClick()
+                WaitFor(Function() f.rtbOutput.Text.Contains("Verified"), 20000)
+                pic.btnErase.PerformClick()
+                WaitFor(Function() f.rtbOutput.Text.Contains("Erased"), 20000)
+                pic.btnVerify.PerformClick()
+                WaitFor(Function() f.rtbOutput.Text.Contains("Verify failed"), 20000)
+                Assert.Contains("Verify Failed at address 0x0010", f.rtbOutput.Text)
+                Assert.Contains("If programming a device that is already programmed, erase it first.", f.rtbOutput.Text)
+            End Sub, programmed:=True)
+    End Sub
+
+    <Fact>
+    Public Sub Pic_ReadSavesTheTargetAsAHexFile()
+        Ui.InProgram(Of ToolStandInJobsTests)(NameOf(PicRead))
+    End Sub
+
+    Private Shared Sub PicRead()
+        RunWithTools("ptum-1.00.hex",
+            Sub(f)
+                Dim saved = Path.Combine(Path.GetDirectoryName(Environment.GetEnvironmentVariable("PICTOOL_STATE")), "read.hex")
+                AnswerSaveDialog(saved)
+                PicControl.GetInstance().btnRead.PerformClick()
+                WaitFor(Function() f.rtbOutput.Text.Contains("Done reading"), 20000)
+                Dim lines = File.ReadAllLines(saved)
+                Assert.Equal(4096 * 2 \ 16 + 2, lines.Length)
+                Assert.Contains(":100020005034543455344D342034463469347234A9", lines)
+            End Sub, programmed:=True)
+    End Sub
+
+    <Fact>
+    Public Sub Pic_ReadInfoShowsTheFirmwareOnTheTarget()
+        Ui.InProgram(Of ToolStandInJobsTests)(NameOf(PicReadInfo))
+    End Sub
+
+    Private Shared Sub PicReadInfo()
+        RunWithTools("ptum-1.00.hex",
+            Sub(f)
+                PicControl.GetInstance().btnReadInfo.PerformClick()
+                WaitFor(Function() f.rtbOutput.Text.Contains("Done reading info"), 20000)
+                Dim info = f.rtbOutput.Text.Substring(f.rtbOutput.Text.LastIndexOf("Reading file..."))
+                Assert.Contains("temp.hex", info)
+                Assert.Contains("PTUM", info)
+                Assert.Contains("1.00", info)
+            End Sub, programmed:=True)
+    End Sub
+
+    <Fact>
+    Public Sub Pic_HoldAndReleaseButtonsDriveTheReset()
+        Ui.InProgram(Of ToolStandInJobsTests)(NameOf(PicHoldRelease))
+    End Sub
+
+    Private Shared Sub PicHoldRelease()
+        RunWithTools("ptum-1.00.hex",
+            Sub(f)
+                Dim pic = PicControl.GetInstance()
+                pic.btnHoldReset.PerformClick()
+                WaitFor(Function() f.rtbOutput.Text.Contains("Holding in reset" & vbLf), 20000)
+                pic.btnReleaseReset.PerformClick()
+                WaitFor(Function() f.rtbOutput.Text.Contains("Released from reset" & vbLf), 20000)
+                Assert.Contains("Target held in reset.", f.rtbOutput.Text)
+                Assert.Contains("Target released from reset.", f.rtbOutput.Text)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Pic_TheChosenToolIsTheOneRun()
+        Ui.InProgram(Of ToolStandInJobsTests)(NameOf(PicToolChoice))
+    End Sub
+
+    Private Shared Sub PicToolChoice()
+        RunWithTools("ptum-1.00.hex",
+            Sub(f)
+                Dim pic = PicControl.GetInstance()
+                pic.cboTools.SelectedValue = PicProgrammerTools.UsbProg
+                Assert.Equal("pic_prog.exe", Path.GetFileName(pic.txtUtilityPath.Text))
+                pic.btnErase.PerformClick()
+                WaitFor(Function() f.rtbOutput.Text.Contains("Erased"), 20000)
+                Assert.Contains("pic_prog command-line utility", f.rtbOutput.Text)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Pic_ACustomPartTheToolDoesNotKnowIsAnInvalidDevice()
+        Ui.InProgram(Of ToolStandInJobsTests)(NameOf(PicCustomPart))
+    End Sub
+
+    Private Shared Sub PicCustomPart()
+        RunWithTools("ptum-1.00.hex",
+            Sub(f)
+                Dim pic = PicControl.GetInstance()
+                pic.txtCusomPic.Text = "pic16f999"
+                pic.btnErase.PerformClick()
+                WaitFor(Function() f.rtbOutput.Text.Contains("Erase failed"), 20000)
+                Assert.Contains("PIC16F999 is not supported", f.rtbOutput.Text)
+                Assert.Contains("The operation did not finish successfully: Invalid Device Detected", f.rtbOutput.Text)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Pic_AChangedFileIsProgrammedAgain()
+        Ui.InProgram(Of ToolStandInJobsTests)(NameOf(PicFileChanged))
+    End Sub
+
+    Private Shared Sub PicFileChanged()
+        RunWithTools("ptum-1.00.hex",
+            Sub(f)
+                Dim hex = PicControl.GetInstance().HexFile.FileName
+                File.WriteAllText(hex, File.ReadAllText(hex))
+                WaitFor(Function() f.rtbOutput.Text.Contains("Programmed"), 30000)
+                Assert.Contains("has been changed and is being reloaded", f.rtbOutput.Text)
+                Assert.Contains(":100020005034543455344D342034463469347234A9", File.ReadAllText(Environment.GetEnvironmentVariable("PICTOOL_STATE")))
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Pic_AToolSilentPastItsTimeoutIsStopped()
+        Ui.InProgram(Of ToolStandInJobsTests)(NameOf(PicTimeout))
+    End Sub
+
+    Private Shared Sub PicTimeout()
+        RunWithTools("ptum-1.00.hex",
+            Sub(f)
+                Dim started = DateTime.Now
+                PicControl.GetInstance().btnErase.PerformClick()
+                WaitFor(Function() f.rtbOutput.Text.Contains("Erase failed"), 15000)
+                Assert.Contains("The operation has exceeded the allotted amount of time; it is being aborted.", f.rtbOutput.Text)
+                Assert.InRange((DateTime.Now - started).TotalSeconds, 4.5, 15)
+            End Sub, silentMs:=30000)
+    End Sub
+
+    <Fact>
+    Public Sub Pic_EscapeStopsTheRunningTool()
+        Ui.InProgram(Of ToolStandInJobsTests)(NameOf(PicEscape))
+    End Sub
+
+    Private Shared Sub PicEscape()
+        RunWithTools("ptum-1.00.hex",
+            Sub(f)
+                Dim started = DateTime.Now
+                PicControl.GetInstance().btnVerify.PerformClick()
+                Ui.Pump(1000)
+                Ui.CallMethod(f, "frmMain_KeyDown", f, New KeyEventArgs(Keys.Escape))
+                WaitFor(Function() f.rtbOutput.Text.Contains("Verify failed"), 5000)
+                Assert.DoesNotContain("allotted amount of time", f.rtbOutput.Text)
+                Assert.InRange((DateTime.Now - started).TotalSeconds, 1, 6)
+            End Sub, silentMs:=30000)
+    End Sub
+
+    <Fact>
+    Public Sub Pic_AToolNotConnectedIsShownInRed()
+        Ui.InProgram(Of ToolStandInJobsTests)(NameOf(PicNotConnected))
+    End Sub
+
+    Private Shared Sub PicNotConnected()
+        RunWithTools("ptum-1.00.hex",
+            Sub(f)
+                PicControl.GetInstance().btnErase.PerformClick()
+                WaitFor(Function() f.rtbOutput.Text.Contains("Erase failed"), 20000)
+                Assert.Contains("Communication failed", f.rtbOutput.Text)
+                f.rtbOutput.Select(f.rtbOutput.Text.IndexOf("No PICkit 3 Connected."), 5)
+                Assert.Equal(Color.Red.ToArgb(), f.rtbOutput.SelectionColor.ToArgb())
+            End Sub, tool:="none")
+    End Sub
+
+    ''' <summary>
+    ''' Puts the tool stand-ins next to the program and their device memories in a new folder
+    ''' (blank, or holding the file when programmed), then starts the program, opens the Data file
+    ''' (copied there) and runs body on the main window.
+    ''' </summary>
+    Private Shared Sub RunWithTools(ByVal dataFile As String, ByVal body As Action(Of frmMain), Optional ByVal programmed As Boolean = False,
+                                    Optional ByVal silentMs As Integer = 0, Optional ByVal tool As String = Nothing,
+                                    Optional ByVal adapter As String = Nothing)
+        Dim here = AppDomain.CurrentDomain.BaseDirectory
+        For Each name In {"PK2CMD", "ICD3CMD", "pic_prog"}
+            File.Copy(Path.Combine(here, "PK3CMD.exe"), Path.Combine(here, name & ".exe"), True)
+        Next
+        ' The SiLabs utility cannot take a path with dashes, so the file goes to a folder without.
+        Dim folder = Path.Combine(Path.GetTempPath(), "tools" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim hex = Path.Combine(folder, dataFile.Replace("-", "_"))
+        File.Copy(Path.Combine(Ui.DataFolder, dataFile), hex)
+        If programmed Then File.Copy(hex, Path.Combine(folder, "pic.hex"))
+        Environment.SetEnvironmentVariable("PICTOOL_STATE", Path.Combine(folder, "pic.hex"))
+        Environment.SetEnvironmentVariable("FLASHUTIL_STATE", Path.Combine(folder, "flash.hex"))
+        Environment.SetEnvironmentVariable("PICTOOL_SILENT_MS", If(silentMs > 0, silentMs.ToString(), Nothing))
+        Environment.SetEnvironmentVariable("PICTOOL_TOOL", tool)
+        Environment.SetEnvironmentVariable("FLASHUTIL_ADAPTER", adapter)
+        Ui.RunProgram(New String() {},
+            Sub(f)
+                ' Where the program's folder is not this folder (Mono's ExecutablePath names the test
+                ' host), the utility is chosen as the user does, which stores the setting.
+                CALVEREX.FirmwareProgrammer.My.MySettings.Default.SiLabsBootloaderLocation = Path.Combine(here, "FlashUtilCL.exe")
+                f.LoadFile(hex)
+                Ui.Pump(200)
+                body(f)
+            End Sub)
+    End Sub
+
+    Private Shared Sub WaitFor(ByVal condition As Func(Of Boolean), ByVal milliseconds As Integer)
+        Dim until = DateTime.Now.AddMilliseconds(milliseconds)
+        Do Until condition()
+            If DateTime.Now > until Then Throw New TimeoutException("Not reached in " & milliseconds & " ms")
+            Ui.Pump(50)
+        Loop
+    End Sub
+
+    ''' <summary>
+    ''' Answers the next save dialog as a user would: types the file name and clicks Save.
+    ''' </summary>
+    Private Shared Sub AnswerSaveDialog(ByVal fileName As String)
+        Dim timer As New Timer With {.Interval = 500}
+        AddHandler timer.Tick,
+            Sub()
+                Dim dialog = Application.OpenForms(Application.OpenForms.Count - 1)
+                Dim all = AllControls(dialog)
+                Dim save = all.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Save")
+                If save Is Nothing Then Return
+                timer.Stop()
+                all.OfType(Of ComboBox)().First(Function(c) c.Visible AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
+                save.PerformClick()
+            End Sub
+        timer.Start()
+    End Sub
+
+    Private Shared Function AllControls(ByVal parent As Control) As List(Of Control)
+        Dim found As New List(Of Control)
+        For Each child As Control In parent.Controls
+            found.Add(child)
+            found.AddRange(AllControls(child))
+        Next
+        Return found
+    End Function
+End Class
