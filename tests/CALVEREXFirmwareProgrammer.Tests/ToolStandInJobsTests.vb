@@ -127,11 +127,12 @@ Public Class ToolStandInJobsTests
             Sub(f)
                 Dim pic = PicControl.GetInstance()
                 pic.btnHoldReset.PerformClick()
-                WaitFor(Function() f.rtbOutput.Text.Contains("Holding in reset" & vbLf), 20000)
+                WaitFor(Function() f.rtbOutput.Text.Contains("Target held in reset."), 20000)
                 pic.btnReleaseReset.PerformClick()
-                WaitFor(Function() f.rtbOutput.Text.Contains("Released from reset" & vbLf), 20000)
-                Assert.Contains("Target held in reset.", f.rtbOutput.Text)
-                Assert.Contains("Target released from reset.", f.rtbOutput.Text)
+                WaitFor(Function() f.rtbOutput.Text.Contains("Target released from reset."), 20000)
+                Ui.Pump(500)
+                Assert.Matches("(?m)^Holding in reset\s*$", f.rtbOutput.Text)
+                Assert.Matches("(?m)^Released from reset\s*$", f.rtbOutput.Text)
             End Sub)
     End Sub
 

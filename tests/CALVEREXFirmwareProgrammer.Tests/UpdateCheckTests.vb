@@ -23,7 +23,7 @@ Public Class UpdateCheckTests
                 AnswerMessageBox("OK")
                 f.CheckForUpdateToolStripMenuItem.PerformClick()
                 WaitFor(Function() statuses.Any(Function(s) s.Status = AutoUpdaterDownloadStatus.Closing), 10000)
-                Assert.Contains(statuses, Function(s) s.Text.StartsWith("You already have the latest version"))
+                Assert.True(statuses.Any(Function(s) s.Text.StartsWith("You already have the latest version")), String.Join(" | ", statuses.Select(Function(s) s.Status.ToString() & ": " & s.Text)))
             End Sub)
     End Sub
 
