@@ -40,6 +40,9 @@ Public Class LogEventDataTable
                    Columns.Add(thisPropInfo.Name, GetType(String))
                Case "FormatProvider"
                    Continue For
+               Case "MessageFormatter", "MessageTemplateParameters"
+                   ' NLog 4 types that the log export (DataSet.WriteXml) cannot write.
+                   Continue For
                Case "Properties"
                    ' AddProperties fills this column with the event properties other than the
                    ' stack keys.

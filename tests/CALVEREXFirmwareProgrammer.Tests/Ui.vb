@@ -43,9 +43,9 @@ Public Module Ui
 
     ''' <summary>
     ''' Starts the program (Startup.Main with args) and runs body on its main window once the window
-    ''' is shown, then closes it. Updates are not checked and the .hex association is not asked.
+    ''' is shown, then closes it (when closeWhen holds, if given). Updates are not checked and the .hex association is not asked.
     ''' </summary>
-    Public Sub RunProgram(ByVal args() As String, ByVal body As Action(Of frmMain))
+    Public Sub RunProgram(ByVal args() As String, ByVal body As Action(Of frmMain), Optional ByVal closeWhen As Func(Of Boolean) = Nothing)
         Dim failure As Exception = Nothing
         Dim onIdle As EventHandler = Nothing
         onIdle =
@@ -61,10 +61,24 @@ Public Module Ui
                 Catch ex As Exception
                     failure = ex
                 End Try
-                f.Close()
+                If closeWhen Is Nothing Then
+                    f.Close()
+                Else
+                    ' The program's own loop runs on until closeWhen holds, at most 15 s.
+                    Dim until = DateTime.Now.AddSeconds(15)
+                    Dim poll As New System.Windows.Forms.Timer With {.Interval = 100}
+                    AddHandler poll.Tick,
+                        Sub()
+                            If Not closeWhen() AndAlso DateTime.Now < until Then Return
+                            poll.Stop()
+                            f.Close()
+                        End Sub
+                    poll.Start()
+                End If
             End Sub
         AddHandler Application.Idle, onIdle
         Startup.Main(args)
+        If failure Is Nothing AndAlso FormFailures.Count > 0 Then failure = FormFailures(0)
         If failure IsNot Nothing Then Throw New Exception(failure.ToString())
     End Sub
 
@@ -77,6 +91,59 @@ Public Module Ui
         SetField(f, "comm", comm)
         Return comm
     End Function
+
+    ''' <summary>
+    ''' Failures of OnForm actions; RunProgram reports them.
+    ''' </summary>
+    Public ReadOnly FormFailures As New List(Of Exception)
+
+    ''' <summary>
+    ''' Runs action once on the first visible open form (such as a modal dialog) that matches.
+    ''' </summary>
+    Public Sub OnForm(ByVal matches As Func(Of Form, Boolean), ByVal action As Action(Of Form))
+        Dim t As New System.Windows.Forms.Timer With {.Interval = 100}
+        AddHandler t.Tick,
+            Sub()
+                For Each frm As Form In Application.OpenForms
+                    If frm.Visible AndAlso matches(frm) Then
+                        t.Stop()
+                        Try
+                            action(frm)
+                        Catch ex As Exception
+                            FormFailures.Add(ex)
+                            frm.Close()
+                        End Try
+                        Return
+                    End If
+                Next
+            End Sub
+        t.Start()
+    End Sub
+
+    Public Sub OnForm(ByVal formName As String, ByVal action As Action(Of Form))
+        OnForm(Function(frm) frm.Name = formName, action)
+    End Sub
+
+    ''' <summary>
+    ''' Answers the next message box with its default button.
+    ''' </summary>
+    Public Sub OnMessageBox(ByVal action As Action(Of String))
+        OnForm(Function(frm) frm.GetType().Name = "MessageBoxForm",
+            Sub(frm)
+                action(String.Join(" ", (From c As Control In frm.Controls Select c.Text).ToArray()) & " " & frm.Text)
+                frm.Close()
+            End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Pumps until condition holds, at most 10 s.
+    ''' </summary>
+    Public Sub PumpUntil(ByVal condition As Func(Of Boolean))
+        Dim until = DateTime.Now.AddSeconds(10)
+        Do Until condition() OrElse DateTime.Now > until
+            Pump(50)
+        Loop
+    End Sub
 
     Public Sub Pump(ByVal milliseconds As Integer)
         Dim until = DateTime.Now.AddMilliseconds(milliseconds)
