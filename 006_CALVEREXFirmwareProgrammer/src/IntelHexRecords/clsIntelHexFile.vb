@@ -174,11 +174,11 @@ Public Class clsIntelHexFile
     Public Sub Open()
         If File.Exists(_filename) Then
             _lineNumber = 0
-            _upperAddress = 0
             _streamreader = File.OpenText(_filename)
             _isOpen = True
             _eof = False
             _numDataBytesInProcess = 0
+            _upperAddress = 0
         End If
     End Sub
 
