@@ -22,6 +22,10 @@ Public Class clsSerialPort
     Implements IDisposable
 
     Const DELAY_TIME As Integer = 300   'Min delay time between port opening and closing actions.
+    ' Mono's SerialPort never raises DataReceived and throws NotImplementedException for
+    ' DiscardNull and ReceivedBytesThreshold.
+    Private Shared ReadOnly _isMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
+    Private _poller As Thread
 
 #Region "Enumerations"
     Public Enum TransmissionType
@@ -607,12 +611,12 @@ Public Class clsSerialPort
                     .StopBits = CType([Enum].Parse(GetType(IO.Ports.StopBits), _stopBits), IO.Ports.StopBits)
                     .DtrEnable = _DTREnable
                     .RtsEnable = _RTSEnable
-                    .DiscardNull = False             'Don't discard nulls in transmission
+                    If Not _isMono Then .DiscardNull = False 'Don't discard nulls in transmission
                     .Handshake = CType([Enum].Parse(GetType(IO.Ports.Handshake), _handshake), IO.Ports.Handshake)
                     .ReadBufferSize = _maxInputLen   'Set maximum input length
                     .ReadTimeout = -1                'Set the read time out
                     ' A threshold of 1 makes DataReceived fire as soon as any byte is waiting.
-                    .ReceivedBytesThreshold = 1
+                    If Not _isMono Then .ReceivedBytesThreshold = 1
                     .WriteBufferSize = 2048           'Set the size of write buffer
                     .WriteTimeout = -1                'Set the write time out
                     ' SerialPort's default ASCII encoding turns every byte above 0x7F into '?'.
@@ -632,6 +636,11 @@ Public Class clsSerialPort
 
                 _abort = False
                 _port.Open()
+                If _isMono Then
+                    _poller = New Thread(AddressOf PollDataReceived)
+                    _poller.IsBackground = True
+                    _poller.Start()
+                End If
                 ' Gives the port DELAY_TIME (300 ms) to settle before the result is checked and
                 ' reported.
                 Delay(DELAY_TIME)
@@ -1374,6 +1383,24 @@ Public Class clsSerialPort
             Logging.Log.WarnException(msg, ex)
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Under Mono, stands in for SerialPort.DataReceived until the port closes or is opened again:
+    ''' the handler runs on this thread whenever bytes are waiting and receiving is enabled.
+    ''' </summary>
+    Private Sub PollDataReceived()
+        Try
+            While Thread.CurrentThread Is _poller AndAlso _port.IsOpen
+                If _enableOnComm AndAlso _port.BytesToRead > 0 Then
+                    comPort_DataReceived(_port, EventArgs.Empty)
+                Else
+                    Thread.Sleep(10)
+                End If
+            End While
+        Catch ex As Exception
+            ' The port was closed or replaced while it was being read.
+        End Try
     End Sub
 
     Private Sub DoReceiveData()

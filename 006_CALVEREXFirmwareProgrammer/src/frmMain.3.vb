@@ -335,8 +335,7 @@ Partial Public Class frmMain
             Log.InfoLine("Target verify skipped.")
         End If
 
-        If chkStart.Checked Then
-        End If
+        If chkStart.Checked Then StartRunningTarget()
 
     End Sub
 #End Region
