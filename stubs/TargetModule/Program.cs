@@ -36,6 +36,7 @@ namespace TargetModule
             _banner = ds ? "DS89C450 Loader V" + version : "C8051F130 Bootloader V" + version;
             _mem = new byte[ds ? 0x10000 : 0x40000];
             for (int i = 0; i < _mem.Length; i++) _mem[i] = Blank;
+            if (!ds) _mem[0] = 0x02;    // the bootloader's LJMP at the reset vector; 0x0001-0x0002 hold the application's address
             _out = output;
             _log = log;
         }
