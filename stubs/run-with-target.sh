@@ -29,7 +29,7 @@ dotnet build -nologo -v q -c Release "$ROOT/stubs/TargetModule/TargetModule.cspr
 STANDIN="$ROOT/stubs/TargetModule/bin/Release/net48/TargetModule.exe"
 if [ -z "$NO_PROGRAMMER" ]; then
   dotnet build -nologo -v q "$ROOT/006_CALVEREXFirmwareProgrammer/src/CALVEREXFirmwareProgrammer.vbproj" >/dev/null
-  APP="$(ls "$ROOT"/006_CALVEREXFirmwareProgrammer/src/bin/Debug/net48/*.exe | head -1)"
+  APP="$ROOT/006_CALVEREXFirmwareProgrammer/src/bin/Debug/net48/CALVEREX.FirmwareProgrammer.exe"
 fi
 
 # the port's description in HKLM\HARDWARE\DEVICEMAP\SERIALCOMM
