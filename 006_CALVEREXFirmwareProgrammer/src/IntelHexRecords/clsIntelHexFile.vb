@@ -178,6 +178,7 @@ Public Class clsIntelHexFile
             _isOpen = True
             _eof = False
             _numDataBytesInProcess = 0
+            _upperAddress = 0
         End If
     End Sub
 
