@@ -8,7 +8,7 @@
 #     of a port name and Mono opens that name relative to the working folder,
 #   - stubs/ptyserial (LD_PRELOAD) lets Mono's SerialPort open the pty.
 # Usage: stubs/run-with-target.sh [--chip C8051F130|DS89C450] [--layout new|old] [--version x.y]
-#                                 [--load file.hex] [-v] [-- programmer arguments]
+#                                 [--load file.hex] [--baud n] [-v] [-- programmer arguments]
 # PORT (default COM7) names the port; NO_PROGRAMMER=1 starts only the stand-in (until Ctrl-C).
 set -e
 ROOT="$(cd "$(dirname "$0")/.." && pwd)"

@@ -7,6 +7,8 @@
 //   F       dump all readable memory                     D [s e]  dump a range (default: header)
 //   S       start the application (back to the bootloader with Ctrl-C)
 // Each record sent after L or V gets exactly one answer character. Lines end with CRLF.
+// Options: --chip, --layout new|old (protected cells of firmware >= 5.00.56 or older), --version
+// (banner), --load file.hex (memory at power-up), --baud n (answer no faster than the line), -v.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -28,9 +30,12 @@ namespace TargetModule
         private char _mode = ' ';       // ' ' commands, 'L' load, 'V' verify, 'S' application running
         private int _upper;             // upper address from the last type-04 record
         private bool _lastWasCR;
+        private readonly int _baud;     // > 0: answers leave no faster than a serial line at this rate
+        private double _lineDebtMs;
 
-        public Target(bool ds, bool newLayout, string version, Stream output, TextWriter log)
+        public Target(bool ds, bool newLayout, string version, int baud, Stream output, TextWriter log)
         {
+            _baud = baud;
             _ds = ds;
             _newLayout = newLayout;
             _banner = ds ? "DS89C450 Loader V" + version : "C8051F130 Bootloader V" + version;
@@ -291,8 +296,15 @@ namespace TargetModule
         private void Write(string s)
         {
             byte[] b = Encoding.ASCII.GetBytes(s);
-            _out.Write(b, 0, b.Length);
-            _out.Flush();
+            for (int i = 0; i < b.Length; i += 64)
+            {
+                int n = Math.Min(64, b.Length - i);
+                _out.Write(b, i, n);
+                _out.Flush();
+                if (_baud <= 0) continue;
+                _lineDebtMs += n * 10000.0 / _baud;     // 10 bits a character
+                if (_lineDebtMs >= 10) { System.Threading.Thread.Sleep((int)_lineDebtMs); _lineDebtMs -= (int)_lineDebtMs; }
+            }
         }
 
         // ---- start-up image ----
@@ -323,6 +335,7 @@ namespace TargetModule
         private static int Main(string[] args)
         {
             bool ds = false, newLayout = true, verbose = false;
+            int baud = 0;
             string version = null, load = null;
             for (int i = 0; i < args.Length; i++)
             {
@@ -332,13 +345,14 @@ namespace TargetModule
                     case "--layout": newLayout = args[++i] != "old"; break;
                     case "--version": version = args[++i]; break;
                     case "--load": load = args[++i]; break;
+                    case "--baud": baud = int.Parse(args[++i]); break;
                     case "-v": verbose = true; break;
                     default:
-                        Console.Error.WriteLine("usage: TargetModule [--chip C8051F130|DS89C450] [--layout new|old] [--version x.y] [--load file.hex] [-v]");
+                        Console.Error.WriteLine("usage: TargetModule [--chip C8051F130|DS89C450] [--layout new|old] [--version x.y] [--load file.hex] [--baud n] [-v]");
                         return 2;
                 }
             }
-            var target = new Target(ds, newLayout, version ?? (ds ? "2.1" : "1.2"),
+            var target = new Target(ds, newLayout, version ?? (ds ? "2.1" : "1.2"), baud,
                                     Console.OpenStandardOutput(), verbose ? Console.Error : null);
             if (load != null) target.Load(load);
             Stream input = Console.OpenStandardInput();
