@@ -9,12 +9,15 @@ Imports System.Reflection
 Public Module Program
     Public Function Main(ByVal args() As String) As Integer
         Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
-        ' Mono's registry gets the port entries Windows would have, as the start script gives them.
-        Dim registry = Path.Combine(Path.GetTempPath(), "fp-tests-registry")
-        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", registry)
+        ' Mono's registry gets the entries Windows would have for the ports that have none yet, as
+        ' the start script gives them.
+        If Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH") Is Nothing Then
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Path.GetTempPath(), "fp-tests-registry"))
+        End If
         Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("HARDWARE\DEVICEMAP\SERIALCOMM")
-            For Each port In IO.Ports.SerialPort.GetPortNames()
-                key.SetValue("\Device\Serial" & Array.IndexOf(IO.Ports.SerialPort.GetPortNames(), port), port)
+            Dim named = (From valueName In key.GetValueNames() Select CStr(key.GetValue(valueName))).ToList()
+            For Each port In IO.Ports.SerialPort.GetPortNames().Except(named)
+                key.SetValue("\Device\Serial" & key.ValueCount, port)
             Next
         End Using
         Dim body = Type.GetType(args(0)).GetMethod(args(1), BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static)
