@@ -5,9 +5,9 @@ namespace MelbeLia
     public class ConsoleOutput
     {
         /// <summary>
-        /// Messages are dropped unless this flag is set.
+        /// Messages are dropped when the process has no standard output.
         /// </summary>
-        private static bool _hasConsole = false;
+        private static bool _hasConsole = Console.OpenStandardOutput() != System.IO.Stream.Null;
         
         public static void WriteLine(string message)
         {

@@ -66,19 +66,26 @@ namespace MelbeLia
         /// </summary>
         public DataGridViewTarget()
         {
-            // The default rules live in a static collection shared by every target. Rules are
-            // checked in order and the first match wins, so this order sets precedence. Conditions
-            // are parsed here, so a bad expression throws from the constructor.
+            // The default rules live in a static collection shared by every target and are added
+            // once. Rules are checked in order and the first match wins, so this order sets
+            // precedence. Conditions are parsed here, so a bad expression throws from the
+            // constructor.
+            if (_defaultDataGridViewRowColoringRules.Count == 0)
+            {
             _defaultDataGridViewRowColoringRules.Add(new DataGridViewRowColoringRule("level == LogLevel.Fatal", "White", "Red", FontStyle.Bold));
             _defaultDataGridViewRowColoringRules.Add(new DataGridViewRowColoringRule("level == LogLevel.Error", "Red", "Empty", FontStyle.Bold));
             _defaultDataGridViewRowColoringRules.Add(new DataGridViewRowColoringRule("level == LogLevel.Warn", "Orange", "Empty", FontStyle.Underline));
             _defaultDataGridViewRowColoringRules.Add(new DataGridViewRowColoringRule("level == LogLevel.Info", "Green", "Empty"));
             _defaultDataGridViewRowColoringRules.Add(new DataGridViewRowColoringRule("level == LogLevel.Debug", "Black", "Empty"));
             _defaultDataGridViewRowColoringRules.Add(new DataGridViewRowColoringRule("level == LogLevel.Trace", "Gray", "Empty", FontStyle.Italic));
-            // The table is static, so each new target replaces the table that every instance fills
-            // and exports.
-            _logEvents = new LogEventDataTable();
-            _logEvents.TableName = "LogEventDataTable";
+            }
+            // The table is static and shared by every instance, so it is created once and keeps
+            // the events already logged.
+            if (_logEvents == null)
+            {
+                _logEvents = new LogEventDataTable();
+                _logEvents.TableName = "LogEventDataTable";
+            }
             
             // The colons in the date format are escaped because an unescaped colon separates
             // layout renderer options. A rendered line starts like "14:05:09".
@@ -184,10 +191,10 @@ namespace MelbeLia
             // The message is rendered on the logging thread before any marshalling to the UI
             // thread.
             string logMessage = Layout.Render(logEvent);
-            // Any failure adding the row, including a missing view, is swallowed so that logging
-            // continues and the grid update below still runs.
+            // Any failure adding the row is swallowed so that logging continues and the grid
+            // update below still runs. Without a view the row is added here.
             try{
-                if (_view.InvokeRequired){
+                if (_view != null && _view.InvokeRequired){
                     // The table may be bound to the grid, so it is changed on the view's UI
                     // thread. Invoke blocks until the row is added.
                     _view.Invoke((Action)delegate{ 
@@ -277,11 +284,20 @@ namespace MelbeLia
 
         delegate void DelSendTheMessageToDataGridView(DataGridView dgv, string logMessage, DataGridViewRowColoringRule rule);
 
+        /// <summary>
+        /// Colours the grid row that shows the newest event with its rule, when that row is shown.
+        /// </summary>
         private void SendTheMessageToDataGridView(DataGridView dgv, string logMessage, DataGridViewRowColoringRule rule)
         {
             // display
-            int index = dgv.Text.Length;            
-            DataGridViewRow row = new DataGridViewRow();
+            int index = dgv.Rows.Count - 1;
+            if (index < 0) return;
+            DataGridViewRow row = dgv.Rows[index];
+            DataRowView item = row.DataBoundItem as DataRowView;
+            if (item == null || ((LogEventDataRow)item.Row).ColoringRule != rule) return;
+            row.DefaultCellStyle.ForeColor = GetColorFromString(rule.FontColor, dgv.DefaultCellStyle.ForeColor);
+            row.DefaultCellStyle.BackColor = GetColorFromString(rule.BackgroundColor, dgv.DefaultCellStyle.BackColor);
+            row.DefaultCellStyle.Font = new Font(dgv.Font, rule.Style);
         }
 
 

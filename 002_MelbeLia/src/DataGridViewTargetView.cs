@@ -134,8 +134,11 @@ namespace MelbeLia
             // Shown is raised only the first time the form is shown, so this jump to the newest
             // row does not repeat after Hide and Show.
             DeselectAllRows();
-            dgv.FirstDisplayedScrollingRowIndex = dgv.Rows.Count - 1;
-            dgv.Rows[dgv.Rows.Count - 1].Selected = true;
+            if (dgv.Rows.Count > 0)
+            {
+                dgv.FirstDisplayedScrollingRowIndex = dgv.Rows.Count - 1;
+                dgv.Rows[dgv.Rows.Count - 1].Selected = true;
+            }
             _target.AdjustColumns();
         }
 

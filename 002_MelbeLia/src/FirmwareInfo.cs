@@ -1,4 +1,3 @@
-using BizArk.Core.Util;
 using System;
 using System.Text;
 

@@ -27,9 +27,9 @@ namespace MelbeLia
 
         static NLog.Logger _logger;
         /// <summary>
-        /// Setting this rewrites the levels of every rule present now: levels at or above the value
-        /// are enabled and lower ones disabled. Rules added later keep the levels they were created
-        /// with.
+        /// Setting this sets the global threshold and rewrites the levels of every rule present
+        /// now: levels at or above the value are enabled and lower ones disabled. Rules added later
+        /// keep the levels they were created with.
         /// </summary>
         static public LogLevel LogLevel
         {
@@ -37,6 +37,7 @@ namespace MelbeLia
             set
             {
                 _debugLevel = value;
+                LogManager.GlobalThreshold = NLogLevel;
 
                 foreach (LoggingRule rule in LogManager.Configuration.LoggingRules)
                 {
@@ -90,8 +91,7 @@ namespace MelbeLia
             // here only stores the level.
             LogManager.Configuration = config;
             // This is read before LogLevel is reassigned below, so the threshold comes from the
-            // level stored at this point. The setter never touches GlobalThreshold, so events
-            // below it are dropped whatever the rules allow.
+            // level stored at this point; the LogLevel setter sets it again.
             LogManager.GlobalThreshold = NLogLevel;
             LogManager.ReconfigExistingLoggers();
 
@@ -213,7 +213,7 @@ namespace MelbeLia
         {
 
             SplitGroupTarget multiTarget = new SplitGroupTarget();
-            AddDgvTarget(GetConfig(), multiTarget);
+            AddRichTextBoxTarget(GetConfig(), multiTarget);
             LogManager.ReconfigExistingLoggers();
 
         }
@@ -429,19 +429,8 @@ namespace MelbeLia
             {
                 StringBuilder sbInfo = new StringBuilder();
 
-                string applicationVersion = null;
-
-                // A network-deployed copy reports its deployment version; otherwise the product
-                // version is used.
-                if (System.Deployment.Application.ApplicationDeployment.IsNetworkDeployed)
-                {
-                    var currentDeployment = System.Deployment.Application.ApplicationDeployment.CurrentDeployment;
-                    applicationVersion = currentDeployment.CurrentVersion.ToString();
-                }
-                else
-                {
-                    applicationVersion = ELLARIO.Utility.ApplicationUtility.ApplicationInfo.ProductVersion.ToString();
-                }
+                // ClickOnce deployment is not to be had, so the product version is used.
+                string applicationVersion = ELLARIO.Utility.ApplicationUtility.ApplicationInfo.ProductVersion.ToString();
 
                 AppendSeparatorLine(sbInfo, "Application Info");
                 AppendItem(sbInfo, "Executable Path", ELLARIO.Utility.ApplicationUtility.ApplicationInfo.ExecutablePath);
