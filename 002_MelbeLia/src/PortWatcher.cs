@@ -6,6 +6,7 @@ using System.IO.Ports;
 using System.Linq;
 using System.Windows.Forms;
 using Microsoft.Win32;
+using ELLARIO.Utility;
 
 namespace MelbeLia
 {
