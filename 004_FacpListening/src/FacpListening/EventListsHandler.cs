@@ -66,11 +66,32 @@ namespace FacpListening
         }
 
         /// <summary>
+        /// A packet with a non-digit field is logged and dropped; either way the handler is reset
+        /// so the next packet comes in.
+        /// </summary>
+        private void serialHandler_PacketReady(object sender, EventArgs e)
+        {
+            SerialHandler sH = sender as SerialHandler;
+            try
+            {
+                AddPacketEvent(sH, e);
+            }
+            catch (FormatException ex)
+            {
+                Log.WarnException(string.Format("Event packet was not recognized ({0}).", ChompString(sH.BufferData, 0, sH.BufferData.Length)), ex);
+            }
+            finally
+            {
+                sH.ResetState();
+            }
+        }
+
+        /// <summary>
         /// Fixed offsets in the ASCII packet: type 0-1, sequence 3-6, node flag 8 with node 9-11,
         /// circuit field 13-19, month 20-21, day 23-24, two-digit year 26-27, hh:mm:ss at 32, 35
         /// and 38, event code 42-44, descriptor 84-123.
         /// </summary>
-        private void serialHandler_PacketReady(object sender, EventArgs e)
+        private void AddPacketEvent(object sender, EventArgs e)
         {
             FACPEvent newEvent = new FACPEvent();
             SerialHandler sH = sender as SerialHandler;
@@ -83,16 +104,16 @@ namespace FacpListening
             // record which of the two parsed before the throw.
             try
             {
+                // Event time, read first so that a bad date does not keep a good time out
+                _lastGoodTime = new TimeSpan(ChompInt(dataBuffer, 32, 2)
+                                            , ChompInt(dataBuffer, 35, 2)
+                                            , ChompInt(dataBuffer, 38, 2));
+                chompedTime = true;
                 // Event date
                 _lastGoodDate = new DateTime(ChompInt(dataBuffer, 26, 2) + 2000
                                             , ChompInt(dataBuffer, 20, 2)
                                             , ChompInt(dataBuffer, 23, 2));
                 chompedDate = true;
-                // Event time
-                _lastGoodTime = new TimeSpan(ChompInt(dataBuffer, 32, 2)
-                                            , ChompInt(dataBuffer, 35, 2)
-                                            , ChompInt(dataBuffer, 38, 2));
-                chompedTime = true;
             }
             catch (ArgumentOutOfRangeException argEx)
             {
@@ -224,10 +245,6 @@ namespace FacpListening
             }
 
             mainEventList.Add(newEvent);
-
-            // Resets the handler only after the packet is fully processed. An exception before
-            // this point leaves it unreset.
-            sH.ResetState();
         }
     }
 }

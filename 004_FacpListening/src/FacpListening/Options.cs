@@ -55,6 +55,10 @@ namespace FacpListening
 
             cbo.Items.Clear();
 
+            // Set before the items are added, or Mono shows the raw pairs.
+            cbo.DisplayMember = "Value";
+            cbo.ValueMember = "Key";
+
             cbo.Items.Add(BROWSE);
 
             // Make sure the selected item is in the list, even if it is a file.
@@ -81,9 +85,6 @@ namespace FacpListening
                         cbo.SelectedIndex = itemIndex;
                 }
             }
-
-            cbo.DisplayMember = "Value";
-            cbo.ValueMember = "Key";
         }
 
         /// <summary>
@@ -190,6 +191,7 @@ namespace FacpListening
 
         private void btnClose_Click(object sender, EventArgs e)
         {
+            Options_Leave(sender, e);
             this.Visible = false;
         }
 
