@@ -90,7 +90,7 @@ namespace FacpListener
             grid.RowHeadersVisible = false;
             grid.SelectionMode = DataGridViewSelectionMode.FullRowSelect;
             grid.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.AllCells;
-            grid.Columns.Add(new DataGridViewTextBoxColumn { Name = "EventText", HeaderText = "Event" });
+            grid.Columns.Add(new DataGridViewTextBoxColumn { Name = "EventText", HeaderText = "Event", AutoSizeMode = DataGridViewAutoSizeColumnMode.None, Width = 200 });
             grid.DataSource = list;
             grid.CellFormatting += grid_CellFormatting;
             TabPage page = new TabPage(title);
