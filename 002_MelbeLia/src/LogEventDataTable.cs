@@ -13,9 +13,9 @@ namespace MelbeLia
 {
     /// <summary>
     /// Columns are built from LogEventInfo's public properties by reflection, so they follow the
-    /// NLog build in use. Level, StackTrace and TimeStamp are stored as text, and Properties as a
-    /// dictionary. The listed names get no column; any other property gets a column of its own
-    /// type.
+    /// NLog build in use. Level, StackTrace, TimeStamp and Exception are stored as text, and
+    /// Properties as a dictionary. The listed names get no column; any other property gets a
+    /// column of its own type.
     /// </summary>
     [Serializable]
     [XmlRootAttribute("LogEvent")]
@@ -50,6 +50,11 @@ namespace MelbeLia
                         Columns.Add(pi.Name, typeof (string));
                         break;
 
+                    // Kept as text, because the XML export cannot write an exception object.
+                    case "Exception":
+                        Columns.Add(pi.Name, typeof (string));
+                        break;
+
                     case "FormatProvider":
                         break;
 
@@ -81,6 +86,14 @@ namespace MelbeLia
                     case "LoggerShortName":
                         break;
 
+                    // NLog 4 adds a delegate and a parameter list, which the XML export cannot
+                    // write.
+                    case "MessageFormatter":
+                        break;
+
+                    case "MessageTemplateParameters":
+                        break;
+
                     default:
                         Columns.Add(pi.Name, pi.PropertyType);
                         break;
@@ -110,6 +123,9 @@ namespace MelbeLia
                             break;
                         case "Level":
                             row[pi.Name] = pi.GetValue(logEvent, null).ToString();
+                            break;
+                        case "Exception":
+                            row[pi.Name] = Convert.ToString(pi.GetValue(logEvent, null));
                             break;
                         case "TimeStamp":
                             DateTime timestamp = (DateTime) pi.GetValue(logEvent, null);
