@@ -244,10 +244,12 @@ namespace MelbeLia
             foreach (string strKey in dict.Keys)
             {
                 string strSearchString = "<" + strKey + ">";
-                // Find selects only the first "<Key>" match, so only one occurrence of each
-                // placeholder is replaced.
-                if (rtf.Find(strSearchString) >= 0)
+                // Only the first "<Key>" match is selected, so only one occurrence of each
+                // placeholder is replaced. Mono's Find does not select the match itself.
+                int found = rtf.Find(strSearchString);
+                if (found >= 0)
                 {
+                    rtf.Select(found, strSearchString.Length);
                     if (strKey.Contains("Email"))
                     {
                         //This is a hack to work around a problem with the RTF control need s the mailto: richTextBox1.DetectUrls doesn't 

@@ -52,6 +52,7 @@ namespace MelbeLia.Tests
             string file = File.ReadAllText(Log.FileName);
             Assert.Contains("Trace\t", file);
             Assert.Equal(7, file.Split(new[] { "lvl-" }, StringSplitOptions.None).Length - 1);
+            Assert.Equal(6, Levels(Start(), "lvl-a").Length);
         }
 
         [Fact]
