@@ -34,6 +34,17 @@ namespace FacpPanel
                 else if (args[i] == "--node") _node = int.Parse(args[++i]);
                 else if (args[i] == "--") { given.Add(string.Join(" ", args, i + 1, args.Length - i - 1)); break; }
             }
+            // The listener's port is the standard input; the panel ignores what comes in and stops
+            // when the port is closed.
+            Thread input = new Thread(delegate()
+            {
+                Stream stdin = Console.OpenStandardInput();
+                byte[] buffer = new byte[256];
+                while (stdin.Read(buffer, 0, buffer.Length) > 0) { }
+                Environment.Exit(0);
+            });
+            input.IsBackground = true;
+            input.Start();
             Stream stdout = Console.OpenStandardOutput();
             foreach (string line in given) Send(stdout, line);
             if (events == null) return 0;
