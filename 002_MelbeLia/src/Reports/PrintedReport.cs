@@ -280,7 +280,7 @@ namespace MelbeLia.Reports
             float height    = 0;
             bool  bDoPrint  = (nNumPages >= 0);
             const  int ADJUST_PAGE_HEADER_HEIGHT = 11;
-            if(!String.IsNullOrEmpty(sReportHeaderText))
+            if(!String.IsNullOrEmpty(PageHeader))
             {
                 height = e.Graphics.MeasureString(PageHeader, PageHeaderFont).Height + ADJUST_PAGE_HEADER_HEIGHT;
                 RectangleF rect     = new RectangleF(nLeft, nTop, e.MarginBounds.Width, height);

@@ -97,8 +97,8 @@ namespace MelbeLia.Reports
                                     RectangleF rect, 
                                     PrintPageEventArgs  e)
         {
-            RectangleF rectReturn = new RectangleF(rect.Top, 
-                                                   rect.Left, 
+            RectangleF rectReturn = new RectangleF(rect.Left, 
+                                                   rect.Top, 
                                                    rect.Width,
                                                    0);
 
