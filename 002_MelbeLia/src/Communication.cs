@@ -36,6 +36,11 @@ namespace MelbeLia
       public byte[] ReadBuffer;
 
       /// <summary>
+      /// Bytes of the last packet Read_Packet received into ReadBuffer.
+      /// </summary>
+      public int ReceivedLength { get; private set; }
+
+      /// <summary>
       /// Byte count the pending serial read is waiting for. Zero means nothing is armed, so the
       /// DataReceived handler does not signal.
       /// </summary>
@@ -261,6 +266,7 @@ namespace MelbeLia
                   Log.Warn("Checksum was incorrect: {0}\n{1}", Hex.BytesToAscii(ReadBuffer, 0, totalBytesRead), Hex.ByteToHex(ReadBuffer, 0, totalBytesRead));
                   return false;
               }
+              ReceivedLength = totalBytesRead;
               LogInfo("Received", false, ReadBuffer, 0, totalBytesRead);
               return true;
           }
@@ -295,6 +301,7 @@ namespace MelbeLia
                           Log.Warn("Checksum was incorrect: {0}\n{1}", Hex.BytesToAscii(ReadBuffer, 0, totalBytesRead), Hex.ByteToHex(ReadBuffer, 0, totalBytesRead));
                           return false;
                       }
+                      ReceivedLength = totalBytesRead;
                       LogInfo("Received", false, ReadBuffer, 0, totalBytesRead);
                       return true;
                   }
@@ -322,6 +329,7 @@ namespace MelbeLia
                       Log.Warn("Checksum was incorrect: {0}\n{1}", Hex.BytesToAscii(ReadBuffer, 0, totalBytesRead), Hex.ByteToHex(ReadBuffer, 0, totalBytesRead));
                       return false;
                   }
+                  ReceivedLength = totalBytesRead;
                   LogInfo("Received", false, ReadBuffer, 0, totalBytesRead);
                   return true;
               }
@@ -580,14 +588,14 @@ namespace MelbeLia
           {
               if (Read_Packet(Command.GetSystemInfo.Length, DefaultTimeout))
               {
-                  if (ReadBuffer.Length >= 16)
+                  if (ReceivedLength >= 16)
                   {
                       level1Password = Encoding.ASCII.GetString(ReadBuffer, 0, 8);
                       level2Password = Encoding.ASCII.GetString(ReadBuffer, 8, 8);
 
                       return true;
                   }
-                  MessageBox.Show(string.Format("The password response was too short ({0} bytes).", ReadBuffer.Length));
+                  MessageBox.Show(string.Format("The password response was too short ({0} bytes).", ReceivedLength));
                   return false;
               }
               MessageBox.Show("The password request failed.");

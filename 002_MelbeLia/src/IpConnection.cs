@@ -77,12 +77,13 @@ namespace MelbeLia
       }
 
       /// <summary>
-      /// Both timeouts map to the TcpClient, which exists only after Open.
+      /// Reads come from the in-memory stream, so its read timeout is the one that counts. The
+      /// write timeout maps to the TcpClient, which exists only after Open.
       /// </summary>
       public int ReadTimeout
       {
-         get { return _tcpClient.ReceiveTimeout; }
-         set { _tcpClient.ReceiveTimeout = value; }
+         get { return _tcpStream.ReadTimeout; }
+         set { _tcpStream.ReadTimeout = value; }
       }
 
       public int WriteTimeout
@@ -99,8 +100,8 @@ namespace MelbeLia
 
       public void Write(byte[] buffer, int offset, int count)
       {
-         // OperationCanceledException
-         _tcpStream.Write(buffer, offset, count);
+         // IOException, ObjectDisposedException
+         _tcpClient.GetStream().Write(buffer, offset, count);
       }
 
       public void DiscardInBuffer()
@@ -109,15 +110,15 @@ namespace MelbeLia
       }
 
       /// <summary>
-      /// Runs on its own thread until Close aborts it. Exceptions are swallowed so the thread keeps
-      /// reading.
+      /// Runs on its own thread until Close aborts it or the peer closes the connection, which
+      /// closes this side too.
       /// </summary>
       private void ListenForData()
       {
          NetworkStream stream = _tcpClient.GetStream();
          byte[] b = new byte[BUFFER_SIZE];
 
-         while (true)
+         while (IsOpen)
          {
             try
             {
@@ -138,6 +139,9 @@ namespace MelbeLia
             }
             catch
             {}
+            // Read returned 0 or failed: the connection is gone.
+            IsOpen = false;
+            _tcpClient.Close();
          }
       }
 
@@ -145,7 +149,6 @@ namespace MelbeLia
       {
           if (DataReceived != null)
           {
-              Form mainForm = Application.OpenForms[0];
               DataReceived(this, new DataReceivedEventArgs(data));
           }
       }   
@@ -166,9 +169,10 @@ namespace MelbeLia
               _tcpClient = new TcpClient();
               _tcpClient.Connect(_address, _port);
               // The listener starts only after Connect succeeds.
-              _thread = new Thread(ListenForData);
-              _thread.Start();
               IsOpen = true;
+              _thread = new Thread(ListenForData);
+              _thread.IsBackground = true;
+              _thread.Start();
           }
           catch
           {

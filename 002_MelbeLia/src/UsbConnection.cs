@@ -187,8 +187,6 @@ namespace MelbeLia
         {
             if(DataReceived != null)
             {
-                Form form = Application.OpenForms[0];
-  
                 DataReceived(this, new DataReceivedEventArgs(data));
                
                 
