@@ -6,7 +6,10 @@
 // Served on standard input/output (put it behind a socat pseudo-terminal for UsbConnection) or,
 // with --tcp PORT, on 127.0.0.1:PORT (for IpConnection), one client at a time.
 // Answered: firmware info (01), record-type table (03), read (04) and write (05) flash record, set
-// time (02), reset (3D) and passwords (20 with argument 0200).
+// time (02), reset (3D), passwords (20 with argument 0200), scan (06) and blink (07) a device,
+// drift (08), discovery settings (09, a 2-byte extension) and the manual loop scan (4C), which
+// reports its progress in 7-byte 'Z' 'E' packets.
+// Devices: loop 1 holds devices 1-10, loop 2 devices 1-5 (argument = device << 8 | circuit).
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -29,6 +32,13 @@ namespace PanelCommands
         private static string _passwords = "12345678" + "87654321";
         private static DateTime _clock = DateTime.Now;
         private static int _resets;
+        private static readonly Dictionary<int, byte[]> Discovery = new Dictionary<int, byte[]>();
+
+        private static bool DeviceExists(int arg)
+        {
+            int ckt = arg & 0xFF, dev = arg >> 8;
+            return (ckt == 1 && dev >= 1 && dev <= 10) || (ckt == 2 && dev >= 1 && dev <= 5);
+        }
 
         public static int Main(string[] args)
         {
@@ -92,6 +102,24 @@ namespace PanelCommands
                         _resets++;
                         reply = new[] { Sync };
                         break;
+                    case 0x06:
+                    case 0x07:
+                    case 0x08:
+                        reply = DeviceReply(code, arg);
+                        break;
+                    case 0x09:
+                        byte[] settings = new byte[3];
+                        ReadExactly(input, settings, 3);
+                        reply = DiscoveryReply(arg, settings);
+                        break;
+                    case 0x4C:
+                        Reply(output, Sync);
+                        for (int progress = 25; progress <= 100; progress += 25)
+                        {
+                            Thread.Sleep(300);
+                            Reply(output, WithSum(new byte[] { Sync, (byte)'E', (byte)arg, (byte)progress, 0, 0 }));
+                        }
+                        continue;
                     case 0x20:
                         reply = arg == 0x0200 ? WithSum(Encoding.ASCII.GetBytes(_passwords)) : new[] { Nack };
                         break;
@@ -102,6 +130,30 @@ namespace PanelCommands
                 Console.Error.WriteLine("PanelCommands: command {0:X2} {1:X4} -> {2} bytes", code, arg, reply.Length);
                 Reply(output, reply);
             }
+        }
+
+        /// <summary>
+        /// A 5-byte 'Z' header whose third byte gives the length of the rest: circuit, device,
+        /// device type, analog value (scan), LED on (blink) or drift (drift), and the sum. A drift
+        /// request for a missing device gets a header announcing no data; the others a NACK.
+        /// </summary>
+        private static byte[] DeviceReply(byte code, int arg)
+        {
+            bool exists = DeviceExists(arg);
+            if (!exists && code != 0x08) return new[] { Nack };
+            byte[] rest = exists ? WithSum(new byte[] { (byte)(arg & 0xFF), (byte)(arg >> 8), 0x21, code == 0x06 ? (byte)52 : code == 0x07 ? (byte)1 : (byte)(10 + (arg >> 8)) }) : new byte[0];
+            return WithSum(new byte[] { Sync, code, (byte)rest.Length, 0 }).Concat(rest).ToArray();
+        }
+
+        /// <summary>
+        /// Stores the discovery setting and drift recalculation flag and echoes them in a 7-byte
+        /// reply.
+        /// </summary>
+        private static byte[] DiscoveryReply(int arg, byte[] settings)
+        {
+            if (!DeviceExists(arg) || Sum(settings, 0, 2) != settings[2]) return new[] { Nack };
+            Discovery[arg] = new[] { settings[0], settings[1] };
+            return WithSum(new byte[] { Sync, 0x09, (byte)(arg & 0xFF), (byte)(arg >> 8), settings[0], settings[1] });
         }
 
         /// <summary>

@@ -72,6 +72,37 @@ namespace MelbeLia.Tests
             }
         }
 
+        [Fact]
+        public void OverTcpWorksOnDevicesAndScansTheLoopWithProgress()
+        {
+            int port;
+            using (Process panel = StartTcpPanel(out port))
+            {
+                try
+                {
+                    var comm = new Communication();
+                    Assert.True(comm.Init(new IpConnection("127.0.0.1:" + port)));
+
+                    Assert.True(comm.GetDeviceLiveCommand(1, 7, false));
+                    Assert.Equal(new byte[] { 1, 7, 0x21, 52 }, comm.ReadBuffer.Take(4));
+                    Assert.True(comm.GetDeviceLiveCommand(1, 7, true));
+                    Assert.True(comm.GetDriftCompensationCommand(2, 3));
+                    Assert.Equal(13, comm.ReadBuffer[3]);
+                    Assert.False(comm.GetDriftCompensationCommand(3, 1));
+                    Assert.True(comm.SetDiscoveryAndDriftRecalc(1, 7, new byte[] { 2, 1 }));
+
+                    Assert.True(comm.ManualLoopScan(1));
+                    var progress = Enumerable.Range(0, 6).Select(i => comm.GetLoopScanProgress()).TakeWhile(p => p > 0).ToArray();
+                    Assert.Equal(new[] { 25, 50, 75, 100 }, progress);
+                    comm.Close();
+                }
+                finally
+                {
+                    panel.Kill();
+                }
+            }
+        }
+
         private static Process StartSerialDevice(string port, string command)
         {
             Process socat = Process.Start(new ProcessStartInfo("socat", string.Format("PTY,link={0},raw,echo=0 \"EXEC:{1}\"", port, command)) { UseShellExecute = false });
