@@ -140,5 +140,51 @@ namespace MelbeLia.Tests
                 Stop(silent);
             }
         }
+
+        [Fact]
+        public void PortsAreListedWithTheirDescriptionWatchedAndOpenedByTheirComName()
+        {
+            const string device = "/dev/ttyUSB_COM95";
+            var watcher = new PortWatcher(100);
+            var connected = new System.Collections.Generic.List<string>();
+            var disconnected = new System.Collections.Generic.List<string>();
+            watcher.PortConnected += (s, e) => connected.Add(e.Data);
+            watcher.PortDisconnected += (s, e) => disconnected.Add(e.Data);
+            Process panel = StartSerialDevice(device, "mono " + StandIn);
+            string link = Path.Combine(Environment.CurrentDirectory, "COM95");
+            try
+            {
+                string entry = new SerialPortFinder().FindPorts().Single(p => p.StartsWith(device));
+                Assert.Equal(device + " (VCP0)", entry);
+                Assert.True(Pump(() => connected.Contains(entry)));
+                string com = SerialPortFinder.GetPortName(entry);
+                Assert.Equal("COM95", com);
+                if (!File.Exists(link)) Process.Start("ln", "-s " + device + " " + link).WaitForExit();
+                var comm = new Communication();
+                Assert.True(comm.Init(new UsbConnection(com, 9600)));
+                Assert.Equal(PanelModel.TwoLoopPanel, comm.GetFirmwareInfo().Model);
+                comm.Close();
+
+                Stop(panel);
+                Assert.True(Pump(() => disconnected.Contains(entry)));
+            }
+            finally
+            {
+                Stop(panel);
+                watcher.Stop();
+                File.Delete(link);
+            }
+        }
+
+        private static bool Pump(Func<bool> condition)
+        {
+            for (int i = 0; i < 100; i++)
+            {
+                System.Windows.Forms.Application.DoEvents();
+                if (condition()) return true;
+                Thread.Sleep(50);
+            }
+            return false;
+        }
     }
 }
