@@ -474,9 +474,10 @@ Partial Public Class frmMain
     _numPacketsSent = 0
     _numPacketsReceived = 0
     _numProgrammingErrors = 0
-    ' Every code the target can answer gets a tally, and "" for answers it does not know.
+    ' Every code the target can answer gets a tally, and "" for answers it does not know (the
+    ' DS89C450's table already holds "").
     _programmingResponses = New ResponseResultTally()
-    _programmingResponses.AddResponseCode("")
+    If Not _target.HexRecordResponses.Contains("") Then _programmingResponses.AddResponseCode("")
     For Each code As String In _target.HexRecordResponses.Keys
       _programmingResponses.AddResponseCode(code)
     Next
