@@ -1,29 +1,25 @@
 Imports System.IO
-Imports System.Reflection
-Imports System.Runtime.Serialization
 Imports System.Threading
 Imports CALVEREX.FirmwareProgrammer
-Imports CALVEREX.FirmwareProgrammer.IntelHexRecords
 
 ''' <summary>
-''' The jobs of the programming tab and the terminal, run against the target-module stand-in
-''' (stubs/TargetModule) behind a socat pseudo-terminal, through 006's clsSerialPort, PortWatcher,
-''' targets, ChipLoader and frmMain.SendAndWait. Needs socat; the project preloads the pty shim.
+''' The jobs of the programming and terminal tabs, each in a started program (Ui.RunProgram) joined
+''' to the target-module stand-in (stubs/TargetModule) behind a socat pseudo-terminal on
+''' /dev/ttyUSB_COM96, which the test registry names VCP0. Needs socat; the project preloads the
+''' pty shim (stubs/ptyserial).
 ''' </summary>
-<Collection("TargetModule")>
 Public Class TargetModuleTests
 
     Private Const Device As String = "/dev/ttyUSB_COM96"
-    Private Shared ReadOnly Samples As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "TargetModule", "samples")
-    Private ReadOnly _rtb As New RichTextBox()
-
-    Shared Sub New()
-        AbortService.CreateRegistry("UserCancel")    ' as Startup does before the window opens
-    End Sub
+    Private Shared ReadOnly Samples As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "TargetModule", "samples"))
+    Private Shared ReadOnly Mc60 As String = Path.Combine(Samples, "MC_5.00.60.hex")
+    Private Shared ReadOnly Mc61 As String = Path.Combine(Samples, "MC_5.00.61.hex")
+    Private Shared ReadOnly Udact As String = Path.Combine(Samples, "UDACT_2.10.hex")
 
     ''' <summary>
     ''' The target module on Device: socat links a pty there and runs the stand-in (or another
-    ''' command) behind it; COM96 in the working folder points at it, as stubs/run-with-target.sh does.
+    ''' command) behind it; COM96 in the working folder points at it, as stubs/run-with-target.sh
+    ''' does. Dispose unplugs it.
     ''' </summary>
     Private NotInheritable Class StandIn
         Implements IDisposable
@@ -31,12 +27,15 @@ Public Class TargetModuleTests
 
         Public Sub New(ByVal command As String)
             _socat = Process.Start(New ProcessStartInfo("socat", String.Format("PTY,link={0},raw,echo=0 ""EXEC:{1}""", Device, command)) With {.UseShellExecute = False})
-            WaitFor(Function() File.Exists(Device))
+            Dim until As DateTime = DateTime.Now.AddSeconds(5)
+            While Not File.Exists(Device) AndAlso DateTime.Now < until
+                Thread.Sleep(20)
+            End While
             Process.Start("ln", "-sfn " & Device & " COM96").WaitForExit()
         End Sub
 
         Public Shared Function Target(ByVal ParamArray args As String()) As StandIn
-            Return New StandIn("mono " & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TargetModule.exe") & (" " & String.Join(" ", args)).TrimEnd())
+            Return New StandIn(("mono " & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TargetModule.exe") & " " & String.Join(" ", args)).TrimEnd())
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -45,232 +44,300 @@ Public Class TargetModuleTests
         End Sub
     End Class
 
-    Private Shared Sub WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal ms As Integer = 5000)
-        Dim until As DateTime = DateTime.Now.AddMilliseconds(ms)
-        While Not condition() AndAlso DateTime.Now < until
-            Application.DoEvents()
-            Thread.Sleep(20)
-        End While
+    Private Shared Sub Click(ByVal f As frmMain, ByVal handler As String, ByVal button As Control)
+        Ui.CallMethod(f, handler, button, EventArgs.Empty)
     End Sub
 
-    Private Shared Function Sample(ByVal name As String) As String
-        Return Path.GetFullPath(Path.Combine(Samples, name))
-    End Function
+    Private Shared Sub Connect(ByVal f As frmMain)
+        Click(f, "btnConnect_Click", f.btnConnect)
+        Assert.Equal("Success", f.lblConnect.Text)
+    End Sub
 
-    ''' <summary>The port as frmMain sets it up (frmMain_Load, SetPortDefaults, ReOpenPort).</summary>
-    Private Function OpenPort() As clsSerialPort
-        Dim comm As New clsSerialPort(Device, New DisplayBox(_rtb))
-        comm.BaudRate = "38400"
-        comm.Parity = IO.Ports.Parity.None.ToString
-        comm.StopBits = IO.Ports.StopBits.One.ToString
-        comm.DataBits = "8"
-        comm.Handshake = IO.Ports.Handshake.None.ToString
-        comm.EnableOnComm = True
-        comm.ReadMethod = clsSerialPort.ReadType.Bytes
-        comm.PortName = Device & " (VCP0)"
-        comm.Open()
-        Assert.True(comm.IsOpen, _rtb.Text)
-        Return comm
-    End Function
+    ''' <summary>Answers the next save dialog with path: Mono's dialog form, its file name box and Save.</summary>
+    Private Shared Sub OnSaveDialog(ByVal path As String)
+        Ui.OnForm(Function(frm) frm.GetType().Name = "DialogForm",
+            Sub(frm)
+                Dim all As New List(Of Control)
+                Dim collect As Action(Of Control) = Sub(c)
+                                                        all.Add(c)
+                                                        For Each child As Control In c.Controls
+                                                            collect(child)
+                                                        Next
+                                                    End Sub
+                collect(frm)
+                all.OfType(Of ComboBox)().First(Function(c) c.Text.EndsWith(".hex")).Text = path
+                all.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "Save").PerformClick()
+            End Sub)
+    End Sub
 
-    ''' <summary>frmMain's communication routines on the given port, without the window.</summary>
-    Private Shared Function Programmer(ByVal comm As clsSerialPort) As frmMain
-        Dim main As frmMain = CType(FormatterServices.GetUninitializedObject(GetType(frmMain)), frmMain)
-        GC.SuppressFinalize(main)
-        GetType(frmMain).GetField("comm", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(main, comm)
-        GetType(frmMain).GetField("_box", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, comm.DisplayBox)
-        Return main
-    End Function
+    <Fact>
+    Public Sub Ports_TheStandInsPortIsReportedConnectedAndRemoved_AutoRunsOnConnect()
+        Ui.InProgram(Of TargetModuleTests)(NameOf(PortsBody))
+    End Sub
 
-    ''' <summary>Loads a HEX file as the program does and gives its target.</summary>
-    Private Function LoadFile(ByVal name As String, ByRef hexfile As clsIntelHexFile) As ITarget
-        Using loader As New ChipLoader(New DisplayBox(_rtb))
-            loader.Load(Sample(name))
-            GetType(ChipLoader).GetMethod("DisplayInfo", BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, Type.EmptyTypes, Nothing).Invoke(loader, Nothing)
-            hexfile = loader.Hexfile
-            Return loader.Target
+    Private Shared Sub PortsBody()
+        Ui.RunProgram(New String() {Mc60},
+            Sub(f)
+                f.chkAuto.Checked = True
+                Using StandIn.Target()
+                    Ui.PumpUntil(Function() f.lblVerify.Text = "Skipped")
+                    Assert.Contains(Device & " (VCP0) connected", f.rtbOutput.Text)
+                    Assert.Equal("COM96", CType(Ui.GetField(f, "comm"), clsSerialPort).PortName)
+                    Assert.Equal("Success", f.lblProgram.Text)
+                End Using
+                Ui.PumpUntil(Function() f.rtbOutput.Text.Contains(Device & " (VCP0) removed"))
+                Assert.Contains(Device & " (VCP0) removed", f.rtbOutput.Text)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Connect_IdentifiesTargetAndBootloader_NoAnswerTimesOut()
+        Ui.InProgram(Of TargetModuleTests)(NameOf(ConnectBody))
+        Ui.InProgram(Of TargetModuleTests)(NameOf(ConnectTimeoutBody))
+    End Sub
+
+    Private Shared Sub ConnectBody()
+        Using StandIn.Target("--chip", "DS89C450")
+            Ui.RunProgram(New String() {},
+                Sub(f)
+                    Connect(f)
+                    Assert.Contains("DS89C450 Loader V2.1", f.rtbOutput.Text)
+                    Dim connected = CType(Ui.GetField(f, "_connectedTarget"), ITarget)
+                    Assert.IsType(Of TargetDS89C450)(connected)
+                    Assert.Equal(New Version("2.1"), connected.BootloaderVersion)
+                    Assert.True(f.btnCheckCRC.Enabled And f.btnErase.Enabled)
+                End Sub)
         End Using
-    End Function
+    End Sub
 
-    ''' <summary>Sends L or V and then each record of the file; gives the target's answers in order.</summary>
-    Private Shared Function SendRecords(ByVal main As frmMain, ByVal comm As clsSerialPort, ByVal command As Command, ByVal file As String) As List(Of String)
-        Dim answers As New List(Of String)
-        Dim records As New List(Of String)(IO.File.ReadAllLines(file))
-        Assert.NotEqual("", main.SendAndWait(command))
-        ' like frmMain.ReceiveByte: each answer character that is not blank or the prompt
-        Dim receive As clsSerialPort.DataReceivedEventHandler =
-            Sub(s, e)
-                SyncLock answers
-                    For Each c As Char In e.Data
-                        If c.ToString.Trim <> "" AndAlso c <> ">"c Then answers.Add(c.ToString)
+    Private Shared Sub ConnectTimeoutBody()
+        Using New StandIn("sleep 60")
+            Ui.RunProgram(New String() {},
+                Sub(f)
+                    Click(f, "btnConnect_Click", f.btnConnect)
+                    Assert.Contains("Communications timed out", f.rtbOutput.Text)
+                    Assert.Contains("Connection failed", f.rtbOutput.Text)
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CheckCRC_OtherFirmwareShowsItsHeader_ThenMatchesAfterProgramming()
+        Ui.InProgram(Of TargetModuleTests)(NameOf(CheckCrcBody))
+    End Sub
+
+    Private Shared Sub CheckCrcBody()
+        Using StandIn.Target("--load", Mc61)
+            Ui.RunProgram(New String() {Mc60},
+                Sub(f)
+                    Connect(f)
+                    Click(f, "btnCheckCRC_Click", f.btnCheckCRC)
+                    Assert.Contains("Target is already programmed with non-matching firmware.", f.rtbOutput.Text)
+                    Assert.Contains("5.00.61", f.rtbOutput.Text)
+                    Assert.Contains("(doesn't match open file)", f.rtbOutput.Text)
+                    Click(f, "btnErase_Click", f.btnErase)
+                    Click(f, "btnProgram_Click", f.btnProgram)
+                    Click(f, "btnCheckCRC_Click", f.btnCheckCRC)
+                    Assert.Equal("Matched", f.lblCheckCRC.Text)
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Erase_LeavesTheBlankCRC_OtherwiseFails()
+        Ui.InProgram(Of TargetModuleTests)(NameOf(EraseBody))
+        Ui.InProgram(Of TargetModuleTests)(NameOf(EraseFailsBody))
+    End Sub
+
+    Private Shared Sub EraseBody()
+        Using StandIn.Target("--load", Mc61)
+            Ui.RunProgram(New String() {Mc60},
+                Sub(f)
+                    Connect(f)
+                    Click(f, "btnErase_Click", f.btnErase)
+                    Assert.Equal("Success", f.lblErase.Text)
+                    Assert.Contains("Erased", f.rtbOutput.Text)
+                End Sub)
+        End Using
+    End Sub
+
+    Private Shared Sub EraseFailsBody()
+        ' A bootloader of the old layout keeps 0x00B7-0x00B9 in the CRC: not the blank value of 5.00.60.
+        Using StandIn.Target("--layout", "old")
+            Ui.RunProgram(New String() {Mc60},
+                Sub(f)
+                    Connect(f)
+                    Click(f, "btnErase_Click", f.btnErase)
+                    Assert.Equal("", f.lblErase.Text)
+                    Assert.Contains("Erase failed (target CRC = FB92)", f.rtbOutput.Text)
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Program_EveryRecordAnswered_ProtectedAddressListedAsError()
+        Ui.InProgram(Of TargetModuleTests)(NameOf(ProgramBody))
+    End Sub
+
+    Private Shared Sub ProgramBody()
+        Using StandIn.Target()
+            Ui.RunProgram(New String() {Path.Combine(Samples, "MC_5.00.60_protected.hex")},
+                Sub(f)
+                    Connect(f)
+                    Click(f, "btnErase_Click", f.btnErase)
+                    Click(f, "btnProgram_Click", f.btnProgram)
+                    Assert.Equal("Success", f.lblProgram.Text)
+                    Assert.Contains("Program successful (CRC = E193)", f.rtbOutput.Text)
+                    Assert.Equal(272, CInt(Ui.GetField(f, "_numPacketsReceived")))
+                    Assert.Contains("Attempt to access protected address", f.rtbOutput.Text)
+                    Assert.Contains("Record address range: 00AB-00BA", f.rtbOutput.Text)
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Verify_SucceedsOnTheSameFirmware_ReportsOtherData()
+        Ui.InProgram(Of TargetModuleTests)(NameOf(VerifyBody))
+        Ui.InProgram(Of TargetModuleTests)(NameOf(VerifyMismatchBody))
+    End Sub
+
+    Private Shared Sub VerifyBody()
+        Using StandIn.Target("--chip", "DS89C450", "--load", Udact)
+            Ui.RunProgram(New String() {Udact},
+                Sub(f)
+                    Connect(f)
+                    Click(f, "btnVerify_Click", f.btnVerify)
+                    Assert.Equal("Success", f.lblVerify.Text)
+                    Assert.Contains("Verify successful (CRC = 707E)", f.rtbOutput.Text)
+                End Sub)
+        End Using
+    End Sub
+
+    Private Shared Sub VerifyMismatchBody()
+        Using StandIn.Target("--chip", "DS89C450", "--load", Mc61)
+            Ui.RunProgram(New String() {Udact},
+                Sub(f)
+                    Connect(f)
+                    Click(f, "btnVerify_Click", f.btnVerify)
+                    Assert.Equal("Failed", f.lblVerify.Text)
+                    Assert.Contains("Verify error", f.rtbOutput.Text)
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Start_RunsTheTargetsProgramAndShowsItsOutput_Stop()
+        Ui.InProgram(Of TargetModuleTests)(NameOf(StartBody))
+    End Sub
+
+    Private Shared Sub StartBody()
+        Using StandIn.Target("--load", Mc60)
+            Ui.RunProgram(New String() {Mc60},
+                Sub(f)
+                    Connect(f)
+                    Click(f, "btnStart_Click", f.btnStart)
+                    Ui.PumpUntil(Function() f.rtbOutput.Text.Contains("running"))
+                    Assert.Contains("MC Firmware v5.00.60 Built Jan 15 2020 10:00:00 running", f.rtbOutput.Text)
+                    Assert.Equal("Stop", f.btnStart.Text)
+                    Click(f, "btnStart_Click", f.btnStart)
+                    Assert.Equal("Start", f.btnStart.Text)
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReadSave_SavesTheTargetAsHexThatLoadsWithTheSameCRC()
+        Ui.InProgram(Of TargetModuleTests)(NameOf(ReadBody))
+    End Sub
+
+    Private Shared Sub ReadBody()
+        Dim saved = Path.Combine(Path.GetTempPath(), "fp-read-test.hex")
+        File.Delete(saved)
+        Using StandIn.Target("--chip", "DS89C450", "--load", Udact)
+            Ui.RunProgram(New String() {Udact},
+                Sub(f)
+                    Connect(f)
+                    OnSaveDialog(saved)
+                    Click(f, "btnRead_Click", f.btnRead)
+                    Assert.Contains("CRC matches: 707E", f.rtbOutput.Text)
+                    Assert.Contains("Data saved to " & saved, f.rtbOutput.Text)
+                    Assert.Equal("Success", f.lblRead.Text)
+                End Sub)
+        End Using
+        Assert.Equal(File.ReadAllLines(Udact).Length, File.ReadAllLines(saved).Length)
+    End Sub
+
+    <Fact>
+    Public Sub Auto_SkipsWhenTheCRCMatches()
+        Ui.InProgram(Of TargetModuleTests)(NameOf(AutoBody))
+    End Sub
+
+    Private Shared Sub AutoBody()
+        Using StandIn.Target("--load", Mc60)
+            Ui.RunProgram(New String() {Mc60},
+                Sub(f)
+                    Click(f, "btnAuto_Click", f.btnAuto)
+                    Assert.Equal("Success", f.lblConnect.Text)
+                    Assert.Equal("Matched", f.lblCheckCRC.Text)
+                    Assert.Equal("Skipped", f.lblErase.Text)
+                    Assert.Equal("Skipped", f.lblProgram.Text)
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Escape_CancelsARunningProgramming()
+        Ui.InProgram(Of TargetModuleTests)(NameOf(EscapeBody))
+    End Sub
+
+    Private Shared Sub EscapeBody()
+        ' At 1200 baud the target's answers take seconds, so Esc comes while they are awaited.
+        Using StandIn.Target("--baud", "1200")
+            Ui.RunProgram(New String() {Mc60},
+                Sub(f)
+                    Connect(f)
+                    Click(f, "btnErase_Click", f.btnErase)
+                    Dim esc As New System.Windows.Forms.Timer With {.Interval = 1000}
+                    AddHandler esc.Tick, Sub()
+                                             esc.Stop()
+                                             Ui.CallMethod(f, "frmMain_KeyDown", f, New KeyEventArgs(Keys.Escape))
+                                         End Sub
+                    esc.Start()
+                    Click(f, "btnProgram_Click", f.btnProgram)
+                    Assert.Contains("Aborting...", f.rtbOutput.Text)
+                    Assert.NotEqual("Success", f.lblProgram.Text)
+                    Assert.DoesNotContain("Program successful", f.rtbOutput.Text)
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Terminal_KeystrokesReachTheDevice_RepliesShownAndCaptured_CaptureOffAndDelete()
+        Ui.InProgram(Of TargetModuleTests)(NameOf(TerminalBody))
+    End Sub
+
+    Private Shared Sub TerminalBody()
+        Using StandIn.Target()
+            Ui.RunProgram(New String() {Mc60},
+                Sub(f)
+                    f.tabPages.SelectedTab = f.tabTerminal
+                    Dim comm = CType(Ui.GetField(f, "comm"), clsSerialPort)
+                    Dim capture = comm.SerialFileLog.Filename
+                    f.ctlCommPort.btnOpen.Checked = True
+                    Ui.CallMethod(f.ctlCommPort, "btnOpen_Click", f.ctlCommPort.btnOpen, EventArgs.Empty)
+                    Assert.True(comm.IsOpen)
+                    For Each key As Char In "C" & vbCr
+                        Ui.CallMethod(f, "frmMain_KeyPress", f, New KeyPressEventArgs(key))
                     Next
-                End SyncLock
-            End Sub
-        AddHandler comm.DataReceived, receive
-        For Each record As String In records
-            comm.WriteData(record & vbCrLf)
-        Next
-        WaitFor(Function() answers.Count >= records.Count)
-        RemoveHandler comm.DataReceived, receive
-        Return answers
-    End Function
-
-    <Fact>
-    Public Sub Ports_TheStandInsPortIsListedWatchedAndAccepted()
-        Dim watcher As New PortWatcher()
-        watcher.Stop()
-        Dim connected As New List(Of String), removed As New List(Of String)
-        AddHandler watcher.PortConnected, Sub(s, e) connected.Add(e.Data)
-        AddHandler watcher.PortDisconnected, Sub(s, e) removed.Add(e.Data)
-        watcher.CheckForPortName(Nothing, EventArgs.Empty)
-        Using StandIn.Target()
-            watcher.CheckForPortName(Nothing, EventArgs.Empty)
-            Assert.Contains(Device & " (VCP0)", String.Join(",", connected))
-            Dim ports As New ComboBox()
-            clsSerialPort.SetPortNameValues(ports, "VCP")
-            Dim comm As New clsSerialPort(New DisplayBox(_rtb))
-            comm.PortName = ports.SelectedItem.ToString()
-            Assert.Equal("COM96", comm.PortName)
+                    Ui.PumpUntil(Function() f.rtbOutput.Text.Contains("CRC = 858C"))
+                    Assert.Contains("CRC = 858C", f.rtbOutput.Text)
+                    f.rdoTerminalFileCaptureOff.Checked = True
+                    Assert.Contains("CRC = 858C", File.ReadAllText(capture))
+                    Assert.Contains("Capturing to file is OFF", f.rtbOutput.Text)
+                    Click(f, "btnTerminalCaptureDelete_Click", f.btnTerminalCaptureDelete)
+                    Assert.False(File.Exists(capture))
+                End Sub)
         End Using
-        watcher.CheckForPortName(Nothing, EventArgs.Empty)
-        Assert.Contains(Device & " (VCP0)", removed)
-    End Sub
-
-    <Fact>
-    Public Sub Connect_IdentifiesTheTargetAndItsBootloader_OrTimesOut()
-        Using StandIn.Target("--chip", "DS89C450")
-            Dim comm As clsSerialPort = OpenPort()
-            Dim reply As String = Programmer(comm).SendAndWait(Convert.ToChar(3), ".*(\w)+.*\>.*", "(\s|.)*", 1000, True)
-            comm.Close()
-            Dim found As ITarget = Nothing
-            For Each t As ITarget In TargetCollection.GetAll()
-                If t.IsConnectSuccessful(reply) Then found = t
-            Next
-            Assert.IsType(Of TargetDS89C450)(found)
-            found.SetBootloaderVersion(reply)
-            Assert.Equal(New Version("2.1"), found.BootloaderVersion)
-        End Using
-        Using New StandIn("sleep 30")
-            Dim comm As clsSerialPort = OpenPort()
-            Assert.Equal("", Programmer(comm).SendAndWait(Convert.ToChar(3), ".*(\w)+.*\>.*", "(\s|.)*", 1000, False))
-            comm.Close()
-            Assert.Contains("Communications timed out", _rtb.Text)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub CheckCRC_BlankMatchingAndOtherFirmware()
-        Dim hexfile As clsIntelHexFile = Nothing
-        Dim target As ITarget = LoadFile("MC_5.00.60.hex", hexfile)
-        Using StandIn.Target()
-            Dim comm As clsSerialPort = OpenPort()
-            Dim blank As String = Programmer(comm).SendAndWait(target.GetCheckCRCCommand())
-            comm.Close()
-            Assert.True(target.IsErasedCRC(blank), blank & " " & target.BlankCheckValue)
-        End Using
-        Using StandIn.Target("--load", Sample("MC_5.00.60.hex"))
-            Dim comm As clsSerialPort = OpenPort()
-            Assert.True(target.IsCRCMatch(Programmer(comm).SendAndWait(target.GetCheckCRCCommand()), hexfile.Crc, hexfile.Checksum))
-            comm.Close()
-        End Using
-        Using StandIn.Target("--load", Sample("MC_5.00.61.hex"))
-            Dim comm As clsSerialPort = OpenPort()
-            Dim reply As String = Programmer(comm).SendAndWait(target.GetCheckCRCCommand())
-            comm.Close()
-            Assert.True(target.IsCheckCRCSuccessful(reply))
-            Assert.False(target.IsCRCMatch(reply, hexfile.Crc, hexfile.Checksum))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub Erase_LeavesTheBlankCRC()
-        Dim hexfile As clsIntelHexFile = Nothing
-        Dim target As ITarget = LoadFile("UDACT_2.10.hex", hexfile)
-        Using StandIn.Target("--chip", "DS89C450", "--load", Sample("UDACT_2.10.hex"))
-            Dim comm As clsSerialPort = OpenPort()
-            Dim main As frmMain = Programmer(comm)
-            Assert.False(target.IsErasedCRC(main.SendAndWait(target.GetCheckCRCCommand())))
-            main.SendAndWait(target.GetEraseCommand())
-            Assert.True(target.IsErasedCRC(main.SendAndWait(target.GetCheckCRCCommand())))
-            comm.Close()
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub Program_EveryRecordAnsweredAndTheCRCMatches_ProtectedRecordIsAnError()
-        Dim hexfile As clsIntelHexFile = Nothing
-        Dim target As ITarget = LoadFile("MC_5.00.60_protected.hex", hexfile)
-        Using StandIn.Target()
-            Dim comm As clsSerialPort = OpenPort()
-            Dim main As frmMain = Programmer(comm)
-            Dim answers As List(Of String) = SendRecords(main, comm, target.GetProgramCommand(), hexfile.FileName)
-            Dim crc As String = main.SendAndWait(target.GetCheckCRCCommand())
-            comm.Close()
-            Dim lines As String() = File.ReadAllLines(hexfile.FileName)
-            Assert.Equal(lines.Length, answers.Count)
-            For i As Integer = 0 To lines.Length - 1
-                Dim status As HexRecordStatus = target.GetHexRecordResponse(lines(i).Substring(7, 2), answers(i)).Status
-                Assert.Equal(If(lines(i).StartsWith(":0F00AB"), HexRecordStatus.Error, HexRecordStatus.Ok), status)
-            Next
-            Assert.True(target.IsCRCMatch(crc, hexfile.Crc, hexfile.Checksum), crc)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub Verify_SucceedsOnTheSameFirmwareAndReportsOtherData()
-        Dim hexfile As clsIntelHexFile = Nothing
-        Dim target As ITarget = LoadFile("UDACT_2.10.hex", hexfile)
-        Using StandIn.Target("--chip", "DS89C450", "--load", Sample("UDACT_2.10.hex"))
-            Dim comm As clsSerialPort = OpenPort()
-            Dim answers As List(Of String) = SendRecords(Programmer(comm), comm, target.GetVerifyCommand(), hexfile.FileName)
-            comm.Close()
-            Assert.All(answers, Sub(a) Assert.Equal(HexRecordStatus.Ok, target.GetHexRecordResponse("00", a).Status))
-        End Using
-        Using StandIn.Target("--chip", "DS89C450")
-            Dim comm As clsSerialPort = OpenPort()
-            Dim answers As List(Of String) = SendRecords(Programmer(comm), comm, target.GetVerifyCommand(), hexfile.FileName)
-            comm.Close()
-            Assert.Contains("V", answers)
-            Assert.Equal("Verify error", target.GetHexRecordResponse("00", "V").Message)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub Start_RunsTheTargetsProgramAndShowsItsOutput()
-        Dim hexfile As clsIntelHexFile = Nothing
-        Dim target As ITarget = LoadFile("MC_5.00.60.hex", hexfile)
-        Using StandIn.Target("--load", Sample("MC_5.00.60.hex"))
-            Dim comm As clsSerialPort = OpenPort()
-            MessageTypes.Incoming.Echo = True   ' as StartRunningTarget does
-            Dim cmd As Command = target.GetStartCommand()
-            Assert.True(cmd.IsSuccessful(Programmer(comm).SendAndWait(cmd)))
-            WaitFor(Function() _rtb.Text.Contains("MC Firmware v5.00.60 Built Jan 15 2020 10:00:00 running"))
-            comm.Close()
-            Assert.Contains("MC Firmware v5.00.60 Built Jan 15 2020 10:00:00 running", _rtb.Text)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub Terminal_KeystrokesReachTheDeviceAndRepliesAreShownAndCaptured()
-        Dim capture As String = Path.GetTempFileName()
-        File.Delete(capture)
-        Using StandIn.Target()
-            Dim comm As clsSerialPort = OpenPort()
-            comm.TransmissionMode = clsSerialPort.TransmissionType.Text
-            MessageTypes.Incoming.Echo = True   ' as the terminal tab does
-            If NLog.LogManager.Configuration Is Nothing Then NLog.LogManager.Configuration = New NLog.Config.LoggingConfiguration()
-            comm.SerialFileLog = New SerialFileLogger(capture, SerialFileLogger.FileCaptureModes.PlainText)
-            comm.CaptureReceivedToFile = True
-            For Each key As Char In "C" & vbCr
-                comm.WriteData(key)
-            Next
-            WaitFor(Function() _rtb.Text.Contains("CRC = 858C"))
-            comm.CaptureReceivedToFile = False
-            comm.Close()
-        End Using
-        Assert.Contains("CRC = 858C", _rtb.Text)
-        Assert.Contains("CRC = 858C", File.ReadAllText(capture))
-        File.Delete(capture)
     End Sub
 
 End Class
