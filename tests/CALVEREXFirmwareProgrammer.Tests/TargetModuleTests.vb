@@ -5,12 +5,13 @@ Imports CALVEREX.FirmwareProgrammer
 ''' <summary>
 ''' The jobs of the programming and terminal tabs, each in a started program (Ui.RunProgram) joined
 ''' to the target-module stand-in (stubs/TargetModule) behind a socat pseudo-terminal on
-''' /dev/ttyUSB_COM96, which the test registry names VCP0. Needs socat; the project preloads the
-''' pty shim (stubs/ptyserial).
+''' /dev/ttyUSB_COMnn (nn from the process id, so test runs side by side keep apart), which Mono's
+''' registry names VCP0. Needs socat; the project preloads the pty shim (stubs/ptyserial).
 ''' </summary>
 Public Class TargetModuleTests
 
-    Private Const Device As String = "/dev/ttyUSB_COM96"
+    Private Shared ReadOnly Port As String = "COM" & (10 + Process.GetCurrentProcess().Id Mod 89)
+    Private Shared ReadOnly Device As String = "/dev/ttyUSB_" & Port
     Private Shared ReadOnly Samples As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "TargetModule", "samples"))
     Private Shared ReadOnly Mc60 As String = Path.Combine(Samples, "MC_5.00.60.hex")
     Private Shared ReadOnly Mc61 As String = Path.Combine(Samples, "MC_5.00.61.hex")
@@ -18,8 +19,8 @@ Public Class TargetModuleTests
 
     ''' <summary>
     ''' The target module on Device: socat links a pty there and runs the stand-in (or another
-    ''' command) behind it; COM96 in the working folder points at it, as stubs/run-with-target.sh
-    ''' does. Dispose unplugs it.
+    ''' command) behind it; Port in the working folder points at it and the registry describes it
+    ''' as a VCP port, as stubs/run-with-target.sh and 006/start.sh do. Dispose unplugs it.
     ''' </summary>
     Private NotInheritable Class StandIn
         Implements IDisposable
@@ -31,7 +32,10 @@ Public Class TargetModuleTests
             While Not File.Exists(Device) AndAlso DateTime.Now < until
                 Thread.Sleep(20)
             End While
-            Process.Start("ln", "-sfn " & Device & " COM96").WaitForExit()
+            Process.Start("ln", "-sfn " & Device & " " & Port).WaitForExit()
+            Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("HARDWARE\DEVICEMAP\SERIALCOMM")
+                key.SetValue("\Device\VCP0", Device)
+            End Using
         End Sub
 
         Public Shared Function Target(ByVal ParamArray args As String()) As StandIn
@@ -71,7 +75,7 @@ Public Class TargetModuleTests
     End Sub
 
     <Fact>
-    Public Sub Ports_TheStandInsPortIsReportedConnectedAndRemoved_AutoRunsOnConnect()
+    Public Sub Ports_TheStandInsPortIsReportedConnectedListedAndRemoved_AutoRunsOnConnect()
         Ui.InProgram(Of TargetModuleTests)(NameOf(PortsBody))
     End Sub
 
@@ -82,8 +86,11 @@ Public Class TargetModuleTests
                 Using StandIn.Target()
                     Ui.PumpUntil(Function() f.lblVerify.Text = "Skipped")
                     Assert.Contains(Device & " (VCP0) connected", f.rtbOutput.Text)
-                    Assert.Equal("COM96", CType(Ui.GetField(f, "comm"), clsSerialPort).PortName)
+                    Assert.Equal(Port, CType(Ui.GetField(f, "comm"), clsSerialPort).PortName)
                     Assert.Equal("Success", f.lblProgram.Text)
+                    f.rtbOutput.Clear()
+                    Click(f, "btnPortRefresh_Click", f.btnPortRefresh)
+                    Assert.Contains("ports found, including a VCP port.", f.rtbOutput.Text)
                 End Using
                 Ui.PumpUntil(Function() f.rtbOutput.Text.Contains(Device & " (VCP0) removed"))
                 Assert.Contains(Device & " (VCP0) removed", f.rtbOutput.Text)
