@@ -58,7 +58,7 @@ Public Class TargetModuleTests
     End Sub
 
     ''' <summary>Answers the next save dialog with path: Mono's dialog form, its file name box and Save.</summary>
-    Private Shared Sub OnSaveDialog(ByVal path As String)
+    Private Shared Sub OnSaveDialog(ByVal path As String, Optional ByVal suggested As String = ".hex")
         Ui.OnForm(Function(frm) frm.GetType().Name = "DialogForm",
             Sub(frm)
                 Dim all As New List(Of Control)
@@ -69,7 +69,7 @@ Public Class TargetModuleTests
                                                         Next
                                                     End Sub
                 collect(frm)
-                all.OfType(Of ComboBox)().First(Function(c) c.Text.EndsWith(".hex")).Text = path
+                all.OfType(Of ComboBox)().First(Function(c) c.Text.EndsWith(suggested)).Text = path
                 all.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "Save").PerformClick()
             End Sub)
     End Sub
@@ -319,7 +319,7 @@ Public Class TargetModuleTests
     End Sub
 
     <Fact>
-    Public Sub Terminal_KeystrokesReachTheDevice_RepliesShownAndCaptured_CaptureOffAndDelete()
+    Public Sub Terminal_KeystrokesReachTheDevice_RepliesShownAndCapturedWhereBrowsedTo_CaptureOffAndDelete()
         Ui.InProgram(Of TargetModuleTests)(NameOf(TerminalBody))
     End Sub
 
@@ -329,7 +329,10 @@ Public Class TargetModuleTests
                 Sub(f)
                     f.tabPages.SelectedTab = f.tabTerminal
                     Dim comm = CType(Ui.GetField(f, "comm"), clsSerialPort)
-                    Dim capture = comm.SerialFileLog.Filename
+                    Dim capture = Path.Combine(Path.GetTempPath(), "fp-capture-test.txt")
+                    OnSaveDialog(capture, "SerialCapture.txt")
+                    Click(f, "btnTerminalFileCaptureBrowser_Click", f.btnTerminalFileCaptureBrowse)
+                    Assert.Equal(capture, comm.SerialFileLog.Filename)
                     f.ctlCommPort.btnOpen.Checked = True
                     Ui.CallMethod(f.ctlCommPort, "btnOpen_Click", f.ctlCommPort.btnOpen, EventArgs.Empty)
                     Assert.True(comm.IsOpen)
