@@ -26,7 +26,7 @@ gcc -shared -fPIC -O2 -o "$SHIM" "$ROOT/stubs/ptyserial/ptyserial.c" -ldl
 dotnet build -nologo -v q -c Release "$ROOT/stubs/TargetModule/TargetModule.csproj" >/dev/null
 [ -n "$NO_PROGRAMMER" ] || dotnet build -nologo -v q "$ROOT/006_CALVEREXFirmwareProgrammer/src/CALVEREXFirmwareProgrammer.vbproj" >/dev/null
 
-socat PTY,link="$DEV",raw,echo=0 EXEC:"mono $ROOT/stubs/TargetModule/bin/Release/net48/TargetModule.exe ${TARGET_ARGS[*]}" &
+socat PTY,link="$DEV",raw,echo=0 EXEC:"mono $ROOT/stubs/TargetModule/bin/Release/net48/TargetModule.exe${TARGET_ARGS[*]:+ ${TARGET_ARGS[*]}}" &
 SOCAT=$!
 trap 'kill $SOCAT 2>/dev/null; rm -f "$APP_DIR/$PORT"' EXIT
 for _ in $(seq 50); do [ -e "$DEV" ] && break; sleep 0.1; done
