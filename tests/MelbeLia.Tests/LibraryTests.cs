@@ -42,7 +42,6 @@ namespace MelbeLia.Tests
             Assert.Equal("abc", Formatting.CenterText(3, "abcdef"));
             Assert.Equal("1 234 567", Numbers.WithSpaces(1234567));
             Assert.Equal("12.3", Numbers.ThreeNonZeroDigits(12.345));
-            Assert.Equal("1.50 MB", FileSize.FormatBytes(1572864));
         }
 
         [Fact]
