@@ -5,12 +5,13 @@ Imports CALVEREX.FirmwareProgrammer
 ''' <summary>
 ''' The jobs of the programming and terminal tabs, each in a started program (Ui.RunProgram) joined
 ''' to the target-module stand-in (stubs/TargetModule) behind a socat pseudo-terminal on
-''' /dev/ttyUSB_COMnn (nn from the process id, so test runs side by side keep apart), which Mono's
-''' registry names VCP0. Needs socat; the project preloads the pty shim (stubs/ptyserial).
+''' /dev/ttyUSB_COMnn (nn, 10-94, from the process id, so test runs side by side keep apart and
+''' clear of MelbeLia.Tests' COM95), which Mono's registry names VCP0. Needs socat; the project
+''' preloads the pty shim (stubs/ptyserial).
 ''' </summary>
 Public Class TargetModuleTests
 
-    Private Shared ReadOnly Port As String = "COM" & (10 + Process.GetCurrentProcess().Id Mod 89)
+    Private Shared ReadOnly Port As String = "COM" & (10 + Process.GetCurrentProcess().Id Mod 85)
     Private Shared ReadOnly Device As String = "/dev/ttyUSB_" & Port
     Private Shared ReadOnly Samples As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "TargetModule", "samples"))
     Private Shared ReadOnly Mc60 As String = Path.Combine(Samples, "MC_5.00.60.hex")
