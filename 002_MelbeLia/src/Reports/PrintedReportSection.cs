@@ -19,10 +19,18 @@ namespace MelbeLia.Reports
 
         public List<PrintedReportColumn> Columns = new List<PrintedReportColumn>();
 
+        private bool _pageBreak;
+        private bool _pageFull;
+
         /// <summary>
-        /// Set to end the page after this section.
+        /// Set to end the page after this section. It is also true while the page is full and
+        /// rows are left for the next page, which makes the report end the page there.
         /// </summary>
-        public bool InsertPageBreak;
+        public bool InsertPageBreak
+        {
+            get { return _pageBreak || _pageFull; }
+            set { _pageBreak = value; }
+        }
 
         public bool Finished { get; private set; }
 
@@ -57,6 +65,7 @@ namespace MelbeLia.Reports
                 Finished = false;
                 _row = 0;
             }
+            _pageFull = false;
             float top = rect.Top;
             while (_row < _grid.Rows.Count)
             {
@@ -69,7 +78,11 @@ namespace MelbeLia.Reports
                 RectangleF area = new RectangleF(rect.Left, top, rect.Width, rect.Bottom - top);
                 float height;
                 bool fits = PrintRow(row, false, area, e, out height);
-                if (!fits && top > rect.Top) return;
+                if (!fits && top > rect.Top)
+                {
+                    _pageFull = true;
+                    return;
+                }
                 if (doPrint) PrintRow(row, true, area, e, out height);
                 top += height;
                 _row++;
