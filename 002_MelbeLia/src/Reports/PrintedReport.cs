@@ -240,7 +240,8 @@ namespace MelbeLia.Reports
             }
             while((currentSection != null) && !bManualPage)
             {
-                currentSection.Print(bDoPrint, rect, e);
+                float nUsed = currentSection.Print(bDoPrint, rect, e);
+                rect.Y += nUsed; rect.Height -= nUsed;
                 bManualPage = currentSection.InsertPageBreak;
                 if(currentSection.Finished)
                 {

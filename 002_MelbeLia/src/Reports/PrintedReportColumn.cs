@@ -295,6 +295,7 @@ namespace MelbeLia.Reports
             if(this.MinimumWidth < sizeCell.Width)
             {
                 this.MinimumWidth = Math.Max(this.MinimumWidth , sizeCell.Width);
+                this.Width        = Math.Max(this.Width, this.MinimumWidth);
             }
             float nWidth  = this.Width;
             float nHeight = sizeCell.Height;

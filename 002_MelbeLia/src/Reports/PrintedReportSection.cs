@@ -16,13 +16,16 @@ namespace MelbeLia.Reports
         private readonly DataGridView _grid;
         private readonly List<int> _gridColumns = new List<int>();
         private int _row;
+        private bool _waited;
 
         public List<PrintedReportColumn> Columns = new List<PrintedReportColumn>();
 
+        private bool _pageBreak;
         /// <summary>
-        /// Set to end the page after this section.
+        /// Set to end the page after this section. A section left unfinished has filled its page,
+        /// so it ends the page too.
         /// </summary>
-        public bool InsertPageBreak;
+        public bool InsertPageBreak { get { return _pageBreak || !Finished; } set { _pageBreak = value; } }
 
         public bool Finished { get; private set; }
 
@@ -47,9 +50,10 @@ namespace MelbeLia.Reports
 
         /// <summary>
         /// Each row is measured first and drawn only when all its cells fit in what is left of
-        /// rect; a row too tall even for an empty area is drawn as far as it goes.
+        /// rect; a row too tall even for an empty page is drawn as far as it goes. Returns the height
+        /// used, so the next section starts below it.
         /// </summary>
-        public void Print(bool doPrint, RectangleF rect, PrintPageEventArgs e)
+        public float Print(bool doPrint, RectangleF rect, PrintPageEventArgs e)
         {
             if (Finished)
             {
@@ -69,12 +73,19 @@ namespace MelbeLia.Reports
                 RectangleF area = new RectangleF(rect.Left, top, rect.Width, rect.Bottom - top);
                 float height;
                 bool fits = PrintRow(row, false, area, e, out height);
-                if (!fits && top > rect.Top) return;
+                if (!fits && (top > rect.Top || !_waited))
+                {
+                    // A row that fits nowhere in the area waits for the next page, once.
+                    _waited = top == rect.Top;
+                    return top - rect.Top;
+                }
+                _waited = false;
                 if (doPrint) PrintRow(row, true, area, e, out height);
                 top += height;
                 _row++;
             }
             Finished = true;
+            return top - rect.Top;
         }
 
         private bool PrintRow(DataGridViewRow row, bool doPrint, RectangleF area, PrintPageEventArgs e, out float height)
