@@ -21,6 +21,6 @@ Public Class About
             Handles ChangeLogLinkLabel.LinkClicked
         Dim lnkLbl As System.Windows.Forms.LinkLabel = CType(sender, System.Windows.Forms.LinkLabel)
         Dim tgt As String = lnkLbl.Tag()
-        Process.Start(tgt)
+        OpenUrl(tgt)
     End Sub
 End Class

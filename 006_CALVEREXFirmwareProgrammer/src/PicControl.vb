@@ -826,12 +826,12 @@ Partial Public Class PicControl
 
     Private Sub lnkUtility_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkDownloadUtility.LinkClicked
         Dim toolInfo As PicProgrammerToolInfo = PicProgrammerToolManager.GetInfo(ProgrammingTool)
-        Process.Start(toolInfo.UtilityLinkUrl)
+        OpenUrl(toolInfo.UtilityLinkUrl)
     End Sub
 
     Private Sub lnkProduct_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkProduct.LinkClicked
         Dim toolInfo As PicProgrammerToolInfo = PicProgrammerToolManager.GetInfo(ProgrammingTool)
-        Process.Start(toolInfo.ToolProductLinkUrl)
+        OpenUrl(toolInfo.ToolProductLinkUrl)
     End Sub
 
 #End Region

@@ -620,7 +620,7 @@ Partial Public Class frmMain
 #Region "Bootloader Utility Link"
 
     Private Sub lnkBLDownloadUtility_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles lnkBLDownloadUtility.LinkClicked
-        Process.Start("http://www.silabs.com/products/mcu/Pages/FlashProgrammingUtilities.aspx")
+        OpenUrl("http://www.silabs.com/products/mcu/Pages/FlashProgrammingUtilities.aspx")
     End Sub
 
 #End Region

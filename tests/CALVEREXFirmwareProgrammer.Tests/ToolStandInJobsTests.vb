@@ -46,6 +46,27 @@ Public Class ToolStandInJobsTests
     End Sub
 
     <Fact>
+    Public Sub Bootloader_DownloadLinkOpensTheUtilityPage()
+        Ui.InProgram(Of ToolStandInJobsTests)(NameOf(BootloaderDownloadLink))
+    End Sub
+
+    Private Shared Sub BootloaderDownloadLink()
+        ' The desktop's opener here is a script that records what it was asked to open.
+        Dim folder = Path.Combine(Path.GetTempPath(), "opener" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim opened = Path.Combine(folder, "opened.txt")
+        File.WriteAllText(Path.Combine(folder, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" > " & opened & vbLf)
+        Process.Start("chmod", "+x " & Path.Combine(folder, "xdg-open")).WaitForExit()
+        Environment.SetEnvironmentVariable("PATH", folder & ":" & Environment.GetEnvironmentVariable("PATH"))
+        RunWithTools("bootloader-1.2.hex",
+            Sub(f)
+                Ui.CallMethod(f, "lnkBLDownloadUtility_LinkClicked", f.lnkBLDownloadUtility, Nothing)
+                WaitFor(Function() File.Exists(opened) AndAlso New FileInfo(opened).Length > 0, 10000)
+                Assert.Contains("FlashProgrammingUtilities", File.ReadAllText(opened))
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub Pic_ProgramErasesFirstAndReleasesTheReset()
         Ui.InProgram(Of ToolStandInJobsTests)(NameOf(PicProgram))
     End Sub
