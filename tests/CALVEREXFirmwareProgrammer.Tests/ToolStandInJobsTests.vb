@@ -291,14 +291,6 @@ Public Class ToolStandInJobsTests
             End Sub)
     End Sub
 
-    Private Shared Sub WaitFor(ByVal condition As Func(Of Boolean), ByVal milliseconds As Integer)
-        Dim until = DateTime.Now.AddMilliseconds(milliseconds)
-        Do Until condition()
-            If DateTime.Now > until Then Throw New TimeoutException("Not reached in " & milliseconds & " ms")
-            Ui.Pump(50)
-        Loop
-    End Sub
-
     ''' <summary>
     ''' Answers the next save dialog as a user would: types the file name and clicks Save.
     ''' </summary>
@@ -316,13 +308,4 @@ Public Class ToolStandInJobsTests
             End Sub
         timer.Start()
     End Sub
-
-    Private Shared Function AllControls(ByVal parent As Control) As List(Of Control)
-        Dim found As New List(Of Control)
-        For Each child As Control In parent.Controls
-            found.Add(child)
-            found.AddRange(AllControls(child))
-        Next
-        Return found
-    End Function
 End Class

@@ -145,6 +145,26 @@ Public Module Ui
         Loop
     End Sub
 
+    ''' <summary>
+    ''' Pumps until condition holds; past the given time the test fails.
+    ''' </summary>
+    Public Sub WaitFor(ByVal condition As Func(Of Boolean), ByVal milliseconds As Integer)
+        Dim until = DateTime.Now.AddMilliseconds(milliseconds)
+        Do Until condition()
+            If DateTime.Now > until Then Throw New TimeoutException("Not reached in " & milliseconds & " ms")
+            Pump(50)
+        Loop
+    End Sub
+
+    Public Function AllControls(ByVal parent As Control) As List(Of Control)
+        Dim found As New List(Of Control)
+        For Each child As Control In parent.Controls
+            found.Add(child)
+            found.AddRange(AllControls(child))
+        Next
+        Return found
+    End Function
+
     Public Sub Pump(ByVal milliseconds As Integer)
         Dim until = DateTime.Now.AddMilliseconds(milliseconds)
         Do
