@@ -54,6 +54,7 @@ Partial Public Class PicControl
         End Get
         Set(ByVal value As ITarget)
             _target = value
+            GuardTargetType()
             Dim deviceName = _target.Identifier.ToUpper
             ' "PIC18F2458", "p18f2458" and "18F2458" all become "18F2458". Every "P" is removed,
             ' not only a leading one.
@@ -184,7 +185,7 @@ Partial Public Class PicControl
     ''' Files are opened by the main form, which hands a PIC file on to this control.
     ''' </summary>
     Private Sub btnOpenHexFile_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnOpenHexFile.Click
-        _frmMain.btnOpenFile.PerformClick()
+        _frmMain.btnOpenFile_Click(sender, e)
     End Sub
 
     Private Sub GuardTargetType()

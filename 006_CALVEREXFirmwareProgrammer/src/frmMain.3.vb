@@ -388,7 +388,7 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub btnOpenFile_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpenFile.Click, btnOpenBootloaderFile.Click, btnLoadFile.Click
+    Public Sub btnOpenFile_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpenFile.Click, btnOpenBootloaderFile.Click, btnLoadFile.Click
 
         ' This handler serves both open buttons. The sender decides whether the program file or
         ' the bootloader file is set to Loading and then reset on cancel.

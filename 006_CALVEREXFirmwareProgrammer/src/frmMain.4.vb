@@ -284,6 +284,9 @@ Partial Public Class frmMain
   End Sub
 
   Private Sub btnConnect_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnConnect.Click
+    ' Mono's RadioButton flips Checked on a click even with AutoCheck off: undone, so Checked is
+    ' the state from before the click, as on Windows.
+    If Type.GetType("Mono.Runtime") IsNot Nothing Then btnConnect.Checked = Not btnConnect.Checked
     If Not btnConnect.Checked Then
       ConnectToTarget(sender)
     Else

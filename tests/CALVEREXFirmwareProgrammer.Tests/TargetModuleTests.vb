@@ -54,7 +54,8 @@ Public Class TargetModuleTests
     End Sub
 
     Private Shared Sub Connect(ByVal f As frmMain)
-        Click(f, "btnConnect_Click", f.btnConnect)
+        f.lblConnect.Text = ""
+        f.btnConnect.PerformClick()
         Assert.Equal("Success", f.lblConnect.Text)
     End Sub
 
@@ -114,6 +115,15 @@ Public Class TargetModuleTests
                     Assert.IsType(Of TargetDS89C450)(connected)
                     Assert.Equal(New Version("2.1"), connected.BootloaderVersion)
                     Assert.True(f.btnCheckCRC.Enabled And f.btnErase.Enabled)
+                    ' Each click connects again; with "Connect toggles port", a click on the pressed button disconnects.
+                    Connect(f)
+                    CALVEREX.FirmwareProgrammer.My.MySettings.Default.ToggleConnect = True
+                    Connect(f)
+                    Assert.Equal("Connected", f.btnConnect.Text)
+                    f.btnConnect.PerformClick()
+                    CALVEREX.FirmwareProgrammer.My.MySettings.Default.ToggleConnect = False
+                    Assert.Equal("Connect", f.btnConnect.Text)
+                    Assert.False(CType(Ui.GetField(f, "comm"), clsSerialPort).IsOpen)
                 End Sub)
         End Using
     End Sub
@@ -122,7 +132,7 @@ Public Class TargetModuleTests
         Using New StandIn("sleep 60")
             Ui.RunProgram(New String() {},
                 Sub(f)
-                    Click(f, "btnConnect_Click", f.btnConnect)
+                    f.btnConnect.PerformClick()
                     Assert.Contains("Communications timed out", f.rtbOutput.Text)
                     Assert.Contains("Connection failed", f.rtbOutput.Text)
                 End Sub)

@@ -112,7 +112,7 @@ Public Class ToolStandInJobsTests
         RunWithTools("ptum-1.00.hex",
             Sub(f)
                 Dim saved = Path.Combine(Path.GetDirectoryName(Environment.GetEnvironmentVariable("PICTOOL_STATE")), "read.hex")
-                AnswerSaveDialog(saved)
+                AnswerFileDialog(saved, "Save")
                 PicControl.GetInstance().btnRead.PerformClick()
                 WaitFor(Function() f.rtbOutput.Text.Contains("Done reading"), 20000)
                 Dim lines = File.ReadAllLines(saved)
@@ -136,6 +136,41 @@ Public Class ToolStandInJobsTests
                 Assert.Contains("PTUM", info)
                 Assert.Contains("1.00", info)
             End Sub, programmed:=True)
+    End Sub
+
+    <Fact>
+    Public Sub Pic_TheTabOpenedWithNoFileErasesAndReadsInfoOfTheTypedPart()
+        Ui.InProgram(Of ToolStandInJobsTests)(NameOf(PicNoFile))
+    End Sub
+
+    Private Shared Sub PicNoFile()
+        RunWithTools(Nothing,
+            Sub(f)
+                f.tabPages.SelectedTab = f.tabPic
+                Dim pic = PicControl.GetInstance()
+                pic.txtCusomPic.Text = "16F883"
+                pic.btnErase.PerformClick()
+                WaitFor(Function() f.rtbOutput.Text.Contains("Erased"), 20000)
+                pic.btnReadInfo.PerformClick()
+                WaitFor(Function() f.rtbOutput.Text.Contains("Done reading info"), 20000)
+                Assert.Contains("Device: PIC16F883", f.rtbOutput.Text)
+            End Sub, programmed:=True)
+    End Sub
+
+    <Fact>
+    Public Sub Pic_TheHexFileButtonOpensTheChosenFileOnThePicTab()
+        Ui.InProgram(Of ToolStandInJobsTests)(NameOf(PicOpenFile))
+    End Sub
+
+    Private Shared Sub PicOpenFile()
+        RunWithTools(Nothing,
+            Sub(f)
+                f.tabPages.SelectedTab = f.tabPic
+                Dim hex = Path.Combine(Ui.DataFolder, "ptum-1.00.hex")
+                AnswerFileDialog(hex, "Open")
+                PicControl.GetInstance().btnOpenHexFile.PerformClick()
+                Assert.Equal(hex, PicControl.GetInstance().txtHexFile.Text)
+            End Sub)
     End Sub
 
     <Fact>
@@ -272,8 +307,8 @@ Public Class ToolStandInJobsTests
         ' The SiLabs utility cannot take a path with dashes, so the file goes to a folder without.
         Dim folder = Path.Combine(Path.GetTempPath(), "tools" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
-        Dim hex = Path.Combine(folder, dataFile.Replace("-", "_"))
-        File.Copy(Path.Combine(Ui.DataFolder, dataFile), hex)
+        Dim hex = Path.Combine(folder, If(dataFile, "ptum-1.00.hex").Replace("-", "_"))
+        File.Copy(Path.Combine(Ui.DataFolder, If(dataFile, "ptum-1.00.hex")), hex)
         If programmed Then File.Copy(hex, Path.Combine(folder, "pic.hex"))
         Environment.SetEnvironmentVariable("PICTOOL_STATE", Path.Combine(folder, "pic.hex"))
         Environment.SetEnvironmentVariable("FLASHUTIL_STATE", Path.Combine(folder, "flash.hex"))
@@ -285,26 +320,26 @@ Public Class ToolStandInJobsTests
                 ' Where the program's folder is not this folder (Mono's ExecutablePath names the test
                 ' host), the utility is chosen as the user does, which stores the setting.
                 CALVEREX.FirmwareProgrammer.My.MySettings.Default.SiLabsBootloaderLocation = Path.Combine(here, "FlashUtilCL.exe")
-                f.LoadFile(hex)
+                If dataFile IsNot Nothing Then f.LoadFile(hex)
                 Ui.Pump(200)
                 body(f)
             End Sub)
     End Sub
 
     ''' <summary>
-    ''' Answers the next save dialog as a user would: types the file name and clicks Save.
+    ''' Answers the next file dialog as a user would: types the file name and clicks the button.
     ''' </summary>
-    Private Shared Sub AnswerSaveDialog(ByVal fileName As String)
+    Private Shared Sub AnswerFileDialog(ByVal fileName As String, ByVal button As String)
         Dim timer As New Timer With {.Interval = 500}
         AddHandler timer.Tick,
             Sub()
                 Dim dialog = Application.OpenForms(Application.OpenForms.Count - 1)
                 Dim all = AllControls(dialog)
-                Dim save = all.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Save")
-                If save Is Nothing Then Return
+                Dim found = all.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = button)
+                If found Is Nothing Then Return
                 timer.Stop()
                 all.OfType(Of ComboBox)().First(Function(c) c.Visible AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
-                save.PerformClick()
+                found.PerformClick()
             End Sub
         timer.Start()
     End Sub
