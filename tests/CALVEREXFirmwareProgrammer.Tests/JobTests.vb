@@ -24,6 +24,29 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub Start_CarriesTheSettingsOfAnEarlierVersionOver()
+        Ui.InProgram(Of JobTests)(NameOf(UpgradeBody))
+    End Sub
+
+    Private Shared Sub UpgradeBody()
+        Dim earlier = Path.Combine(Path.GetDirectoryName(ELLARIO.Utility.ApplicationUtility.ApplicationInfo.LocalUserAppDataPath), "4.9.0.0")
+        Directory.CreateDirectory(earlier)
+        File.WriteAllText(Path.Combine(earlier, "user.config"), "<?xml version=""1.0"" encoding=""utf-8""?><configuration><appSettings>" &
+            "<add key=""UpdateRootUrl"" value=""http://127.0.0.1:1/old/"" /><add key=""PortWatcherInterval"" value=""900"" />" &
+            "<add key=""LastCheckedForUpdate"" value=""2020-01-02"" /></appSettings></configuration>")
+        Try
+            Ui.RunProgram(New String() {},
+                Sub(f)
+                    Assert.Equal("http://127.0.0.1:1/old/", CALVEREX.FirmwareProgrammer.My.MySettings.Default.UpdateRootUrl)
+                    Assert.Equal(900, CALVEREX.FirmwareProgrammer.My.MySettings.Default.PortWatcherInterval)
+                    Assert.Equal(New Date(2020, 1, 2), CALVEREX.FirmwareProgrammer.My.MySettings.Default.LastCheckedForUpdate)
+                End Sub)
+        Finally
+            Directory.Delete(earlier, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub OpenFile_DroppedFileIsShownAndReloadedWhenChanged_BadFileReported()
         Ui.InProgram(Of JobTests)(NameOf(OpenFileBody))
     End Sub

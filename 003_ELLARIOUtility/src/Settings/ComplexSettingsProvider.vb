@@ -227,6 +227,9 @@ Namespace Settings
                             setting = New SettingsPropertyValue(prop)
                             setting.Deserialized = False
                             setting.SerializedValue = value
+                            ' Deserialized before it is marked dirty, since Mono serializes a
+                            ' dirty value again from PropertyValue.
+                            setting.PropertyValue = setting.PropertyValue
                             ' Marked dirty so SaveValues, reached through SetPropertyValues,
                             ' writes the carried-over value into the current user file.
                             setting.IsDirty = True
