@@ -64,6 +64,17 @@ Public Class UnTabControl
         End Set
     End Property
 
+    ''' <summary>
+    ''' With the headers hidden, the pages fill the whole control. This does what WndProc does on
+    ''' Windows where TCM_ADJUSTRECT is never sent, as under Mono.
+    ''' </summary>
+    Public Overrides ReadOnly Property DisplayRectangle() As Rectangle
+        Get
+            If ShowTabHeaders Then Return MyBase.DisplayRectangle
+            Return ClientRectangle
+        End Get
+    End Property
+
 #End Region
 
 #Region "WndProc"

@@ -44,8 +44,12 @@ Public Class ControlTests
                 Assert.True(tabs.Multiline)
                 tabs.SelectedTab = tabs.TabPages(1)
                 Assert.Equal(1, tabs.SelectedIndex)
+                Ui.Pump(100)
+                Assert.Equal(tabs.ClientRectangle, tabs.TabPages(1).Bounds)
                 tabs.ShowTabHeaders = True
                 Assert.False(tabs.Multiline)
+                Ui.Pump(100)
+                Assert.InRange(tabs.TabPages(1).Top, 10, 40)
             End Sub)
     End Sub
 
