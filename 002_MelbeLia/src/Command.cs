@@ -50,7 +50,8 @@ namespace MelbeLia
         public static Command ScanDevice = new Command(0x06, "ScanDevice");
         public static Command BlinkDevice = new Command(0x07, "BlinkDevice");
         public static Command GetDrift = new Command(0x08, "GetDrift");
-        public static Command GetSystemInfo = new Command(0x20, "GetSystemInfo");
+        // 17 total - 8 + 8 + 1
+        public static Command GetSystemInfo = new Command(0x20, "GetSystemInfo", 17);
         // 15 total
         public static Command GetFirmwareInfo = new Command(0x01, "GetFirmwareInfo", 15);
 

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Threading;
 
 using System.IO.Ports;
 
@@ -113,6 +114,12 @@ namespace MelbeLia
                 SerialPortFixer.Execute(_serialPort.PortName);
 
                 _serialPort.Open();
+                if (_isMono)
+                {
+                    _poller = new Thread(PollDataReceived);
+                    _poller.IsBackground = true;
+                    _poller.Start();
+                }
             lock (_lock)
             {
                 // One entry per port, however often Open is called.
@@ -131,6 +138,29 @@ namespace MelbeLia
         void _serialPort_DataReceived(object sender, System.IO.Ports.SerialDataReceivedEventArgs e)
         {
             OnDataReceived("");
+        }
+
+        static readonly bool _isMono = Type.GetType("Mono.Runtime") != null;
+        Thread _poller;
+
+        /// <summary>
+        /// Under Mono, stands in for SerialPort.DataReceived, which Mono never raises, until the
+        /// port closes or is opened again: raised whenever bytes are waiting.
+        /// </summary>
+        void PollDataReceived()
+        {
+            try
+            {
+                while (Thread.CurrentThread == _poller && _serialPort.IsOpen)
+                {
+                    if (_serialPort.BytesToRead > 0) OnDataReceived("");
+                    Thread.Sleep(10);
+                }
+            }
+            catch (Exception)
+            {
+                // The port was closed while it was being read.
+            }
         }
 
         public void Close()

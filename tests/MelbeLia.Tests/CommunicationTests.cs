@@ -62,6 +62,9 @@ namespace MelbeLia.Tests
                     Assert.Equal("The panel reported the operation was not successful.", result.Error);
 
                     Assert.True(comm.SetTime(new DateTime(2031, 4, 5, 6, 7, 0)));
+                    string level1, level2;
+                    Assert.True(comm.GetPassword(out level1, out level2));
+                    Assert.Equal(new[] { "12345678", "87654321" }, new[] { level1, level2 });
                     Assert.True(comm.ResetPanel());
                 }
                 finally
@@ -116,7 +119,7 @@ namespace MelbeLia.Tests
         }
 
         [Fact]
-        public void OverSerialReadsThePasswordsAndTimesOutOnASilentPort()
+        public void OverSerialReadsThePasswordsAndTheScanProgressAtOnce_TimesOutOnASilentPort()
         {
             string port = "/dev/ttyUSB_MT" + Process.GetCurrentProcess().Id;
             Process panel = StartSerialDevice(port, "mono " + StandIn);
@@ -126,8 +129,12 @@ namespace MelbeLia.Tests
                 var comm = new Communication();
                 Assert.True(comm.Init(new UsbConnection(port, 9600)));
                 string level1, level2;
+                var watch = Stopwatch.StartNew();
                 Assert.True(comm.GetPassword(out level1, out level2));
+                Assert.InRange(watch.ElapsedMilliseconds, 0, 1500);
                 Assert.Equal(new[] { "12345678", "87654321" }, new[] { level1, level2 });
+                Assert.True(comm.ManualLoopScan(1));
+                Assert.Equal(new[] { 25, 50, 75, 100 }, Enumerable.Range(0, 4).Select(i => comm.GetLoopScanProgress()));
                 comm.Close();
 
                 Assert.True(comm.Init(new UsbConnection(port + "S", 9600)));

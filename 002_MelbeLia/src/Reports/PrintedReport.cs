@@ -187,6 +187,13 @@ namespace MelbeLia.Reports
 
         private void PrintDocument1_PrintPage (object sender, PrintPageEventArgs e)
         {
+            // Mono's printer graphics place and size text in points, not in the page's 1/100 inch:
+            // a unit of 0.72 points draws text and lines where they are measured and laid out.
+            if(Type.GetType("Mono.Runtime") != null && !PrintDocument1.PrintController.IsPreview)
+            {
+                e.Graphics.PageUnit = GraphicsUnit.Point;
+                e.Graphics.Transform = new System.Drawing.Drawing2D.Matrix(0.72f, 0, 0, 0.72f, 0, 0);
+            }
             // Counting pass: lays out every page without drawing (nNumPages is still negative) so
             // the footer can show "x of y". For three pages nPageNo ends at 3, which becomes
             // nNumPages.
