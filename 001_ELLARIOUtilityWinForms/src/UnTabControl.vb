@@ -65,8 +65,8 @@ Public Class UnTabControl
     End Property
 
     ''' <summary>
-    ''' With the headers hidden, the pages fill the whole control. This does what WndProc does on
-    ''' Windows where TCM_ADJUSTRECT is never sent, as under Mono.
+    ''' With the headers hidden, the pages fill the whole control, as WndProc makes them on Windows.
+    ''' Mono's TabControl never sends TCM_ADJUSTRECT.
     ''' </summary>
     Public Overrides ReadOnly Property DisplayRectangle() As Rectangle
         Get

@@ -22,7 +22,7 @@ Public Class UpdateCheckTests
             Sub(f, statuses)
                 AnswerMessageBox("OK")
                 f.CheckForUpdateToolStripMenuItem.PerformClick()
-                WaitFor(Function() statuses.Any(Function(s) s.Status = AutoUpdaterDownloadStatus.Closing), 10000)
+                WaitFor(Function() Closed(statuses), 10000)
                 Assert.True(statuses.Any(Function(s) s.Text.StartsWith("You already have the latest version")), String.Join(" | ", statuses.Select(Function(s) s.Status.ToString() & ": " & s.Text)))
             End Sub)
     End Sub
@@ -70,7 +70,7 @@ Public Class UpdateCheckTests
                         timer.Stop()
                         AnswerMessageBox("OK")
                         CType(Ui.GetField(options, "_btnCheckNow"), Button).PerformClick()
-                        WaitFor(Function() statuses.Any(Function(s) s.Status = AutoUpdaterDownloadStatus.Closing), 10000)
+                        WaitFor(Function() Closed(statuses), 10000)
                         options.Close()
                     End Sub
                 timer.Start()
@@ -90,7 +90,7 @@ Public Class UpdateCheckTests
                 AnswerMessageBox("OK")
                 Dim started = DateTime.Now
                 f.CheckForUpdateToolStripMenuItem.PerformClick()
-                WaitFor(Function() statuses.Any(Function(s) s.Status = AutoUpdaterDownloadStatus.Closing), 8000)
+                WaitFor(Function() Closed(statuses), 8000)
                 Assert.Contains(statuses, Function(s) s.Status = AutoUpdaterDownloadStatus.DownloadUpdateInfoFileTimedOut)
                 Assert.InRange((DateTime.Now - started).TotalSeconds, 4.5, 8)
                 Ui.Pump(5000)
@@ -110,7 +110,7 @@ Public Class UpdateCheckTests
                 ' A check the user asked for first, with its message answered.
                 AnswerMessageBox("OK")
                 f.CheckForUpdateToolStripMenuItem.PerformClick()
-                WaitFor(Function() statuses.Any(Function(s) s.Status = AutoUpdaterDownloadStatus.Closing), 10000)
+                WaitFor(Function() Closed(statuses), 10000)
 
                 settings.CheckForUpdatesFrequency = UpdateFrequency.Monthly
                 settings.LastCheckedForUpdate = Date.Today.AddDays(-10)
@@ -121,7 +121,7 @@ Public Class UpdateCheckTests
 
                 settings.LastCheckedForUpdate = Date.Today.AddDays(-40)
                 AutoUpdateChecker.CheckForApplicationUpdates()
-                WaitFor(Function() statuses.Any(Function(s) s.Status = AutoUpdaterDownloadStatus.Closing), 10000)
+                WaitFor(Function() Closed(statuses), 10000)
                 Ui.Pump(500)
                 ' Silent: no message box, and each status relayed once.
                 Assert.Equal(1, statuses.Where(Function(s) s.Text.StartsWith("You already have the latest version")).Count())
@@ -167,6 +167,15 @@ Public Class UpdateCheckTests
                 End SyncLock
             End Sub
         Return statuses
+    End Function
+
+    ''' <summary>
+    ''' Whether the check has closed, read under the lock the statuses are added with.
+    ''' </summary>
+    Private Shared Function Closed(ByVal statuses As List(Of AutoUpdaterMessage)) As Boolean
+        SyncLock statuses
+            Return statuses.Any(Function(s) s.Status = AutoUpdaterDownloadStatus.Closing)
+        End SyncLock
     End Function
 
     Private Shared Function FreePort() As Integer
