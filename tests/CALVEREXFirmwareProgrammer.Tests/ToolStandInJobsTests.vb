@@ -307,8 +307,10 @@ Public Class ToolStandInJobsTests
         ' The SiLabs utility cannot take a path with dashes, so the file goes to a folder without.
         Dim folder = Path.Combine(Path.GetTempPath(), "tools" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
-        Dim hex = Path.Combine(folder, If(dataFile, "ptum-1.00.hex").Replace("-", "_"))
-        File.Copy(Path.Combine(Ui.DataFolder, If(dataFile, "ptum-1.00.hex")), hex)
+        ' With no file to open, the tool's memory may still hold the PIC file.
+        Dim source = If(dataFile, "ptum-1.00.hex")
+        Dim hex = Path.Combine(folder, source.Replace("-", "_"))
+        File.Copy(Path.Combine(Ui.DataFolder, source), hex)
         If programmed Then File.Copy(hex, Path.Combine(folder, "pic.hex"))
         Environment.SetEnvironmentVariable("PICTOOL_STATE", Path.Combine(folder, "pic.hex"))
         Environment.SetEnvironmentVariable("FLASHUTIL_STATE", Path.Combine(folder, "flash.hex"))
