@@ -258,9 +258,11 @@ namespace MelbeLia
                   return false;
               }
 
-              // The checksum byte itself is excluded from the sum.
+              // The checksum byte itself is excluded from the sum. A one-byte reply is a bare
+              // status byte, as on serial.
               for (int i = 0; i < totalBytesRead-1; i++)
                       Checksum += ReadBuffer[i];
+              if (totalBytesRead == 1) Checksum = ReadBuffer[0];
               if (Checksum != ReadBuffer[totalBytesRead-1])
               {
                   Log.Warn("Checksum was incorrect: {0}\n{1}", Hex.BytesToAscii(ReadBuffer, 0, totalBytesRead), Hex.ByteToHex(ReadBuffer, 0, totalBytesRead));
@@ -683,15 +685,16 @@ namespace MelbeLia
           RXFlag.WaitOne(2000, false);
           try
           {
-              // Needs exactly 7 buffered bytes. Any other count returns 0 and leaves the input
-              // unread.
-              if (Connection.BytesToRead == 7)
+              // Needs at least 7 buffered bytes and reads the oldest 7. A packet that does not
+              // start 'Z','E' returns 0 and drops the rest of the input.
+              if (Connection.BytesToRead >= 7)
               {
                   Connection.Read(ReadBuffer, 0, 7);
                   if (ReadBuffer[0] == (byte)'Z' && ReadBuffer[1] == (byte)'E')
                   {
                       return ReadBuffer[3];
                   }
+                  Connection.DiscardInBuffer();
                   return 0;
               }
               return 0;
@@ -804,7 +807,7 @@ namespace MelbeLia
               {
                   // Only the first byte decides: A5 is success and AA is a panel error. Any other
                   // byte, including a timeout, counts as an error and the write is repeated.
-                  Read_Packet(1, Communication.DefaultTimeout);
+                  if (!Read_Packet(1, Communication.DefaultTimeout)) ReadBuffer[0] = 0;
                   if (ReadBuffer[0] == 0xA5)
                   {
                       //  FACP responded that the operation was successful
@@ -846,7 +849,7 @@ namespace MelbeLia
           
           if (LegacyCommand(Command.SetTime, 0, TimeBCD))
           {
-              Read_Packet(1, DefaultTimeout);
+              if (!Read_Packet(1, DefaultTimeout)) ReadBuffer[0] = 0;
               // The panel acknowledges with a single 'Z'.
               if (ReadBuffer[0] == 0x5A) // 'Z'
                   return true;
@@ -861,7 +864,7 @@ namespace MelbeLia
       {
           if (LegacyCommand(Command.Reset, 0))
           {
-              Read_Packet(1, DefaultTimeout);
+              if (!Read_Packet(1, DefaultTimeout)) ReadBuffer[0] = 0;
               if (ReadBuffer[0] == 0x5A) // 'Z'
                   return true;
               return false;
@@ -876,7 +879,7 @@ namespace MelbeLia
       {
           if (LegacyCommand(Command.ManualLoopScan, (ushort)loopNo))
           {
-              Read_Packet(1, DefaultTimeout);
+              if (!Read_Packet(1, DefaultTimeout)) ReadBuffer[0] = 0;
               if (ReadBuffer[0] == 0x5A) // 'Z'
                   return true;
               return false;
@@ -892,7 +895,7 @@ namespace MelbeLia
           if (LegacyCommand(Command.GetSetDiscParams, addr, discSettingAndDriftRecalc))
           {
               // Allows up to 30 s for a 7-byte reply; only its first byte is checked.
-              Read_Packet(7, 30000);
+              if (!Read_Packet(7, 30000)) ReadBuffer[0] = 0;
               if (ReadBuffer[0] == 0x5A) // 'Z'
                   return true;
               return false;

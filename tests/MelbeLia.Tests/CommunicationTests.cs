@@ -135,9 +135,13 @@ namespace MelbeLia.Tests
                 Assert.Equal(new[] { "12345678", "87654321" }, new[] { level1, level2 });
                 Assert.True(comm.ManualLoopScan(1));
                 Assert.Equal(new[] { 25, 50, 75, 100 }, Enumerable.Range(0, 4).Select(i => comm.GetLoopScanProgress()));
+                Assert.True(comm.ManualLoopScan(1));
+                Thread.Sleep(700);
+                Assert.Equal(new[] { 25, 50, 75, 100 }, Enumerable.Range(0, 4).Select(i => comm.GetLoopScanProgress()));
                 comm.Close();
 
                 Assert.True(comm.Init(new UsbConnection(port + "S", 9600)));
+                Assert.False(comm.ResetPanel());
                 Assert.Null(comm.GetFirmwareInfo().Version);
                 comm.Close();
             }
