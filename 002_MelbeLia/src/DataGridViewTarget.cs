@@ -145,7 +145,7 @@ namespace MelbeLia
         }
 
         private DataGridViewWordColoringRuleCollection _DataGridViewWordColoringRules = new DataGridViewWordColoringRuleCollection();
-        [ArrayParameter(typeof(DataGridViewRowColoringRule), "word-coloring")]
+        [ArrayParameter(typeof(DataGridViewWordColoringRule), "word-coloring")]
         public DataGridViewWordColoringRuleCollection WordColoringRules
         {
             get { return _DataGridViewWordColoringRules; }
