@@ -255,7 +255,7 @@ namespace MelbeLia
 
             RegistryPermission rp = new RegistryPermission(RegistryPermissionAccess.Read,
                 @"SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0403&Pid_6001");
-            rp.Deny();
+            rp.Assert();
 
             try
             {
@@ -521,7 +521,7 @@ namespace MelbeLia
             else
             {
                 // For example, DebugData("count", 5) logs "count = 5 {System.Int32}".
-                Debug(name + " = {0} {{{1}}}", value, value.GetType());
+                Debug(name + " = {0} {{{1}}}", value, value == null ? null : value.GetType());
             }
         }
 
