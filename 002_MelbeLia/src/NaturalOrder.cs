@@ -61,8 +61,8 @@ public class NaturalOrder : System.Collections.IComparer
 
         // Each pass cuts one run of digits or non-digits from each string and compares the two
         // runs.
-        int thisMarker = 0, thisNumericChunk = 0;
-        int thatMarker = 0, thatNumericChunk = 0;
+        int thisMarker = 0;
+        int thatMarker = 0;
 
         while ((thisMarker < s1.Length) && (thatMarker < s2.Length))
         {
@@ -98,20 +98,12 @@ public class NaturalOrder : System.Collections.IComparer
             // If both chunks contain numeric characters, sort them numerically 
             if (char.IsDigit(thisChunk[0]) && char.IsDigit(thatChunk[0]))
             {
-                // A digit run past the int range throws OverflowException.
-                thisNumericChunk = Convert.ToInt32(thisChunk.ToString());
-                thatNumericChunk = Convert.ToInt32(thatChunk.ToString());
-
-                if (thisNumericChunk < thatNumericChunk)
-                {
-                    result = -1;
-                }
-                
-
-                if (thisNumericChunk > thatNumericChunk)
-                {
-                    result = 1;
-                }
+                // Digit runs compare by length without leading zeros, then digit by digit.
+                string thisDigits = thisChunk.ToString().TrimStart('0');
+                string thatDigits = thatChunk.ToString().TrimStart('0');
+                result = thisDigits.Length != thatDigits.Length
+                    ? thisDigits.Length.CompareTo(thatDigits.Length)
+                    : Math.Sign(string.CompareOrdinal(thisDigits, thatDigits));
             }
             else
             {
@@ -129,7 +121,7 @@ public class NaturalOrder : System.Collections.IComparer
         // before "COM1".
         if(thisMarker >= s1.Length)
         {
-            return -1;
+            return thatMarker >= s2.Length ? 0 : -1;
         }
         if(thatMarker >= s2.Length)
         {

@@ -30,9 +30,9 @@ namespace MelbeLia.Tests
         [Fact]
         public void NaturalOrderSortsNumbersByValue()
         {
-            string[] ports = { "COM10", "com2", "COM1" };
+            string[] ports = { "COM10", "usb-A12345678901", "com2", "USB-A9", "COM1" };
             Array.Sort(ports, new NaturalOrder());
-            Assert.Equal(new[] { "COM1", "com2", "COM10" }, ports);
+            Assert.Equal(new[] { "COM1", "com2", "COM10", "USB-A9", "usb-A12345678901" }, ports);
         }
 
         [Fact]
