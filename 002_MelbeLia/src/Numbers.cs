@@ -20,6 +20,13 @@ namespace MelbeLia
 			var result = new
 				System.Text.StringBuilder();
 			var numbers = value.ToString();
+			var fraction = "";
+			var point = numbers.IndexOf( System.Globalization.NumberFormatInfo.CurrentInfo.NumberDecimalSeparator );
+			if ( point >= 0 )
+				{
+					fraction = numbers.Substring( point );
+					numbers = numbers.Substring( 0, point );
+				}
 			// The leading group holds the leftover digits. For 1234567 the length 7 gives mod 1,
 			// so "1" goes first and the rest forms "234 567", giving "1 234 567".
 			var mod = numbers.Length% 3;
@@ -40,7 +47,7 @@ namespace MelbeLia
 					result.Append( numbers.Substring( i, 3 ) );
 				}
 			return
-				result.ToString();
+				result.Append( fraction ).ToString();
 		}
 
 		public static int GetMagnitude( double value )
