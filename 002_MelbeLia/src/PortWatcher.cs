@@ -235,7 +235,7 @@ namespace MelbeLia
             var registryPermission = new System.Security.Permissions.RegistryPermission(
                 System.Security.Permissions.RegistryPermissionAccess.Read,
                 "HARDWARE\\\\DEVICEMAP\\\\SERIALCOMM");
-            registryPermission.Deny();
+            registryPermission.Assert();
 
             try
             {
