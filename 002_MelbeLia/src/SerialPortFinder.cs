@@ -124,7 +124,6 @@ public class SerialPortFinder
 
       // device driver info is stored in the HKEY_LOCAL_MACHINE\HARDWARE\DEVICEMAP\SERIALCOMM subkey of the Regkey
       RegistryPermission r = new RegistryPermission(RegistryPermissionAccess.Read, "HARDWARE\\\\DEVICEMAP\\\\SERIALCOMM");
-      r.Deny();
 
       try
       {
@@ -183,7 +182,6 @@ public class SerialPortFinder
         portstr = "";
 
         RegistryPermission r = new RegistryPermission(RegistryPermissionAccess.Read, "Enum\\\\FTDIBUS");
-        r.Deny();
 
         ArrayList fnames = new ArrayList();
 
