@@ -106,23 +106,25 @@ namespace MelbeLia
             this.Clear();
             while (reader.NodeType != System.Xml.XmlNodeType.EndElement)
             {
+                reader.MoveToContent();
                 while (reader.NodeType == System.Xml.XmlNodeType.Element)
                 {
-                    reader.Read();
+                    if (!IsKeyAttributable) reader.Read();
 
                     var key = ReadData<TKey>(IsKeyAttributable, reader, true);
                     var value = ReadData<TValue>(IsValueAttributable && IsKeyAttributable, reader, false);
                     // Add throws on a duplicate key, so a document that repeats a key fails to
                     // load.
                     this.Add(key, value);
-                    if (!(IsKeyAttributable || IsValueAttributable)) reader.ReadEndElement();
+                    if (!(IsKeyAttributable && IsValueAttributable)) reader.ReadEndElement();
                     else reader.Read();  
-                    while (reader.NodeType == System.Xml.XmlNodeType.Element) 
+                    while (reader.NodeType == System.Xml.XmlNodeType.Whitespace) 
                     {
                         reader.Read();
                     }
                 }
                 reader.ReadEndElement();  
+                break;
             }
         }
 
@@ -133,10 +135,13 @@ namespace MelbeLia
             System.Type type = typeof(T);
             if (attributable)
             {
-                // Values written with ToString are parsed back with Convert.ChangeType under the
-                // current culture. Numbers and dates round-trip only when writer and reader share
-                // a culture.
-                return (T)Convert.ChangeType(reader.GetAttribute(elementName), type);
+                // Values written with ToString are parsed back under the current culture, through
+                // Convert.ChangeType or, for Guid and TimeSpan, their own parsers. Numbers and
+                // dates round-trip only when writer and reader share a culture.
+                var text = reader.GetAttribute(elementName);
+                if (type == typeof(Guid)) return (T)(object)new Guid(text);
+                if (type == typeof(TimeSpan)) return (T)(object)TimeSpan.Parse(text);
+                return (T)Convert.ChangeType(text, type);
             }
             else
             {
@@ -188,7 +193,7 @@ namespace MelbeLia
         public string Serialize()
         {
             StringBuilder sb = new StringBuilder();
-            XmlWriter tw = XmlWriter.Create(sb);
+            XmlWriter tw = XmlWriter.Create(sb, new XmlWriterSettings { ConformanceLevel = ConformanceLevel.Fragment });
             WriteXml(tw);
             tw.Close();
             return sb.ToString();
@@ -198,6 +203,7 @@ namespace MelbeLia
             XmlTextReader tr = new XmlTextReader(xml, XmlNodeType.Document, null);
             // As in Deserialize, external references are not resolved.
             tr.XmlResolver = null;
+            tr.MoveToContent();
             this.ReadXml(tr);
             tr.Close();
         } 
