@@ -188,6 +188,7 @@ namespace FacpListener.Tests
             int sounds = Sounds();
             ((Button)options.Controls.Find("btnPlayAlarmSound", true).Single()).PerformClick();
             Assert.True(PanelFixture.WaitFor(() => Sounds() == sounds + 1));
+            typeof(ComboBox).GetMethod("OnDropDown", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).Invoke(cbo, new object[] { EventArgs.Empty });
 
             ((Button)options.Controls.Find("btnClose", true).Single()).PerformClick();
 

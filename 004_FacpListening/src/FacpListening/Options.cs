@@ -95,7 +95,7 @@ namespace FacpListening
             ComboBox cbo = sender as ComboBox;
             if (cbo == null) return;
 
-            FillSystemSounds(cbo, cbo.Text);
+            FillSystemSounds(cbo, cbo_GetSelectedKey(cbo));
         }
 
         private void btnPlayAlarmSound_Click(object sender, EventArgs e)
