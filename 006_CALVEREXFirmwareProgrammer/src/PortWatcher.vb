@@ -208,7 +208,7 @@ Public Class PortWatcher
         Dim Description As String = ""
         Dim Registrypermis As New RegistryPermission(RegistryPermissionAccess.Read,
                                                      "HARDWARE\\DEVICEMAP\\SERIALCOMM")
-        Registrypermis.Deny()
+        Registrypermis.Assert()
         Try
             Dim regroot As Microsoft.Win32.RegistryKey = My.Computer.Registry.LocalMachine
             Dim regsubKey As Microsoft.Win32.RegistryKey

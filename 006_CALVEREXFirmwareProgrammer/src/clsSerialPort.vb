@@ -1112,7 +1112,7 @@ Public Class clsSerialPort
         Dim PortDescription As String = ""
 
         Dim rpComm As New Security.Permissions.RegistryPermission(Security.Permissions.RegistryPermissionAccess.Read, "HARDWARE\\DEVICEMAP\\SERIALCOMM")
-        rpComm.Deny()
+        rpComm.Assert()
 
         Try
             Dim PortKey As Microsoft.Win32.RegistryKey
@@ -1156,7 +1156,7 @@ Public Class clsSerialPort
     Private Shared Function GetUSBFriendlyNames() As ArrayList
         Dim PortDescription As String = ""
         Dim rpEnum As New Security.Permissions.RegistryPermission(Security.Permissions.RegistryPermissionAccess.Read, "Enum\\FTDIBUS")
-        rpEnum.Deny()
+        rpEnum.Assert()
         Dim USBFriendlyNames As New ArrayList
         Dim USBHardwareIDKey, USBDeviceIDKey, PortKey As Microsoft.Win32.RegistryKey
 

@@ -218,7 +218,7 @@ Public Class Log
         Dim usbKey As RegistryKey
 
         permission = New RegistryPermission(RegistryPermissionAccess.Read, "SYSTEM\\CurrentControlSet\\Enum\\USB\\Vid_0403&Pid_6001")
-        permission.Deny()
+        permission.Assert()
 
         Try
             usbKey = My.Computer.Registry.LocalMachine
