@@ -461,10 +461,9 @@ Public Class Log
 
     Public Overloads Shared Sub DebugData(name As String, value As Object)
         If (TypeOf value Is String) Then
-            ' value must not be Nothing, because GetType is called on it.
             Debug(name + " = '{0}' {{1}}", value, value.GetType())
         Else
-            Debug(name + " = {0} {{1}}", value, value.GetType())
+            Debug(name + " = {0} {{1}}", value, If(value Is Nothing, Nothing, value.GetType()))
         End If
     End Sub
 
