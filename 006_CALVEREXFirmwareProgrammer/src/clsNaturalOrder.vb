@@ -49,8 +49,6 @@ Public Class clsNaturalOrder
 
         Dim x1 As Integer = 0, y1 As Integer = 0
 
-        Dim i1 As Integer = 0, i2 As Integer = 0
-
         While x1 < s1.Length AndAlso y1 < s2.Length
             Dim c1 As [Char] = s1(x1), c2 As [Char] = s2(y1)
             Dim sb1 As New System.Text.StringBuilder(), sb2 As New System.Text.StringBuilder()
@@ -76,19 +74,11 @@ Public Class clsNaturalOrder
             Dim result As Integer = 0
             ' If both chunks contain numeric characters, sort them numerically
             If [Char].IsDigit(sb1(0)) AndAlso [Char].IsDigit(sb2(0)) Then
-                ' A digit run above Int32.MaxValue throws OverflowException.
-                i1 = Convert.ToInt32(sb1.ToString())
-                i2 = Convert.ToInt32(sb2.ToString())
-
-                ' Runs that differ only in leading zeros, such as "07" and "7", compare equal
-                ' here, and comparison moves to the next chunk.
-                If i1 < i2 Then
-                    result = -1
-                End If
-
-                If i1 > i2 Then
-                    result = 1
-                End If
+                ' Digit runs compare by length without leading zeros, then digit by digit. Runs
+                ' that differ only in leading zeros, such as "07" and "7", compare equal here, and
+                ' comparison moves to the next chunk.
+                Dim d1 As String = sb1.ToString().TrimStart("0"c), d2 As String = sb2.ToString().TrimStart("0"c)
+                result = If(d1.Length <> d2.Length, d1.Length.CompareTo(d2.Length), Math.Sign(String.CompareOrdinal(d1, d2)))
             Else
                 result = sb1.ToString().CompareTo(sb2.ToString())
             End If
@@ -101,7 +91,7 @@ Public Class clsNaturalOrder
         ' When all compared chunks are equal, the string that ran out first sorts first. For
         ' example "COM" comes before "COM1".
         If x1 >= s1.Length Then
-            Return -1
+            Return If(y1 >= s2.Length, 0, -1)
         ElseIf y1 >= s2.Length Then
             Return 1
         End If
