@@ -14,6 +14,12 @@ Public Class Numbers
         Dim retval As New System.Text.StringBuilder()
 
         Dim text As String = value.ToString
+        Dim fraction As String = ""
+        Dim point As Integer = text.IndexOf(Globalization.NumberFormatInfo.CurrentInfo.NumberDecimalSeparator)
+        If point >= 0 Then
+            fraction = text.Substring(point)
+            text = text.Substring(0, point)
+        End If
 
         ' cast off the leading set of digits as it will be partial
         Dim [partial] As Integer = text.Length Mod 3
@@ -30,7 +36,7 @@ Public Class Numbers
             If index > 0 Then retval.Append(" ")
             retval.Append(text.Substring(index, 3))
         Next
-        Return retval.ToString
+        Return retval.Append(fraction).ToString
     End Function
 
     Public Shared Function GetMagnitude(ByVal value As Double) As Integer
