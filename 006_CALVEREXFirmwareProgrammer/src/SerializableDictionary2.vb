@@ -113,9 +113,10 @@ Public Class SerializableDictionary2(Of TKey, TValue)
 
         'read each entry into the dictionary
         While reader.NodeType <> XmlNodeType.EndElement
-            While reader.NodeType = XmlNodeType.Whitespace
-                'move to the entry
-                reader.Read()
+            reader.MoveToContent()
+            While reader.NodeType = XmlNodeType.Element
+                'move into the entry, unless the key is read from its attributes
+                If Not IsKeyAttributable Then reader.Read()
 
                 'read the values from their elements/attributes
                 Dim key As TKey = ReadData(Of TKey)(IsKeyAttributable, reader, True)
@@ -123,7 +124,7 @@ Public Class SerializableDictionary2(Of TKey, TValue)
                 'add the read values to this dictionary
                 Add(key, value)
 
-                If IsKeyAttributable OrElse IsValueAttributable Then
+                If IsKeyAttributable AndAlso IsValueAttributable Then
                     'leave the entry node
                     reader.Read()
                 Else
@@ -136,6 +137,7 @@ Public Class SerializableDictionary2(Of TKey, TValue)
                 End While
             End While
             reader.ReadEndElement()
+            Exit While
         End While
     End Sub
 
@@ -146,10 +148,14 @@ Public Class SerializableDictionary2(Of TKey, TValue)
         Dim dataType As Type = GetType(T)
 
         ' If the attribute is missing, GetAttribute gives Nothing. For a value type ChangeType
-        ' then throws InvalidCastException; for String the result is Nothing.
+        ' then throws InvalidCastException; for String the result is Nothing. Guid and TimeSpan
+        ' take their own parsers, which ChangeType lacks.
         If attributable Then
             'parse the text of the attribute to get the serialized value
-            Return CType(Convert.ChangeType(reader.GetAttribute(elementName), dataType), T)
+            Dim text As String = reader.GetAttribute(elementName)
+            If dataType Is GetType(Guid) Then Return CType(CObj(New Guid(text)), T)
+            If dataType Is GetType(TimeSpan) Then Return CType(CObj(TimeSpan.Parse(text)), T)
+            Return CType(Convert.ChangeType(text, dataType), T)
         Else
             Dim serializer As New XmlSerializer(dataType)
 
@@ -233,6 +239,7 @@ Public Class SerializableDictionary2(Of TKey, TValue)
         ' This reads into the current instance rather than creating a new one.
         Dim xmlTextReader As New Global.System.Xml.XmlTextReader(xml, Global.System.Xml.XmlNodeType.Document, Nothing)
         xmlTextReader.XmlResolver = Nothing
+        xmlTextReader.MoveToContent()
 
         Me.ReadXml(xmlTextReader)
         xmlTextReader.Close()
