@@ -855,17 +855,17 @@ Namespace Settings
             ''' </summary>
             Private Function AllowAdd(ByVal name As String, ByVal value As String) As Boolean
                 Dim canAdd As Boolean = False
-                Dim sizeInBytes As Integer = CInt(0)
+                Dim sizeInBytes As Integer = 0
 
                 If Me._currentDataSize < SIZE_LIMIT Then
 
                     If Me._wrappedCollection.Get(name) Is Nothing Then
-                        sizeInBytes = CInt(name.Length * 2)
+                        sizeInBytes = name.Length * 2
                     Else
-                        sizeInBytes = CInt(2)
+                        sizeInBytes = 2
                     End If
 
-                    sizeInBytes = CInt(sizeInBytes + (value.Length * 2))
+                    sizeInBytes = sizeInBytes + (value.Length * 2)
 
                     If (Me._currentDataSize + sizeInBytes) <= SIZE_LIMIT Then
                         Me._currentDataSize += sizeInBytes
@@ -890,8 +890,8 @@ Namespace Settings
                     End If
                 Else    ' replace key/value
                     Dim totalDataSize As Integer = Me._currentDataSize
-                    totalDataSize = CInt(totalDataSize - (oldValue.Length * 2))
-                    Dim newSize As Integer = CInt(totalDataSize + (value.Length * 2))
+                    totalDataSize = totalDataSize - (oldValue.Length * 2)
+                    Dim newSize As Integer = totalDataSize + (value.Length * 2)
 
                     If newSize <= SIZE_LIMIT Then
                         Me._wrappedCollection.Set(name, value)
@@ -991,8 +991,8 @@ Namespace Settings
                         Me._wrappedCollection.Remove(name)
                         ' Mirrors the cost charged when the key was first added, so the running
                         ' total returns to what it was before the add.
-                        Me._currentDataSize = CInt(Me._currentDataSize - (name.Length * 2))
-                        Me._currentDataSize = CInt(Me._currentDataSize - (value.Length * 2))
+                        Me._currentDataSize = Me._currentDataSize - (name.Length * 2)
+                        Me._currentDataSize = Me._currentDataSize - (value.Length * 2)
                     End If
                 End SyncLock
             End Sub
