@@ -54,7 +54,7 @@ Public Class FolderBox : Implements System.ComponentModel.INotifyPropertyChanged
         Set(ByVal value As String)
             ' A null value is stored as is and leaves the box text unchanged, but both change
             ' notifications are still raised.
-            _folder = CStr(value)
+            _folder = value
             If value IsNot Nothing Then
                 txtFolder.Text = Me.CompactString(value)
             End If
