@@ -244,12 +244,12 @@ Public Class JobTests
                 AddHandler failing.Tick,
                     Sub()
                         failing.Stop()
-                        Throw New InvalidOperationException("Job 10 test error")
+                        Throw New InvalidOperationException("Unhandled test error")
                     End Sub
                 failing.Start()
             End Sub,
             Function() reported IsNot Nothing AndAlso main.Visible)
-        Assert.Equal("Job 10 test error", reported)
+        Assert.Equal("Unhandled test error", reported)
         Dim mail = File.ReadAllText(Directory.GetFiles(outbox, "*.eml").Single())
         Assert.Contains("Subject: Error report for ", mail)
         Assert.Contains("Content-Disposition: attachment; filename=""Log.xml""", mail)
