@@ -23,12 +23,7 @@ Public Class Company
     'Shared Resources
     Public Shared ReadOnly Property PanelTypes() As String()
         Get
-            Dim retval() As String = Nothing
-
-            Dim panels() As String = {"T2000", "T8000"}
-            retval = panels
-
-            Return retval
+            Return New String() {"T2000", "T8000"}
         End Get
     End Property
 
