@@ -316,8 +316,8 @@ Public Class Company
         End If
 
         Dim key As String
-        For Each kvp As String In dc.Keys
-            key = "<" & kvp & ">"
+        For Each field As String In dc.Keys
+            key = "<" & field & ">"
             ' Find selects only the first occurrence, so a placeholder written twice is filled
             ' once.
             Dim at As Integer = rtf.Find(key)
@@ -326,14 +326,14 @@ Public Class Company
                 rtf.Select(at, key.Length)
                 ' E-mail values are replaced inside the selection's RTF rather than as plain text.
                 ' The bare key name is replaced in that fragment as well.
-                If kvp.Contains("Email") Then
-                    Dim s As String = rtf.SelectedRtf.Replace(key, dc(kvp))
-                    s = s.Replace(kvp, dc(kvp))
+                If field.Contains("Email") Then
+                    Dim s As String = rtf.SelectedRtf.Replace(key, dc(field))
+                    s = s.Replace(field, dc(field))
                     rtf.SelectedRtf = s
                 Else
                     ' Setting SelectedText replaces the selected placeholder, and the new text
                     ' takes on the selection's formatting.
-                    rtf.SelectedText = dc(kvp)
+                    rtf.SelectedText = dc(field)
                 End If
             End If
         Next
