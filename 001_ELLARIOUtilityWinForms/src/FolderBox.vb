@@ -342,7 +342,7 @@ Public Class FolderBox : Implements System.ComponentModel.INotifyPropertyChanged
         Folder = _text
 
         OnPropertyChanged("Text")
-        OnPropertyChanged("Folder")
+        OnPropertyChanged(FIELD_FOLDER)
 
         UpdateExistence(_text)
 
@@ -416,7 +416,7 @@ Public Class FolderBox : Implements System.ComponentModel.INotifyPropertyChanged
                 txtFolder.Text = _file
                 Me.ValidateChildren()
                 OnPropertyChanged("Text")
-                OnPropertyChanged("Folder")
+                OnPropertyChanged(FIELD_FOLDER)
             End If
         Next
 
