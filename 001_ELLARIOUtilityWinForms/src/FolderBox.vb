@@ -302,11 +302,11 @@ Public Class FolderBox : Implements System.ComponentModel.INotifyPropertyChanged
     Protected Shared Function CompactString(ByVal text As String, ByVal width As Integer, ByVal font As Font, ByVal formatflags As TextFormatFlags) As String
         ' MeasureText with ModifyString rewrites the string it is given in place, so only a
         ' private copy is passed and the caller's string stays untouched.
-        Dim test As String = String.Copy(text)
+        Dim newtext As String = String.Copy(text)
         ' Path ellipsis shortens the middle of the path to fit the given width, and end ellipsis
         ' covers what still does not fit.
-        TextRenderer.MeasureText(test, font, New Size(width, 0), formatflags Or TextFormatFlags.ModifyString)
-        Return test
+        TextRenderer.MeasureText(newtext, font, New Size(width, 0), formatflags Or TextFormatFlags.ModifyString)
+        Return newtext
     End Function
 
     ''' <summary>
