@@ -28,18 +28,18 @@ Public Class DateTimePickerEditor
 
             ' A Nothing value converts to DateTime.MinValue, which the control replaces with the
             ' current time.
-            Dim drd As New DateTimePickerControl(svc, CType(value, DateTime))
+            Dim picker As New DateTimePickerControl(svc, CType(value, DateTime))
 
             ' Blocks until the control calls CloseDropDown or loses focus, so Accepted is read
             ' only after editing ends.
-            svc.DropDownControl(drd)
+            svc.DropDownControl(picker)
 
 
-            If drd.Accepted Then
-                value = drd.Value
+            If picker.Accepted Then
+                value = picker.Value
             End If
 
-            drd.Dispose()
+            picker.Dispose()
 
         End If
 
