@@ -815,9 +815,9 @@ Public Class SimpleSettingsProvider
           Else
 
             ' A null serialized value is stored as an empty string.
-            value = (CStr(IIf(propValue.SerializedValue Is Nothing, _
+            value = CStr(IIf(propValue.SerializedValue Is Nothing, _
               String.Empty, _
-              CStr(propValue.SerializedValue)))).ToString
+              CStr(propValue.SerializedValue)))
             If _userAppSettings.Get(propValue.Name) Is Nothing Then
               _userAppSettings.Add(propValue.Name, value)
             Else
