@@ -798,16 +798,16 @@ Public Class SimpleSettingsProvider
 
     Dim bCommit As Boolean = False
     Dim value As String
-    Dim Property1 As SettingsProperty = Nothing
+    Dim prop As SettingsProperty = Nothing
 
     For Each propValue As SettingsPropertyValue In collection
 
       If propValue.IsDirty Then
 
         'Only save the data if the Value was actually modified
-        Property1 = propValue.Property
+        prop = propValue.Property
 
-        If IsUserScopedSetting(Property1) Then
+        If IsUserScopedSetting(prop) Then
           'Handle any values that differ from the default values
           If propValue.UsingDefaultValue Then
             ' Removing the entry lets later reads fall back to the application's appSettings.
