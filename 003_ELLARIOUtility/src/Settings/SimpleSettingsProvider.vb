@@ -908,9 +908,7 @@ Public Class SimpleSettingsProvider
 
     ' Because the cache was cleared, each call re-reads user.config and unsaved in-memory changes
     ' are dropped.
-    Dim collValues As SettingsPropertyValueCollection = GetValues(collection)
-
-    Return collValues
+    Return GetValues(collection)
 
   End Function
 
