@@ -158,10 +158,10 @@ Namespace Settings
             If Not Me.IsFirstRelease(currentVersion) Then
                 Dim previousVersion As Version = Nothing
 
-                Dim roamingParent As DirectoryInfo = Directory.GetParent(ApplicationUtility.ApplicationInfo.LocalUserAppDataPath)
+                Dim productFolder As DirectoryInfo = Directory.GetParent(ApplicationUtility.ApplicationInfo.LocalUserAppDataPath)
 
-                If roamingParent.Exists Then
-                    Dim siblings As DirectoryInfo() = roamingParent.GetDirectories()
+                If productFolder.Exists Then
+                    Dim siblings As DirectoryInfo() = productFolder.GetDirectories()
 
                     ' The current version's own folder is one of the siblings, so at least two are
                     ' needed for an earlier one to exist.
@@ -181,7 +181,7 @@ Namespace Settings
                 If previousVersion IsNot Nothing Then
                     ' The folder name is rebuilt from the parsed Version, so it must match
                     ' Version.ToString for the path to exist.
-                    previousPath = Path.Combine(Path.Combine(roamingParent.FullName, previousVersion.ToString), CONFIG_USER)
+                    previousPath = Path.Combine(Path.Combine(productFolder.FullName, previousVersion.ToString), CONFIG_USER)
                 End If
             End If
 
@@ -249,9 +249,9 @@ Namespace Settings
         End Function
 
         Private Function GetUserAppSettingsSection(ByVal fileMap As ExeConfigurationFileMap) As AppSettingsSection
-            Dim roamingConfig As System.Configuration.Configuration = Me.GetConfiguration(fileMap)
-            If roamingConfig IsNot Nothing Then
-                Return roamingConfig.AppSettings
+            Dim config As System.Configuration.Configuration = Me.GetConfiguration(fileMap)
+            If config IsNot Nothing Then
+                Return config.AppSettings
             End If
             Return Nothing
         End Function
