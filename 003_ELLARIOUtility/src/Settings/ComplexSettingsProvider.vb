@@ -87,8 +87,8 @@ Namespace Settings
 
         ' Gets the configuration.
         Public Function GetConfiguration() As System.Configuration.Configuration
-            Dim configFile As ExeConfigurationFileMap = Me.GetConfigurationFileMap
-            Return Me.GetConfiguration(configFile)
+            Dim fileMap As ExeConfigurationFileMap = Me.GetConfigurationFileMap
+            Return Me.GetConfiguration(fileMap)
         End Function
 
         ' Gets the configuration.
@@ -244,8 +244,8 @@ Namespace Settings
         End Function
 
         Private Function GetUserAppSettingsSection() As AppSettingsSection
-            Dim configFile As ExeConfigurationFileMap = Me.GetConfigurationFileMap
-            Return Me.GetUserAppSettingsSection(configFile)
+            Dim fileMap As ExeConfigurationFileMap = Me.GetConfigurationFileMap
+            Return Me.GetUserAppSettingsSection(fileMap)
         End Function
 
         Private Function GetUserAppSettingsSection(ByVal fileMap As ExeConfigurationFileMap) As AppSettingsSection
