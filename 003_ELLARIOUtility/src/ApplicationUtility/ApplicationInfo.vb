@@ -77,8 +77,8 @@ Namespace ApplicationUtility
 
         Public Shared ReadOnly Property CompanyName() As String
             Get
-                Dim executingAssembly As Assembly = GetAssembly()
-                Dim attributes() As Object = executingAssembly.GetCustomAttributes(GetType(AssemblyCompanyAttribute), True)
+                Dim asm As Assembly = GetAssembly()
+                Dim attributes() As Object = asm.GetCustomAttributes(GetType(AssemblyCompanyAttribute), True)
                 ' The assembly must carry an AssemblyCompanyAttribute. With none, indexing the
                 ' empty array throws.
                 Dim companyAttribute As AssemblyCompanyAttribute = CType(attributes(0), AssemblyCompanyAttribute)
