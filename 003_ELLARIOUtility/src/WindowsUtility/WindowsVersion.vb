@@ -321,19 +321,19 @@ Public Module WindowsVersion
 		Catch
 		End Try
 
-		If If(winVerString = "", True, False) Then
+		If winVerString = "" Then
 			winVerString = GetWindowsVersionString_Net()
 		End If
 
-		If If(osArchitecture = 0, True, False) Then
+		If osArchitecture = 0 Then
 			osArchitecture = GetOsArchitecture()
 		End If
 
-		If If(winVerString = "", False, True) Then
+		If winVerString <> "" Then
 			ret = winVerString
 
 			' Appends the service pack only when it is non-empty and not "0".
-			If If(If(winVerSp = "", False, True), Not (winVerSp = "0"), False) Then
+			If winVerSp <> "" AndAlso Not (winVerSp = "0") Then
 				ret &= ", " & winVerSp
 			End If
 
