@@ -146,7 +146,7 @@ namespace MelbeLia
               {
                   int length = Connection.Read(ReadBuffer, 0, 5);
                   LogInfo("Sync", true, ReadBuffer, 0, 5);
-                  if (ReadBuffer[0] != 0x5A) // 'Z'
+                  if (ReadBuffer[0] != Command.SyncByte)
                   {
                       return false;
                   }
@@ -422,7 +422,7 @@ namespace MelbeLia
       {
           byte Checksum = 0;
 
-          WriteBuffer[0] = (byte)'Z';
+          WriteBuffer[0] = Command.SyncByte;
           Checksum       += WriteBuffer[0];
           WriteBuffer[1] = command.Code;
           Checksum += WriteBuffer[1];
@@ -447,7 +447,7 @@ namespace MelbeLia
       {
           byte Checksum = 0;
           int nOfs = 0;
-          WriteBuffer[nOfs++] = (byte)'Z';
+          WriteBuffer[nOfs++] = Command.SyncByte;
           Checksum += WriteBuffer[0];
           WriteBuffer[nOfs++] = command.Code;
           Checksum += WriteBuffer[1];
@@ -478,7 +478,7 @@ namespace MelbeLia
       private bool ReadFlash(ushort recordIndex, RecordType recordType)
       {
           byte Checksum = 0;
-          WriteBuffer[0] = (byte)'Z';
+          WriteBuffer[0] = Command.SyncByte;
           Checksum += WriteBuffer[0];
           WriteBuffer[1] = Command.ReadFlashRecord.Code;
           Checksum += WriteBuffer[1];
@@ -504,7 +504,7 @@ namespace MelbeLia
       {
           byte Checksum = 0;
           var i = 0;
-          WriteBuffer[i] = (byte)'Z';
+          WriteBuffer[i] = Command.SyncByte;
           Checksum += WriteBuffer[i++];
 
           WriteBuffer[i] = Command.WriteFlashRecord.Code;
@@ -586,7 +586,7 @@ namespace MelbeLia
           level1Password = "11111111";
           level2Password = "22222222";
 
-          if (LegacyCommand(Command.GetSystemInfo, 0x0200))
+          if (LegacyCommand(Command.GetSystemInfo, Command.SubGetPassword))
           {
               if (Read_Packet(Command.GetSystemInfo.Length, DefaultTimeout))
               {
@@ -666,7 +666,7 @@ namespace MelbeLia
                   } while (totalBytesRead != 7 && retries++ < 3);
                   if (totalBytesRead == 7)
                   {
-                      if (ReadBuffer[0] == (byte)'Z' && ReadBuffer[1] == (byte)'E')
+                      if (ReadBuffer[0] == Command.SyncByte && ReadBuffer[1] == (byte)'E')
                       {
                           return ReadBuffer[3];
                       }
@@ -690,7 +690,7 @@ namespace MelbeLia
               if (Connection.BytesToRead >= 7)
               {
                   Connection.Read(ReadBuffer, 0, 7);
-                  if (ReadBuffer[0] == (byte)'Z' && ReadBuffer[1] == (byte)'E')
+                  if (ReadBuffer[0] == Command.SyncByte && ReadBuffer[1] == (byte)'E')
                   {
                       return ReadBuffer[3];
                   }
@@ -808,12 +808,12 @@ namespace MelbeLia
                   // Only the first byte decides: A5 is success and AA is a panel error. Any other
                   // byte, including a timeout, counts as an error and the write is repeated.
                   if (!Read_Packet(1, Communication.DefaultTimeout)) ReadBuffer[0] = 0;
-                  if (ReadBuffer[0] == 0xA5)
+                  if (ReadBuffer[0] == Command.PanelACK)
                   {
                       //  FACP responded that the operation was successful
                       return true;
                   }
-                  else if (ReadBuffer[0] == 0xAA)
+                  else if (ReadBuffer[0] == Command.PanelNACK)
                   {
                       //  FACP responded with an error
                       async.Error = "The panel reported the operation was not successful.";
@@ -851,7 +851,7 @@ namespace MelbeLia
           {
               if (!Read_Packet(1, DefaultTimeout)) ReadBuffer[0] = 0;
               // The panel acknowledges with a single 'Z'.
-              if (ReadBuffer[0] == 0x5A) // 'Z'
+              if (ReadBuffer[0] == Command.SyncByte)
                   return true;
               return false;
           }
@@ -865,7 +865,7 @@ namespace MelbeLia
           if (LegacyCommand(Command.Reset, 0))
           {
               if (!Read_Packet(1, DefaultTimeout)) ReadBuffer[0] = 0;
-              if (ReadBuffer[0] == 0x5A) // 'Z'
+              if (ReadBuffer[0] == Command.SyncByte)
                   return true;
               return false;
           }
@@ -880,7 +880,7 @@ namespace MelbeLia
           if (LegacyCommand(Command.ManualLoopScan, (ushort)loopNo))
           {
               if (!Read_Packet(1, DefaultTimeout)) ReadBuffer[0] = 0;
-              if (ReadBuffer[0] == 0x5A) // 'Z'
+              if (ReadBuffer[0] == Command.SyncByte)
                   return true;
               return false;
           }
@@ -896,7 +896,7 @@ namespace MelbeLia
           {
               // Allows up to 30 s for a 7-byte reply; only its first byte is checked.
               if (!Read_Packet(7, 30000)) ReadBuffer[0] = 0;
-              if (ReadBuffer[0] == 0x5A) // 'Z'
+              if (ReadBuffer[0] == Command.SyncByte)
                   return true;
               return false;
           }
