@@ -780,10 +780,10 @@ namespace MelbeLia
                 string module = m.Groups["module"].Value;
                 string method = m.Groups["method"].Value;
                 string filename = m.Groups["filename"].Value;
-                string line_yes = m.Groups["line"].Value;
+                string lineNumber = m.Groups["line"].Value;
                 if (st.Length > 0) st.AppendLine();
                 // "col_dummy" fills index 4, because exception stack strings carry no column.
-                st.AppendFormat(string.Format(format, filename, module, method, line_yes, "col_dummy"));
+                st.AppendFormat(string.Format(format, filename, module, method, lineNumber, "col_dummy"));
             }
 
             return st.ToString();
