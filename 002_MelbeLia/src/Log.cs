@@ -756,9 +756,9 @@ namespace MelbeLia
         {
             StringBuilder st = new StringBuilder();
 
-            string pattern2b = "\\W+ at (?<module>.*[.].*)[.](?<method>.*) in .*[\\\\|/](?<filename>.*):line (?<line>\\d+)";
+            string pattern = "\\W+ at (?<module>.*[.].*)[.](?<method>.*) in .*[\\\\|/](?<filename>.*):line (?<line>\\d+)";
 
-            Regex reStackLineParser = new Regex(pattern2b);
+            Regex reStackLineParser = new Regex(pattern);
 
             //Properly handle null values.
             if (stacktrace == null) return "(no stacktrace found)";
@@ -771,7 +771,7 @@ namespace MelbeLia
 
             foreach (string line in frames)
             {
-                Match m = System.Text.RegularExpressions.Regex.Match(line, pattern2b);
+                Match m = System.Text.RegularExpressions.Regex.Match(line, pattern);
                 if (!m.Success)
                 {
                     continue;
