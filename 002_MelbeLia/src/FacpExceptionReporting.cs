@@ -156,7 +156,7 @@ namespace MelbeLia{
             ri.ShowContactTab = true;
             ri.ShowConfigTab = false;
             ri.TitleText = "Error report";
-            bool a = false;
+            bool logAttached = false;
             try{
                 // The target must be configured under the name "DataGridViewLogTarget". A missing
                 // configuration, a missing target or a different type falls into the catch, and
@@ -167,11 +167,11 @@ namespace MelbeLia{
                 t.Export(filename);
                 if (System.IO.File.Exists(filename)){
                     ri.AddFileAttachment(filename);
-                    a = true;
+                    logAttached = true;
                 }
             }catch { }
             // Falls back to the raw log file when the XML export could not be attached.
-            if (!a){
+            if (!logAttached){
                 try{
                     ri.AddFileAttachment(Log.FileName);
                 }catch { }
