@@ -351,8 +351,8 @@ namespace MelbeLia
 
             target.Layout = csvLayout;
 
-            LoggingRule chainsawDetailedRule = new LoggingRule("*", NLog.LogLevel.Trace, target);
-            config.LoggingRules.Add(chainsawDetailedRule);
+            LoggingRule csvRule = new LoggingRule("*", NLog.LogLevel.Trace, target);
+            config.LoggingRules.Add(csvRule);
         }
         #endregion
         #region "Utils"
