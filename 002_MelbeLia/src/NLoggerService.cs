@@ -230,8 +230,8 @@ namespace MelbeLia
             config.AddTarget("rtb", target);
 
             multiTarget.Targets.Add(target);
-            string Layout = "${longdate}|${logger}|${level}|${callsite}|${message}|";
-            string linesLayout = Layout;
+            string baseLayout = "${longdate}|${logger}|${level}|${callsite}|${message}|";
+            string linesLayout = baseLayout;
             // The trailing pipe becomes a trailing tab after the message.
             linesLayout = linesLayout.Replace('|', '\t').Replace("\\", System.Environment.NewLine);
             target.Layout = linesLayout;
@@ -252,7 +252,7 @@ namespace MelbeLia
             multiTarget.Targets.Add(target);
             // The backslash becomes a line break, so the exception details start below the usual
             // columns.
-            linesLayout = Layout + "\\${exception:format=message,type,stacktrace:separator=\n}";
+            linesLayout = baseLayout + "\\${exception:format=message,type,stacktrace:separator=\n}";
             linesLayout = linesLayout.Replace('|', '\t').Replace("\\", System.Environment.NewLine);
             target.Layout = linesLayout;
             target.FormName = "NLog";
