@@ -105,7 +105,7 @@ namespace MelbeLia
             {
                 string[] currentPorts = SerialPort.GetPortNames();
 
-                bool isInitialized = false;
+                bool portsChanged = false;
                 for (int i = 0; i <= currentPorts.Length - 1; i++)
                 {
                     string displayName = GetPortKeyFromName(currentPorts[i]);
@@ -116,7 +116,7 @@ namespace MelbeLia
                     else
                     {
                         Log.Debug("Adding watched port: {0}", displayName);
-                        isInitialized = true;
+                        portsChanged = true;
                         _ports.Add(displayName, true);
                         if (PortConnected != null)
                         {
@@ -143,7 +143,7 @@ namespace MelbeLia
                     else
                     {
                         Log.Debug("Removing watched port: {0}", displayName);
-                        isInitialized = true;
+                        portsChanged = true;
                         _ports.Remove(displayName);
                         if (PortDisconnected != null)
                         {
@@ -153,7 +153,7 @@ namespace MelbeLia
                 }
 
                 // Set only when a port was added or removed, so steady ticks log nothing.
-                if (isInitialized)
+                if (portsChanged)
                 {
                     if (_ports.Keys.Count > 0)
                     {
