@@ -127,13 +127,13 @@ namespace MelbeLia
 
                 // The loop removes entries from _ports, and removing during enumeration of the
                 // same dictionary throws InvalidOperationException, so the loop walks a copy.
-                Dictionary<string, bool> portsToRemove = ClonePortsList(_ports);
-                if (portsToRemove.Count != _ports.Count)
+                Dictionary<string, bool> checkingPorts = ClonePortsList(_ports);
+                if (checkingPorts.Count != _ports.Count)
                 {
-                    Log.Warn("Watching {0} ports, but {1} ports were cloned for disconnection check.", _ports.Count, portsToRemove.Count);
+                    Log.Warn("Watching {0} ports, but {1} ports were cloned for disconnection check.", _ports.Count, checkingPorts.Count);
                 }
 
-                foreach (var p in portsToRemove.Keys)
+                foreach (var p in checkingPorts.Keys)
                 {
                     string displayName = p;
                     if (_ports[displayName])
