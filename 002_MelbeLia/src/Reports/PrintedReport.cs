@@ -203,7 +203,7 @@ namespace MelbeLia.Reports
                 e.HasMorePages = true;
                 while(e.HasMorePages)
                 {
-                    PrintPage2(true, e);
+                    FillPage(true, e);
                 }
                 nNumPages = nPageNo;
                 PrintDocument1.PrinterSettings.MinimumPage = 1;
@@ -213,7 +213,7 @@ namespace MelbeLia.Reports
                 nPageNo    = 1;
             }
             // Draws the first page for real. Later PrintPage events come straight here.
-            PrintPage2(false, e);
+            FillPage(false, e);
         }
 
 
@@ -222,7 +222,7 @@ namespace MelbeLia.Reports
         /// header; the sections get the rest of the margin area. A section that asks for a page
         /// break ends the page even when it is unfinished, and the next page resumes with it.
         /// </summary>
-        private void PrintPage2(bool bPreFlight, PrintPageEventArgs e)
+        private void FillPage(bool bPreFlight, PrintPageEventArgs e)
         {
             bool bDoPrint       = (nNumPages >= 0);
             bool bManualPage    = false;
