@@ -327,13 +327,13 @@ namespace MelbeLia.Reports
                 // The column's alignment wins, then the grid default. If both are NotSet, no case
                 // matches and the box sits at the cell's top-left corner. Example: MiddleCenter in
                 // a cell 22 high and 50 wide puts the box at x 18, y 4.
-                DataGridViewContentAlignment alignmnent = this.DefaultCellStyle.Alignment;
-	            if(alignmnent == DataGridViewContentAlignment.NotSet)
+                DataGridViewContentAlignment alignment = this.DefaultCellStyle.Alignment;
+	            if(alignment == DataGridViewContentAlignment.NotSet)
                 {
-		            alignmnent = oCell.DataGridView.DefaultCellStyle.Alignment;
+		            alignment = oCell.DataGridView.DefaultCellStyle.Alignment;
                 }
                     
-	            switch(alignmnent)
+	            switch(alignment)
                 {
                     case DataGridViewContentAlignment.TopCenter:
                     case DataGridViewContentAlignment.TopLeft:
@@ -354,7 +354,7 @@ namespace MelbeLia.Reports
 			            break;
 		        }
 
-	            switch(alignmnent)
+	            switch(alignment)
                 {
                     case DataGridViewContentAlignment.TopLeft:
                     case DataGridViewContentAlignment.MiddleLeft:
