@@ -185,12 +185,12 @@ namespace MelbeLia
           length = Math.Min(data.Length, length);
           if (hasHeader && length > 5)
           {
-              var ohead = offset + 5;
-              length = Math.Min(length, data.Length - ohead);
+              var dataOffset = offset + 5;
+              length = Math.Min(length, data.Length - dataOffset);
               Log.Info("{0}: {1}\r\n(ASCII): {2}\r\n  (Hex): {3}", msg, 
                                 Hex.ByteToHex(data, offset, 5), 
-                                Hex.BytesToAscii(data, ohead, length), 
-                                Hex.ByteToHex(data, ohead, length));
+                                Hex.BytesToAscii(data, dataOffset, length), 
+                                Hex.ByteToHex(data, dataOffset, length));
           }
           else if (hasHeader)
           {
