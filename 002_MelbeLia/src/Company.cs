@@ -135,8 +135,8 @@ namespace MelbeLia
             // The resource prefix is the first namespace part of "MelbeLia.Company", so
             // "About.rtf" resolves to "MelbeLia.About.rtf". A missing resource yields a null
             // stream.
-            string strFormName = (new Company().GetType()).ToString().Split(new char[] { '.' })[0];
-            string strResource = strFormName + "." + strName;
+            string rootNamespace = (new Company().GetType()).ToString().Split(new char[] { '.' })[0];
+            string strResource = rootNamespace + "." + strName;
             System.IO.Stream imgStream = appAssembly.GetManifestResourceStream(strResource);
             return imgStream;
         }
