@@ -432,7 +432,6 @@ namespace MelbeLia
           Checksum += WriteBuffer[3];
           WriteBuffer[4] = Checksum;
 
-          string str = string.Format("Sent command ({0})", command.Name);
           LogInfo("Sent command", true, WriteBuffer, 0, 5);
 
           return Write_Packet(5);
