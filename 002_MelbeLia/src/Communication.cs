@@ -144,7 +144,7 @@ namespace MelbeLia
           {
               if (Connection.BytesToRead >= 5)
               {
-                  int length = Connection.Read(ReadBuffer, 0, 5);
+                  Connection.Read(ReadBuffer, 0, 5);
                   LogInfo("Sync", true, ReadBuffer, 0, 5);
                   if (ReadBuffer[0] != Command.SyncByte)
                   {
