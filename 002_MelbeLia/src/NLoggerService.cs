@@ -291,7 +291,6 @@ namespace MelbeLia
  
             target.Address = address;
             
-            var chainsawDetailedTarget = target;
             target.IncludeNLogData = true;
             target.Parameters.Add(GetStackParameter());
             target.Parameters.Add(GetExceptionParameter());
