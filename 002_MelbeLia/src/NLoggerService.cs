@@ -82,7 +82,6 @@ namespace MelbeLia
         public static void Initialize()
         {
             LoggingConfiguration config = new LoggingConfiguration();
-            SplitGroupTarget multitarget = new SplitGroupTarget();
 
             MappedDiagnosticsContext.Set("user", "test");
 
