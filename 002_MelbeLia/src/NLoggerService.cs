@@ -129,7 +129,7 @@ namespace MelbeLia
         #region "Data Grid View"
         public static void CreateDgvTarget()
         {
-            DataGridViewTarget target = Log.FindTargetByName<DataGridViewTarget>("DataGridViewLogTarget");
+            Log.FindTargetByName<DataGridViewTarget>("DataGridViewLogTarget");
 
         }
         /// <summary>
