@@ -758,8 +758,6 @@ namespace MelbeLia
 
             string pattern = "\\W+ at (?<module>.*[.].*)[.](?<method>.*) in .*[\\\\|/](?<filename>.*):line (?<line>\\d+)";
 
-            Regex reStackLineParser = new Regex(pattern);
-
             //Properly handle null values.
             if (stacktrace == null) return "(no stacktrace found)";
 
