@@ -96,9 +96,7 @@ namespace MelbeLia
                 // null and the lookup repeats on the next call.
                 if (_target == null)
                 {
-                    NLog.Targets.Target target = null;
-                    target = (NLog.Targets.Target) NLog.LogManager.Configuration.FindTargetByName(ObjectNames.ApplicationLog);
-                    _target = (NLog.Targets.Wrappers.SplitGroupTarget) target;
+                    _target = (NLog.Targets.Wrappers.SplitGroupTarget) NLog.LogManager.Configuration.FindTargetByName(ObjectNames.ApplicationLog);
                 }
                 return _target;
             }
