@@ -593,8 +593,7 @@ namespace MelbeLia
 
         internal static T FindTargetByName<T>(string name) where T : NLog.Targets.Target
         {
-            NLog.Targets.Target target = null;
-            target = (NLog.Targets.Target) NLog.LogManager.Configuration.FindTargetByName(name);
+            NLog.Targets.Target target = NLog.LogManager.Configuration.FindTargetByName(name);
 
             if (target == null)
             {
