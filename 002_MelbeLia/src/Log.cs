@@ -192,8 +192,7 @@ namespace MelbeLia
             NLog.LogEventInfo ev = new NLog.LogEventInfo(level, ObjectNames.ApplicationLog, msg);
             ev.Message = "EXCEPTION: " + ev.Message;
 
-            string stack = "";
-            stack = GetInnerExceptions(ex);
+            string stack = GetInnerExceptions(ex);
             // LogEventDataTable.AddProperties looks for the key "exception-stack". TrimEnd with an
             // empty array trims white space, which drops the trailing newline left by AppendLine.
             ev.Properties["exception-stack"] = stack.TrimEnd(new char[] { });
