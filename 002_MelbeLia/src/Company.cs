@@ -37,9 +37,8 @@ namespace MelbeLia
         {
             get
             {
-                string[] PanelTypes = null;
                     // A new array on every call, so a caller that changes it affects no one else.
-                    return PanelTypes = new string[] { "T2000", "T8000" };
+                    return new string[] { "T2000", "T8000" };
             }
         }
 
