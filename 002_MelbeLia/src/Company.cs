@@ -136,8 +136,7 @@ namespace MelbeLia
             // stream.
             string rootNamespace = (new Company().GetType()).ToString().Split(new char[] { '.' })[0];
             string strResource = rootNamespace + "." + strName;
-            System.IO.Stream imgStream = appAssembly.GetManifestResourceStream(strResource);
-            return imgStream;
+            return appAssembly.GetManifestResourceStream(strResource);
         }
 
         private static System.IO.Stream GetEmbeddedResource(System.Reflection.Assembly assy, string ns, string strName)
