@@ -177,10 +177,6 @@ namespace MelbeLia
 
             try
             {
-                System.Reflection.Assembly appAssembly = System.Reflection.Assembly.GetAssembly(typeof(Company));
-
-                Array arr = GetListOfEmbeddedResources(appAssembly);
-
                 // A missing resource passes a null stream to Icon, which raises an
                 // ArgumentException that is rethrown with the resource name.
                 icon = new System.Drawing.Icon(GetEmbeddedResource(strName));
