@@ -23,7 +23,6 @@ namespace MelbeLia
 
 		private void Form_Shown( object sender, EventArgs e )
 		{
-			var embeddedResources = Company.GetListOfEmbeddedResources( Assembly.GetExecutingAssembly() );
 			Icon = Company.Icon;
 			if ( !DesignMode )
 				// Needed so the form only shows up once on the task bar
