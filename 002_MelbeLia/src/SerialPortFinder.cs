@@ -1,7 +1,6 @@
 using System;
 using System.IO.Ports;
 using Microsoft.Win32;
-using System.Security.Permissions;
 using System.Collections;
 using System.Windows.Forms;
 
@@ -123,8 +122,6 @@ public class SerialPortFinder
       portstr = "";
 
       // device driver info is stored in the HKEY_LOCAL_MACHINE\HARDWARE\DEVICEMAP\SERIALCOMM subkey of the Regkey
-      RegistryPermission r = new RegistryPermission(RegistryPermissionAccess.Read, "HARDWARE\\\\DEVICEMAP\\\\SERIALCOMM");
-
       try
       {
          // get the device info from HKEY_LOCAL_MACHINE\HARDWARE\DEVICEMAP\SERIALCOMM
@@ -180,8 +177,6 @@ public class SerialPortFinder
 
         //  default value
         portstr = "";
-
-        RegistryPermission r = new RegistryPermission(RegistryPermissionAccess.Read, "Enum\\\\FTDIBUS");
 
         ArrayList fnames = new ArrayList();
 
