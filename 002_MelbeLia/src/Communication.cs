@@ -552,8 +552,7 @@ namespace MelbeLia
 
           if (Read_Packet(Command.GetFirmwareInfo.Length, DefaultTimeout))
           {
-              var fw = new FirmwareInfo(ReadBuffer);
-              return fw;
+              return new FirmwareInfo(ReadBuffer);
           }
 
           return FirmwareInfo.Empty;
