@@ -69,8 +69,7 @@ namespace MelbeLia
             // than 3 bytes, Version stays null. A null array throws.
             if (data.Length >= 3)
             {
-                Version version = new Version(data[0], data[1], data[2]);
-                Version = version;
+                Version = new Version(data[0], data[1], data[2]);
             }
 
             // Byte 3 is the platform code. Without it, Platform stays 0 and Model keeps its
