@@ -35,14 +35,11 @@ namespace MelbeLia
             Icon = Company.Icon;
             Text = TAB_TITLE;
 
-            DataGridViewTarget target = null;
-            target = Log.FindTargetByName<DataGridViewTarget>("DataGridViewLogTarget");
-
-            _target = target;
+            _target = Log.FindTargetByName<DataGridViewTarget>("DataGridViewLogTarget");
             // This throws if no NLog target named "DataGridViewLogTarget" exists, since
             // FindTargetByName then returns null. The grid must bind after bnd has its source, so
             // its columns exist before SetUpGridColumns looks them up by name.
-            bnd.DataSource = target.BindingSource;
+            bnd.DataSource = _target.BindingSource;
             dgv.DataSource = bnd;
             SetUpGridColumns();
             // This applies the designer defaults at once: Fatal, Error, Warn and Info are checked,
