@@ -196,8 +196,7 @@ namespace MelbeLia
             var logEvent = row.LogEventInfo;
             if (logEvent == null)
                 return "";
-            var renderedText = _target.Layout.Render(logEvent);
-            return renderedText;
+            return _target.Layout.Render(logEvent);
         }
 
         /// <summary>
