@@ -181,9 +181,8 @@ namespace MelbeLia{
             // closes.
             if (_shell != null && _shell.InvokeRequired){
                 ExceptionReport er = new ExceptionReport(reporter, e);
-                Thread thread = null;
                 ThreadStart st = new ThreadStart(er.Show);
-                thread = new System.Threading.Thread(st);
+                Thread thread = new System.Threading.Thread(st);
                 thread.SetApartmentState(ApartmentState.STA);
                 thread.Start();
                 while(thread.IsAlive){
