@@ -77,8 +77,7 @@ namespace MelbeLia.Reports
             {    //Load default into something
                 _type = typeof(DataGridViewTextBoxColumn);
             }
-            DataGridViewColumn col = null;
-            col =(DataGridViewColumn) Activator.CreateInstance(_type);
+            DataGridViewColumn col = (DataGridViewColumn) Activator.CreateInstance(_type);
             this.CellTemplate = col.CellTemplate;
         }
         /// <summary>
