@@ -144,7 +144,7 @@ namespace MelbeLia.Reports
                 lastRight = rect.X;
             }
 
-            RectangleF rectAdjusted = new RectangleF(rect.Left, rect.Top, rect.Width, Math.Max(rect.Height,(float) oCell.OwningRow.Height));
+            RectangleF rectAdjusted = new RectangleF(rect.Left, rect.Top, rect.Width, Math.Max(rect.Height, oCell.OwningRow.Height));
             if(rectAdjusted.X != lastRight)
             {
                 rectAdjusted.Width += rectAdjusted.X - lastRight;
