@@ -839,7 +839,7 @@ namespace MelbeLia
           byte[] TimeBCD = new byte[5];
           // Only the last two digits of the year are sent, e.g. 2031 gives 31. Seconds are not
           // sent.
-          TimeBCD[0] = Command.Num2BCD((byte)(dateTime.Year % 100)); ;
+          TimeBCD[0] = Command.Num2BCD((byte)(dateTime.Year % 100));
           TimeBCD[1] = Command.Num2BCD((byte)dateTime.Month);
           TimeBCD[2] = Command.Num2BCD((byte)dateTime.Day);
           TimeBCD[3] = Command.Num2BCD((byte)dateTime.Hour);
