@@ -8,7 +8,7 @@ namespace MelbeLia.Reports
     /// </summary>
     public class PrintedReportCell:DataGridViewCell
     {
-        #region Static methodsGetStringFormat(DataGridViewCell cell)
+        #region Static methods
         /// <summary>
         /// Uses the inherited style, so column, row and grid defaults apply. The caller owns the
         /// returned StringFormat and should dispose it.
