@@ -2,7 +2,6 @@ using System;
 using System.Text;
 
 using MelbeLia;
-using LogDebug = System.Diagnostics.Debug;
 
 namespace FacpListening
 {
