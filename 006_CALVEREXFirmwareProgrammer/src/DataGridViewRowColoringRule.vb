@@ -64,16 +64,16 @@ Public Class DataGridViewRowColoringRule
     Public Sub New()
     End Sub
 
-    Public Sub New(ByVal condition__1 As String, ByVal fontColor__2 As String, ByVal backColor As String, ByVal fontStyle As FontStyle)
-        Condition = condition__1
-        FontColor = fontColor__2
+    Public Sub New(ByVal condition As String, ByVal fontColor As String, ByVal backColor As String, ByVal fontStyle As FontStyle)
+        Me.Condition = condition
+        Me.FontColor = fontColor
         BackgroundColor = backColor
         Style = fontStyle
     End Sub
 
-    Public Sub New(ByVal condition__1 As String, ByVal fontColor__2 As String, ByVal backColor As String)
-        Condition = condition__1
-        FontColor = fontColor__2
+    Public Sub New(ByVal condition As String, ByVal fontColor As String, ByVal backColor As String)
+        Me.Condition = condition
+        Me.FontColor = fontColor
         BackgroundColor = backColor
         Style = FontStyle.Regular
     End Sub

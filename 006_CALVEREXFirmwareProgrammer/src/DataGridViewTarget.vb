@@ -317,12 +317,12 @@ Public NotInheritable Class DataGridViewTarget : Inherits TargetWithLayout
     ''' The literal "Empty" selects the supplied default color. This matches the default of the
     ''' rules' color properties.
     ''' </summary>
-    Private Function GetColorFromString(ByVal color__1 As String, ByVal defaultColor As Color) As Color
-        If color__1 = "Empty" Then
+    Private Function GetColorFromString(ByVal colorName As String, ByVal defaultColor As Color) As Color
+        If colorName = "Empty" Then
             Return defaultColor
         End If
 
-        Dim c As Color = Color.FromName(color__1)
+        Dim c As Color = Color.FromName(colorName)
         If c = Color.Empty Then
             Return defaultColor
         End If

@@ -16,7 +16,7 @@ Friend Class Startup
 
 
     <STAThread()> _
-    Public Shared Sub Main(arguments__1 As String())
+    Public Shared Sub Main(args As String())
 
         Console.WriteLine("CloseSplash")
 
@@ -28,16 +28,16 @@ Friend Class Startup
 
         End If
 
-        Arguments = arguments__1
+        Arguments = args
 
         ' Options must be registered before ParseCommandLine so the parser recognises them.
         CommandLineParser.Options.Add("dev")
         CommandLineParser.Options.Add("filename", True)
         CommandLineParser.Options.Add("no-gui", False)
 
-        CommandLineParser.ParseCommandLine(arguments__1)
+        CommandLineParser.ParseCommandLine(args)
 
-        Dim cmdArgs As String = String.Join(" ", arguments__1)
+        Dim cmdArgs As String = String.Join(" ", args)
 
         ' Registers for restart with the same arguments, joined by single spaces, so a restart
         ' repeats this command line.
