@@ -898,7 +898,7 @@ Public Class TargetC8051F130Bootloader
         usbAddress = "0"
         Dim configFile As String = """"""
 
-        ' BUG #90. Check SiliconLabs Utility Version
+        ' Check SiliconLabs Utility Version
         cmd = New ShellCommand(Me.BootLoaderUtilityPath)
         cmd.Arguments = ""
         cmd.Message = "Checking version of utility..."
