@@ -242,14 +242,14 @@ Public Class ChipLoader
 			checksum = target.GetChecksumTotal().ToString("X4")
 			hexfile.Checksum = checksum
 			_box.Display("Chksum: " & vbTab)
-			_box.Display(MessageTypeBold, $"{checksum}")
+			_box.Display(MessageTypeBold, checksum)
 		End If
 
 		If detectCrc Then
 			Dim crc As String = target.GetCrcTotal().ToString("X4")
 			hexfile.Crc = crc
 			_box.Display("CRC: " & vbTab)
-			_box.Display(MessageTypeBold, $"{crc}")
+			_box.Display(MessageTypeBold, crc)
 		End If
 
 		' The range text comes from target.Chip, not from the chip argument.

@@ -399,7 +399,7 @@ Public Class ChipMemory
             ' to 50, the text is treated as repeated and the version line is searched again in the
             ' collapsed form. With empty text the ratio is NaN, the comparison is false, and match
             ' stays "".
-            If (CDbl(removedRepeats.Length) / CDbl(allText.Length) < 0.55) Then  'Assume atleast half the firmware is text if exists
+            If (removedRepeats.Length / allText.Length < 0.55) Then  'Assume atleast half the firmware is text if exists
                 hasRepeatedFirmwareText = True
                 allText = System.Text.RegularExpressions.Regex.Replace(allText, "4??(.)4+?", "$1", System.Text.RegularExpressions.RegexOptions.Multiline)
                 match = System.Text.RegularExpressions.Regex.Match(allText, "[a-zA-Z\xA9][\s\!-\~\xA9]*\d{1,2}\.\d{1,2}(\.\d+){0,1}\s").Value

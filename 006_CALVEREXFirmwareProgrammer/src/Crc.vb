@@ -85,7 +85,7 @@ Public Class Crc
     Public Sub Add(ByVal ch As Integer)
         Dim topbit As Long
         Dim i As Integer
-        Dim lng As Long = CLng(ch)
+        Dim lng As Long = ch
         topbit = bitmask(_width - 1)
 
         If _reflectIn Then

@@ -138,9 +138,7 @@ Public Class MessageTypes
     ''' </summary>
     Private Shared Function GetMessageTypesArray() As Array
 
-        Return CType(
-            New IMessageType() {_normal, _success, _help, _warning, _error, _incoming, _outgoing},
-             Array)
+        Return New IMessageType() {_normal, _success, _help, _warning, _error, _incoming, _outgoing}
 
     End Function
 

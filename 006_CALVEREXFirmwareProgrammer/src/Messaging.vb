@@ -232,7 +232,7 @@ Public Class MessageType
         Else
             newFamily = If(_family Is Nothing, fontPrototype.FontFamily, _family)
             ' Comparing a Single with Nothing tests for 0, so a size of 0 counts as unset.
-            newSize = If(_size = Nothing, CType(fontPrototype.Size, Single), CType(_size, Single))
+            newSize = If(_size = Nothing, fontPrototype.Size, _size)
             newStyle = If(Not _isStyleExplicit, fontPrototype.Style, _style)
         End If
 

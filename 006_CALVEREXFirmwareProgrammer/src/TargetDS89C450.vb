@@ -98,7 +98,7 @@ Public Class TargetDS89C450
         ' Sends character code 3 (ASCII ETX, Ctrl-C). Identifier is inserted into the patterns
         ' unescaped, so any regex characters in it act as pattern syntax.
         Dim connectCommand As Command = New Command( _
-            CStr(Convert.ToChar(3)), _
+            Convert.ToChar(3), _
             String.Format(".*{0}.*\n\>.*", Identifier), _
             "(\s|.)*>.*", _
             String.Format("\s*{0}.*", Identifier), _

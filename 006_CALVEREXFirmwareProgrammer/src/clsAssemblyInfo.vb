@@ -4,7 +4,7 @@ Imports System.Reflection
 Public Class clsAssemblyInfo
     Public Shared ReadOnly Property Company() As String
         Get
-            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyCompanyAttribute)), AssemblyCompanyAttribute).Company.ToString
+            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyCompanyAttribute)), AssemblyCompanyAttribute).Company
         End Get
     End Property
     Public Shared ReadOnly Property Version() As String
@@ -15,27 +15,27 @@ Public Class clsAssemblyInfo
     End Property
     Public Shared ReadOnly Property Copyright() As String
         Get
-            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyCopyrightAttribute)), AssemblyCopyrightAttribute).Copyright.ToString
+            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyCopyrightAttribute)), AssemblyCopyrightAttribute).Copyright
         End Get
     End Property
     Public Shared ReadOnly Property Description() As String
         Get
-            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyDescriptionAttribute)), AssemblyDescriptionAttribute).Description.ToString
+            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyDescriptionAttribute)), AssemblyDescriptionAttribute).Description
         End Get
     End Property
     Public Shared ReadOnly Property Product() As String
         Get
-            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyProductAttribute)), AssemblyProductAttribute).Product.ToString
+            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyProductAttribute)), AssemblyProductAttribute).Product
         End Get
     End Property
     Public Shared ReadOnly Property Title() As String
         Get
-            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyTitleAttribute)), AssemblyTitleAttribute).Title.ToString
+            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyTitleAttribute)), AssemblyTitleAttribute).Title
         End Get
     End Property
     Public Shared ReadOnly Property Trademark() As String
         Get
-            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyTrademarkAttribute)), AssemblyTrademarkAttribute).Trademark.ToString
+            Return CType(Attribute.GetCustomAttribute(System.Reflection.Assembly.GetExecutingAssembly, GetType(System.Reflection.AssemblyTrademarkAttribute)), AssemblyTrademarkAttribute).Trademark
         End Get
     End Property
 End Class

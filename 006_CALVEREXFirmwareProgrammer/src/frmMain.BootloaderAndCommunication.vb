@@ -478,7 +478,7 @@ Partial Public Class frmMain
                             pbar.Value = _numBytesReceived
                         End If
 
-                        Dim sbt As String = String.Format("{0}/{1}", CInt(_numBytesReceived), CInt(_numBytesTotal))
+                        Dim sbt As String = String.Format("{0}/{1}", _numBytesReceived, _numBytesTotal)
                         ' UserState is the worker argument. Program updates the program label, and
                         ' any other type updates the verify label.
                         If CType(e.UserState, ProgrammingType) = ProgrammingType.Program Then

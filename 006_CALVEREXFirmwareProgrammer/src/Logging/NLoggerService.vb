@@ -41,10 +41,10 @@ Public Class NLoggerService
                 ' disabled. Example: setting Info keeps Info, Warn, Error and Fatal and turns off
                 ' Trace and Debug.
                 For levelOrdinal As LogLevel = LogLevel.Trace To LogLevel.Fatal
-                    If CInt(levelOrdinal) >= CInt(value) Then
-                        rule.EnableLoggingForLevel(NLog.LogLevel.FromOrdinal(CInt(levelOrdinal)))
+                    If levelOrdinal >= value Then
+                        rule.EnableLoggingForLevel(NLog.LogLevel.FromOrdinal(levelOrdinal))
                     Else
-                        rule.DisableLoggingForLevel(NLog.LogLevel.FromOrdinal(CInt(levelOrdinal)))
+                        rule.DisableLoggingForLevel(NLog.LogLevel.FromOrdinal(levelOrdinal))
                     End If
                 Next
             Next
@@ -452,7 +452,7 @@ Public Class NLoggerService
         ' number part.
         Dim sb As New StringBuilder(String.Format("{0:#,###}", size))
         sb.Append(" (")
-        sb.Append(Formatting.FileSize.FormatBytes(CDbl(size)))
+        sb.Append(Formatting.FileSize.FormatBytes(size))
         sb.Append(")")
         Return sb.ToString
     End Function
