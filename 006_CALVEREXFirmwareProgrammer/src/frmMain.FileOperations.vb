@@ -352,18 +352,18 @@ Partial Public Class frmMain
                 .InitialDirectory = IO.Path.GetDirectoryName(txtBLPath.Text)
                 ' Only the file name FlashUtilCL.exe is suggested. The folder comes from
                 ' InitialDirectory.
-                .FileName = IO.Path.GetFileName("C:\SiLabs\MCU\Utilities\FLASH Programming\Static Programmers\Command-Line\FlashUtilCL.exe")
+                .FileName = IO.Path.GetFileName(TargetC8051F130Bootloader.DefaultBootLoaderUtilityPath)
 
             ElseIf IO.Directory.Exists(txtBLPath.Text) Then
                 .InitialDirectory = txtBLPath.Text
-                .FileName = IO.Path.GetFileName("C:\SiLabs\MCU\Utilities\FLASH Programming\Static Programmers\Command-Line\FlashUtilCL.exe")
+                .FileName = IO.Path.GetFileName(TargetC8051F130Bootloader.DefaultBootLoaderUtilityPath)
 
             Else
                 ' When txtBLPath is neither an existing file nor an existing folder, the target's
                 ' guessed path is used if that file exists.
                 .FileName = blTarget.GuessDefaultBootloaderPath
                 If Not IO.File.Exists(.FileName) Then
-                    .FileName = IO.Path.GetFileName("C:\SiLabs\MCU\Utilities\FLASH Programming\Static Programmers\Command-Line\FlashUtilCL.exe")
+                    .FileName = IO.Path.GetFileName(TargetC8051F130Bootloader.DefaultBootLoaderUtilityPath)
                 End If
             End If
 
