@@ -83,7 +83,7 @@ Public Class TargetManager
 
         ' The limit is 1,048,576 bytes. Ignore falls through and returns Ignore, so the caller
         ' still loads the file.
-        If fileLength > 1024 * 1024 Then
+        If fileLength > Formatting.FileSize.MB Then
             sMsg = "This file is most likely too large to be an Intel hex file suitable for programming." & Chr(13) + Chr(10) _
                 & Chr(13) + Chr(10)
             dr = MessageBox.Show(sMsg, appName, _

@@ -507,7 +507,7 @@ Partial Public Class frmMain
         Dim filelen As Long = fi.Length
         ' 1024 * 1024 = 1,048,576 bytes. Larger files need Ignore to load. Abort or Retry is
         ' passed back to OpenFiles.
-        If filelen > 1024 * 1024 Then
+        If filelen > Formatting.FileSize.MB Then
             'warn about large file
             sMessage = "This file is most likely too large to be an Intel hex file suitable for programming." _
                        & vbNewLine & vbNewLine
