@@ -54,7 +54,7 @@ Public Class DataGridViewTargetView
         Me.Text = TAB_TITLE
 
         ' The named target must exist in the NLog configuration; the grid is bound to its rows.
-        Me._target = Log.FindTargetByName(Of DataGridViewTarget)("DataGridViewLogTarget")
+        Me._target = Log.FindTargetByName(Of DataGridViewTarget)(Constants.ObjectNames.DataGridViewLogTarget)
         Me.bnd.DataSource = _target.BindingSource
         Me.dgv.DataSource = bnd
 

@@ -149,7 +149,7 @@ Public Class ExceptionReporting
         Try
             ' The existing file is deleted first, so finding the file after Export means this
             ' export wrote it.
-            Dim target As DataGridViewTarget = LogManager.Configuration.FindTargetByName("DataGridViewLogTarget")
+            Dim target As DataGridViewTarget = LogManager.Configuration.FindTargetByName(Constants.ObjectNames.DataGridViewLogTarget)
             Dim filename As String = target.Filename
             If IO.File.Exists(filename) Then IO.File.Delete(filename)
             target.Export(filename)

@@ -105,7 +105,7 @@ Public Class Log
         Get
             ' Created on first use and then reused.
             If _logger Is Nothing Then
-                _logger = LogManager.GetLogger("ApplicationLog")
+                _logger = LogManager.GetLogger(Constants.ObjectNames.ApplicationLog)
             End If
             Return _logger
         End Get
@@ -117,7 +117,7 @@ Public Class Log
                 ' If the configured target has a different type, the cast throws
                 ' InvalidCastException. If the target is not found, _target stays Nothing and the
                 ' lookup repeats on the next call.
-                Dim found As Targets.Target = LogManager.Configuration.FindTargetByName("ApplicationLog")
+                Dim found As Targets.Target = LogManager.Configuration.FindTargetByName(Constants.ObjectNames.ApplicationLog)
                 _target = CType(found, SplitGroupTarget)
             End If
             Return _target
@@ -174,7 +174,7 @@ Public Class Log
     Private Shared Sub LogExceptionStackEvent(level As NLog.LogLevel, msg As String, ex As Exception)
         GuardExceptionStackItemFormat()
 
-        Dim e As New LogEventInfo(level, "ApplicationLog", msg)
+        Dim e As New LogEventInfo(level, Constants.ObjectNames.ApplicationLog, msg)
 
         ' The prefix marks exception events in the message text itself.
         e.Message = "EXCEPTION: " + e.Message
@@ -191,7 +191,7 @@ Public Class Log
     Private Shared Sub LogStackEvent(level As NLog.LogLevel, msg As String, Optional frames As Integer = -1)
         GuardStackItemFormat()
 
-        Dim e As New LogEventInfo(level, "ApplicationLog", msg)
+        Dim e As New LogEventInfo(level, Constants.ObjectNames.ApplicationLog, msg)
         Dim stack As String = GetStackTrace(_stackItemFormat, frames)
 
         e.Properties("stack") = stack.TrimEnd()
@@ -744,7 +744,7 @@ Public Class Log
         ' Attempt to create the temp log file.
         Try
             ' Get the file to be attached by the email.
-            Dim dgvTarget As DataGridViewTarget = CType(LogManager.Configuration.FindTargetByName("DataGridViewLogTarget"), DataGridViewTarget)
+            Dim dgvTarget As DataGridViewTarget = CType(LogManager.Configuration.FindTargetByName(Constants.ObjectNames.DataGridViewLogTarget), DataGridViewTarget)
             ' Store the file path.
             filePath = dgvTarget.FileName
 

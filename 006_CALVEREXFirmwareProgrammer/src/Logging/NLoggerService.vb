@@ -61,7 +61,7 @@ Public Class NLoggerService
         Get
             ' The logger is looked up by name on every call rather than taken from the field, so
             ' it always follows the current configuration.
-            Return GetLogger("ApplicationLog")
+            Return GetLogger(Constants.ObjectNames.ApplicationLog)
         End Get
     End Property
 
@@ -86,7 +86,7 @@ Public Class NLoggerService
 
         AddCsvFileTarget(config, multiTarget)
 
-        config.AddTarget("ApplicationLog", multiTarget)
+        config.AddTarget(Constants.ObjectNames.ApplicationLog, multiTarget)
         ' The colons in the time format are escaped so NLog does not read them as parameter
         ' separators.
         consoleTarget.Layout = "${mdc:user} ${date:format=HH\:mm\:ss} ${callsite} ${message} ${exception:format=message,type,stacktrace}"
@@ -102,7 +102,7 @@ Public Class NLoggerService
         ' these targets. The reconfigure call at the end updates loggers that were created
         ' earlier.
         LogManager.Configuration = config
-        _logger = LogManager.GetLogger("ApplicationLog")
+        _logger = LogManager.GetLogger(Constants.ObjectNames.ApplicationLog)
         Try
             Dim ip As Net.NetworkInformation.IPGlobalProperties = Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties
 
@@ -132,7 +132,7 @@ Public Class NLoggerService
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function GetApplicationLogger() As Logger
-        Return LogManager.GetLogger("ApplicationLog")
+        Return LogManager.GetLogger(Constants.ObjectNames.ApplicationLog)
     End Function
 
     ''' <summary>
@@ -156,12 +156,12 @@ Public Class NLoggerService
     ''' <remarks></remarks>
     Public Shared Sub ShowDgvTarget()
         ' This expects the grid target registered under this name by AddDgvTarget.
-        Dim target As DataGridViewTarget = Log.FindTargetByName(Of DataGridViewTarget)("DataGridViewLogTarget")
+        Dim target As DataGridViewTarget = Log.FindTargetByName(Of DataGridViewTarget)(Constants.ObjectNames.DataGridViewLogTarget)
         target.View.Show()
     End Sub
 
     Public Shared Sub CloseDgvTarget()
-        Dim target As DataGridViewTarget = Log.FindTargetByName(Of DataGridViewTarget)("DataGridViewLogTarget")
+        Dim target As DataGridViewTarget = Log.FindTargetByName(Of DataGridViewTarget)(Constants.ObjectNames.DataGridViewLogTarget)
         target.View.Close()
     End Sub
 
@@ -188,7 +188,7 @@ Public Class NLoggerService
     Public Shared Sub AddDgvTarget(config As LoggingConfiguration, multitarget As SplitGroupTarget)
         Try
             Dim dgvTarget As New DataGridViewTarget()
-            config.AddTarget("DataGridViewLogTarget", dgvTarget)
+            config.AddTarget(Constants.ObjectNames.DataGridViewLogTarget, dgvTarget)
             ' The group is only a collection point. The target reaches loggers through the rule
             ' added to the configuration.
             multitarget.Targets.Add(dgvTarget)
