@@ -216,8 +216,8 @@ Public Class CommPortControl
 
     Private Sub cboBaud_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles cboBaud.KeyPress
 
-        If e.KeyChar = Convert.ToChar(13) Then
-            e.KeyChar = Convert.ToChar(9)
+        If e.KeyChar = ControlChars.Cr Then
+            e.KeyChar = ControlChars.Tab
             ' This uses a separate CancelEventArgs, so a rejected value only shows the message and
             ' leaves _lastValidated unchanged for Escape.
             Dim ce As New System.ComponentModel.CancelEventArgs

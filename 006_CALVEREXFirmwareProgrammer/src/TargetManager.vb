@@ -72,7 +72,7 @@ Public Class TargetManager
         Dim dr As DialogResult = DialogResult.OK
 
         If Not IO.File.Exists(sFile) Then
-            sMsg = "File not found " & Chr(13) + Chr(10) + sFile
+            sMsg = "File not found " & ControlChars.CrLf + sFile
             dr = MessageBox.Show(sMsg, appName, _
                 MessageBoxButtons.RetryCancel, MessageBoxIcon.Information)
             Return dr
@@ -84,8 +84,8 @@ Public Class TargetManager
         ' The limit is 1,048,576 bytes. Ignore falls through and returns Ignore, so the caller
         ' still loads the file.
         If fileLength > Formatting.FileSize.MB Then
-            sMsg = "This file is most likely too large to be an Intel hex file suitable for programming." & Chr(13) + Chr(10) _
-                & Chr(13) + Chr(10)
+            sMsg = "This file is most likely too large to be an Intel hex file suitable for programming." & ControlChars.CrLf _
+                & ControlChars.CrLf
             dr = MessageBox.Show(sMsg, appName, _
                 MessageBoxButtons.AbortRetryIgnore, MessageBoxIcon.Information)
             If dr <> DialogResult.Ignore Then Return dr

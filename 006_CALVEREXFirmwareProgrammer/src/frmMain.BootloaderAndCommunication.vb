@@ -306,8 +306,8 @@ Partial Public Class frmMain
         End If
 
         Dim msg As String = "Exception: " & e.Message _
-                & Chr(13) & Chr(10) & "Module: " & moduleName _
-                & Chr(13) & Chr(10) & "Method: " & e.TargetSite.Name
+                & ControlChars.CrLf & "Module: " & moduleName _
+                & ControlChars.CrLf & "Method: " & e.TargetSite.Name
 
         Dim caption As String = "Unexpected Exception"
 

@@ -23,7 +23,7 @@ Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
     Private Shared vbNewLine As String = System.Environment.NewLine
-    Private Shared vbTab As Char = Convert.ToChar(9)
+    Private Shared vbTab As Char = ControlChars.Tab
     Private Shared MessageTypeBold As New MessageType(Color.Black, FontStyle.Bold)
 
     ''' <summary>

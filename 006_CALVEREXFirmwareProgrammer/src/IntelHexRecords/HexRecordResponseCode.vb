@@ -173,7 +173,7 @@ Public Class HexRecordResponseCode
             ' Remaining \n pairs become CR LF before {response} is filled in, so a \n inside the
             ' response text stays as it is. For example, "\nBad: {response}" with response E1
             ' shows "Bad: E1" after the line check.
-            displayText = displayText.Replace("\n", Chr(13) & Chr(10))
+            displayText = displayText.Replace("\n", ControlChars.CrLf)
             displayText = displayText.Replace("{response}", response)
 
             box.Display(type, displayText)

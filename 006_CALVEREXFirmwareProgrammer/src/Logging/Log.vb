@@ -672,10 +672,10 @@ Public Class Log
         End If
 
         ' Stacktrace preprocessing.
-        stacktrace = stacktrace.Replace(Environment.NewLine, System.Convert.ToChar(13))
+        stacktrace = stacktrace.Replace(Environment.NewLine, ControlChars.Cr)
 
         ' Lines in a array.
-        Dim lines As List(Of String) = New List(Of String)(stacktrace.Split(System.Convert.ToChar(13)))
+        Dim lines As List(Of String) = New List(Of String)(stacktrace.Split(ControlChars.Cr))
 
         ' Evaluate all lines.
         For Each line As String In lines
