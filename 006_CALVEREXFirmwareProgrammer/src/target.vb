@@ -885,7 +885,7 @@ Public Class TargetC8051F130Bootloader
         If bootloaderFile.FileName.Contains("-") Then Throw New TargetException("", AddressOf DisplayError_FilenameContainsDash)
 
         Dim buffer As ShellCommandQueue = New CALVEREX.FirmwareProgrammer.ShellCommandQueue()
-        Dim busType As String
+        Dim quotedHexFile As String
         Dim cpuType As String
         Dim usbAddress As String
         Dim bankNumbers As New List(Of Integer)
@@ -893,7 +893,7 @@ Public Class TargetC8051F130Bootloader
 
         ' Quoting keeps a path with spaces as one argument. cpuType and configFile hold two quote
         ' characters, an explicit empty argument, so the later positional arguments stay in place.
-        busType = String.Concat("""", bootloaderFile.FileName, """")
+        quotedHexFile = String.Concat("""", bootloaderFile.FileName, """")
         cpuType = """"""
         usbAddress = "0"
         Dim configFile As String = """"""
@@ -923,9 +923,9 @@ Public Class TargetC8051F130Bootloader
             ' Bank 0 is sent without a bank switch, and banks 1 to 3 add -B with the bank number.
             ' For bank 2 the arguments are: downloadusb -B2 "file" "" "" 0.
             If bank = 0 Then
-                cmd.Arguments = String.Format("downloadusb {0} {1} {2} {3}", busType, configFile, cpuType, usbAddress, bank)
+                cmd.Arguments = String.Format("downloadusb {0} {1} {2} {3}", quotedHexFile, configFile, cpuType, usbAddress, bank)
             Else
-                cmd.Arguments = String.Format("downloadusb -B{4} {0} {1} {2} {3}", busType, configFile, cpuType, usbAddress, bank)
+                cmd.Arguments = String.Format("downloadusb -B{4} {0} {1} {2} {3}", quotedHexFile, configFile, cpuType, usbAddress, bank)
             End If
             cmd.Message = String.Format("Programming (bank {0})...", bank)
             buffer.Enqueue(cmd)
@@ -937,9 +937,9 @@ Public Class TargetC8051F130Bootloader
             cmd = New ShellCommand(Me.BootLoaderUtilityPath)
             cmd.Delay = 500
             If bank = 0 Then
-                cmd.Arguments = String.Format("verifyusb {0} {1} {2}", busType, configFile, usbAddress)
+                cmd.Arguments = String.Format("verifyusb {0} {1} {2}", quotedHexFile, configFile, usbAddress)
             Else
-                cmd.Arguments = String.Format("verifyusb -B{3} {0} {1} {2}", busType, configFile, usbAddress, bank)
+                cmd.Arguments = String.Format("verifyusb -B{3} {0} {1} {2}", quotedHexFile, configFile, usbAddress, bank)
             End If
             cmd.Message = String.Format("Verifying (bank {0})...", bank)
             buffer.Enqueue(cmd)
