@@ -32,20 +32,20 @@ Module Convert
   ''' high 8 bits. For example, "3412" gives &amp;H1234.
   ''' </summary>
   Public Function HexToB14(ByVal sHex As String) As Integer()
-    Dim BYTES_PER_ITEM As Integer = 4
+    Dim DIGITS_PER_ITEM As Integer = 4
     sHex = sHex.Replace(" ", "")
 
     ' Returns Nothing unless the digit count is a multiple of 4.
-    If sHex.Length Mod BYTES_PER_ITEM <> 0 Then Return Nothing
-    Dim b14s(sHex.Length \ BYTES_PER_ITEM - 1) As Integer
-    For i = 0 To sHex.Length - 1 Step BYTES_PER_ITEM
-      Dim highByte As Integer = System.Convert.ToByte(sHex.Substring(i, 2), 16)
-      Dim lowByte As Integer = System.Convert.ToByte(sHex.Substring(i + 2, 2), 16)
-      lowByte = lowByte << 8
+    If sHex.Length Mod DIGITS_PER_ITEM <> 0 Then Return Nothing
+    Dim b14s(sHex.Length \ DIGITS_PER_ITEM - 1) As Integer
+    For i = 0 To sHex.Length - 1 Step DIGITS_PER_ITEM
+      Dim lowByte As Integer = System.Convert.ToByte(sHex.Substring(i, 2), 16)
+      Dim highByte As Integer = System.Convert.ToByte(sHex.Substring(i + 2, 2), 16)
+      highByte = highByte << 8
 
-      Dim combined As Integer = lowByte + highByte
+      Dim combined As Integer = highByte + lowByte
 
-      b14s(i \ BYTES_PER_ITEM) = combined
+      b14s(i \ DIGITS_PER_ITEM) = combined
     Next
     Return b14s
   End Function
@@ -94,9 +94,9 @@ Module Convert
   Public Function B14ToHex(ByVal bytes() As Integer) As String
     ' The high pair is padded only to 2, so no space follows it. For example, &H1234 becomes "1234
     ' ".
-    Const BYTES_PER_CHAR As Integer = 6 ' "XX XX" <- ends in a char in a 14 bit architecture.
+    Const CHARS_PER_ITEM As Integer = 6 ' "XX XX" <- ends in a char in a 14 bit architecture.
     ' "XX " followed by "XX".
-    Dim result As New StringBuilder(bytes.Length * BYTES_PER_CHAR)
+    Dim result As New StringBuilder(bytes.Length * CHARS_PER_ITEM)
     For Each bt As Integer In bytes
       Dim hiByte As Integer = (bt >> 8) And &HFF
       result.Append(System.Convert.ToString(hiByte, 16).PadLeft(2, "0"c).PadRight(2, " "c))
