@@ -587,13 +587,13 @@ Partial Public Class frmMain
         _box.DisplayLineOnIdle(MessageTypes.Warning, strMsg)
         Log.Error(strMsg)
 
-        Dim msgtypeBoldUnderline As MessageType
-        msgtypeBoldUnderline = New MessageType(MessageTypes.Warning)
-        msgtypeBoldUnderline.Family = FontFamily.GenericMonospace
+        Dim tableMessageType As MessageType
+        tableMessageType = New MessageType(MessageTypes.Warning)
+        tableMessageType.Family = FontFamily.GenericMonospace
 
-        _box.DisplayLineOnIdle(msgtypeBoldUnderline, "  Records   Resp  ")
-        _box.DisplayLineOnIdle(msgtypeBoldUnderline, "  Affected  Code  Description")
-        _box.DisplayLineOnIdle(msgtypeBoldUnderline, "  --------  ----  -----------")
+        _box.DisplayLineOnIdle(tableMessageType, "  Records   Resp  ")
+        _box.DisplayLineOnIdle(tableMessageType, "  Affected  Code  Description")
+        _box.DisplayLineOnIdle(tableMessageType, "  --------  ----  -----------")
         ' Only responses the target knows, whose status is not Ok and whose tally is above zero,
         ' are listed.
         For Each strResp In _programmingResponses.Keys
@@ -610,18 +610,18 @@ Partial Public Class frmMain
             ' Example: tally 3, code E2 gives "       3     E2    " followed by the description,
             ' aligned under the header columns.
             strMsg = String.Format("  {0,6}     {1}    {2}", _programmingResponses.GetTally(strResp), strResp, _target.HexRecordResponses(strResp).Message)
-            _box.DisplayLineOnIdle(msgtypeBoldUnderline, strMsg)
+            _box.DisplayLineOnIdle(tableMessageType, strMsg)
             For Each stse As StartEnd In _programmingResponses(strResp).Items
               ' The 18 padding spaces match the 18-character header "  Records   Resp  ", and
               ' addresses print as at least 4 hex digits, e.g. 01A0-01FF.
               strMsg = String.Format("{0,18}{1}{2:X4}-{3:X4}", "", "Record address range: ", stse.Start, stse.End)
-              _box.DisplayLineOnIdle(msgtypeBoldUnderline, strMsg)
+              _box.DisplayLineOnIdle(tableMessageType, strMsg)
             Next
             ' "...more..." marks a tally larger than MaxItems, when not every address range is
             ' listed.
             If _programmingResponses.GetTally(strResp) > _programmingResponses.MaxItems Then
               strMsg = String.Format("{0,18}{1}", "", "...more...")
-              _box.DisplayLineOnIdle(msgtypeBoldUnderline, strMsg)
+              _box.DisplayLineOnIdle(tableMessageType, strMsg)
             End If
           End If
         Next
