@@ -33,7 +33,7 @@ Partial Public Class frmMain
     ' how many lines will be in the file (it's a variable length file)
     Dim totalBytesInFile As Integer = _target.Header.End - _target.Header.Start + 1
 
-    Dim totalBytesWritten As Integer
+    Dim totalBytesNotWritten As Integer
 
     ' Initialize the progress bar
     pbar.Value = 0
@@ -99,7 +99,7 @@ Partial Public Class frmMain
 
             bytesWritten = chip.Write(rec.Address32, rec.Data)
             ' Keep track of the data that couldn't be written
-            totalBytesWritten += (numDataBytes - bytesWritten)
+            totalBytesNotWritten += (numDataBytes - bytesWritten)
 
           ElseIf rec.Type = "01" Then
             '...End of file record
