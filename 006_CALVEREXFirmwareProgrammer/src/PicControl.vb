@@ -231,13 +231,13 @@ Partial Public Class PicControl
     ''' </summary>
     Public Sub OnFileChanged()
         If GuardFilename() Then
-            Dim eraseAndLoadEEPROMCommand As New ShellCommand
-            With eraseAndLoadEEPROMCommand
+            Dim eraseCommand As New ShellCommand
+            With eraseCommand
                 .Retries = 2
                 .Message = "Erasing..."
                 .SuccessMessage = "Erased"
                 .FailureMessage = "Erase failed"
-                RunCommand(eraseAndLoadEEPROMCommand, "-E -H", 5000)
+                RunCommand(eraseCommand, "-E -H", 5000)
             End With
 
             Dim programCommand As New ShellCommand
@@ -264,37 +264,37 @@ Partial Public Class PicControl
     End Sub
 
     Private Sub btnHoldReset_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnHoldReset.Click
-        Dim eraseAndLoadEEPROMCommand As New ShellCommand
-        With eraseAndLoadEEPROMCommand
+        Dim holdCommand As New ShellCommand
+        With holdCommand
             .Message = "Holding in reset..."
             .SuccessMessage = "Holding in reset"
             .FailureMessage = "Hold failed"
-            RunCommand(eraseAndLoadEEPROMCommand, "-H", 5000)
+            RunCommand(holdCommand, "-H", 5000)
         End With
     End Sub
 
     Private Sub btnReleaseReset_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnReleaseReset.Click
-        Dim eraseAndLoadEEPROMCommand As New ShellCommand
-        With eraseAndLoadEEPROMCommand
+        Dim releaseCommand As New ShellCommand
+        With releaseCommand
             .Message = "Releasing from reset..."
             .SuccessMessage = "Released from reset"
             .FailureMessage = "Release failed"
-            RunCommand(eraseAndLoadEEPROMCommand, "-L", 5000)
+            RunCommand(releaseCommand, "-L", 5000)
         End With
 
     End Sub
 #Region "PIC Helper Class Command Functions and Subroutines"
     Private Sub btnProgram_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnProgram.Click
         If GuardFilename() Then
-            Dim eraseAndLoadEEPROMCommand As New ShellCommand
+            Dim eraseCommand As New ShellCommand
             ' Erase is queued ahead of program, so programming starts only after the erase has
             ' finished.
             If chkEraseBeforeProgramming.Checked Then
-                With eraseAndLoadEEPROMCommand
+                With eraseCommand
                     .Message = "Erasing..."
                     .SuccessMessage = "Erased"
                     .FailureMessage = "Erase failed"
-                    RunCommand(eraseAndLoadEEPROMCommand, "-E -H", 5000)
+                    RunCommand(eraseCommand, "-E -H", 5000)
                 End With
             End If
 
@@ -311,23 +311,23 @@ Partial Public Class PicControl
     End Sub
 
     Private Sub btnErase_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnErase.Click
-        Dim eraseAndLoadEEPROMCommand As New ShellCommand
-        With eraseAndLoadEEPROMCommand
+        Dim eraseCommand As New ShellCommand
+        With eraseCommand
             .Message = "Erasing..."
             .SuccessMessage = "Erased"
             .FailureMessage = "Erase failed"
-            RunCommand(eraseAndLoadEEPROMCommand, "-E -H", 5000)
+            RunCommand(eraseCommand, "-E -H", 5000)
         End With
     End Sub
 
     Private Sub btnVerify_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnVerify.Click
         If GuardFilename() Then
-            Dim eraseAndLoadEEPROMCommand As New ShellCommand
-            With eraseAndLoadEEPROMCommand
+            Dim verifyCommand As New ShellCommand
+            With verifyCommand
                 .Message = "Verifying..."
                 .SuccessMessage = "Verified"
                 .FailureMessage = "Verify failed"
-                RunCommand(eraseAndLoadEEPROMCommand, "-Y")
+                RunCommand(verifyCommand, "-Y")
             End With
         Else
             _box.DisplayLine(MessageTypes.Error, "Cannot verify unless a hex file is specified.")
@@ -366,12 +366,12 @@ Partial Public Class PicControl
             If Not IO.File.Exists(path) Then IO.File.Create(path).Dispose()
             Dim shortPath = PathUtility.GetShortPath(path)
 
-            Dim eraseAndLoadEEPROMCommand As New ShellCommand
-            With eraseAndLoadEEPROMCommand
+            Dim readCommand As New ShellCommand
+            With readCommand
                 .Message = "Reading to " & path
                 .SuccessMessage = "Done reading"
                 .FailureMessage = "Reading failed"
-                RunCommand(eraseAndLoadEEPROMCommand, "-GF" & shortPath)
+                RunCommand(readCommand, "-GF" & shortPath)
             End With
         End With
 
