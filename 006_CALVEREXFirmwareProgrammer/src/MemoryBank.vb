@@ -260,8 +260,7 @@ Public Class MemoryBank
     Public Function Write(startAddress As Integer, sHex As String) As Integer
         ' The hex text is parsed according to the bank's architecture: HexToB14 for Bits14,
         ' HexToInts otherwise.
-        Dim blocksize = BitArchitecture
-        If blocksize = BitArchitecture.Bits14 Then
+        If BitArchitecture = BitArchitecture.Bits14 Then
             Return Write(startAddress, HexToB14(sHex))
         End If
         Return Write(startAddress, HexToInts(sHex))
