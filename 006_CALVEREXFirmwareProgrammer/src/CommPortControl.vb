@@ -190,7 +190,7 @@ Public Class CommPortControl
         Return valuebaud
     End Function
 
-    Private Sub txtBaud_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
+    Private Sub ValidateBaudRate(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
         Dim baud As String = GetSelectedBaud()
         Dim value As Integer
         ' The value is rejected only if an exception is thrown, either by an unknown "B" name or
@@ -210,7 +210,7 @@ Public Class CommPortControl
         ' Validation is skipped while closing, so a rejected rate cannot cancel the focus change.
         If frmMain.IsClosing Then Return
 
-        txtBaud_Validating(sender, e)
+        ValidateBaudRate(sender, e)
         If Not e.Cancel Then _lastValidated = cboBaud.Text
     End Sub
 

@@ -263,7 +263,7 @@ Partial Public Class frmMain
         Help.ShowHelp(Me, hlpUSB.HelpNamespace)
     End Sub
 
-    Private Sub frmMain_KeyDown2(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
+    Private Sub frmMain_HelpKeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
         Select Case e.KeyCode
             Case Keys.F1
                 Help.ShowHelp(Me, hlp.HelpNamespace)

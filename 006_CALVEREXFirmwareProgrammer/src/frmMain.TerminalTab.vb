@@ -205,7 +205,7 @@ Partial Public Class frmMain
         Log.EmailLogFile()
     End Sub
 
-    Private Sub tabTerminal_Selected(ByVal sender As Object, ByVal e As TabControlEventArgs) Handles tabPages.Selected
+    Private Sub tabPages_Selected(ByVal sender As Object, ByVal e As TabControlEventArgs) Handles tabPages.Selected
         ' Before the first tab change, the Programming tab is taken as the current tab.
         If _currentTab Is Nothing Then _currentTab = tabProgram
         ' Reselecting the same tab must not save and restore the echo and baud state a second
