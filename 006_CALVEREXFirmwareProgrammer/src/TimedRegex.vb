@@ -133,9 +133,9 @@ Public Class TimedRegex
       th.Name = String.Format("{0} Thread", Me.GetType.Name)
       th.Start()
       ' True means WaitOne timed out before the worker signalled.
-      Dim waitResult As Boolean = Not waitHandle.WaitOne(m_timeoutInterval, False)
+      Dim timedOut As Boolean = Not waitHandle.WaitOne(m_timeoutInterval, False)
       waitHandle.Close()
-      If waitResult Then
+      If timedOut Then
         Try
           ' Any error from Abort is swallowed, so the caller always sees the TimeoutException
           ' below.
