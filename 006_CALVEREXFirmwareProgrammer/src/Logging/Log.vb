@@ -574,7 +574,7 @@ Public Class Log
 
         Dim nStackFrame As Integer = 0  'Stack frame counter
         Dim nFrames As Integer = 0      'Number of frames to return
-        Dim sb As StackFrame            'The stack frame object
+        Dim frame As StackFrame         'The stack frame object
         Dim rStr As New System.Text.StringBuilder
 
         Dim sPrefix As String = "  "           'Indent leading frames to make stacks easier to read
@@ -586,20 +586,20 @@ Public Class Log
         'Initialize ErrorLog file name value if needed
 
         If (MeAssemblyGetFileName = "") Then
-            sb = st.GetFrame(0)
-            MeAssemblyGetFileName = sb.GetFileName
+            frame = st.GetFrame(0)
+            MeAssemblyGetFileName = frame.GetFileName
         End If
 
         ' The default offset of 2 starts past the frames created by the logging calls themselves.
         ' Frames from this file are skipped by name as well.
         For nStackFrame = nFrameOffset To st.FrameCount - 1 'for each frame
-            sb = st.GetFrame(nStackFrame) 'get calling frame object
+            frame = st.GetFrame(nStackFrame) 'get calling frame object
 
             'Skip frames without file information
-            If sb.GetFileName Is Nothing Then Continue For
+            If frame.GetFileName Is Nothing Then Continue For
 
             'Skip these frames
-            If sb.GetFileName = MeAssemblyGetFileName Then Continue For
+            If frame.GetFileName = MeAssemblyGetFileName Then Continue For
 
 
             'Add the return value to any existing stack data...
@@ -608,8 +608,8 @@ Public Class Log
             End If
 
             'Add and count stack data
-            rStr.AppendFormat(format, Path.GetFileName(sb.GetFileName), "module_dummy", sb.GetMethod.ToString(),
-            sb.GetFileLineNumber().ToString(), sb.GetFileColumnNumber().ToString())
+            rStr.AppendFormat(format, Path.GetFileName(frame.GetFileName), "module_dummy", frame.GetMethod.ToString(),
+            frame.GetFileLineNumber().ToString(), frame.GetFileColumnNumber().ToString())
 
             nFrames = nFrames + 1
             ' The count covers only frames that were written. With 1, as the *Line methods pass,
