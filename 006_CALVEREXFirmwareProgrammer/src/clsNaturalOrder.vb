@@ -110,7 +110,6 @@ Public Class clsNaturalOrder
     Public Shared Sub SortComboBox(ByVal cbo As ComboBox)
 
         'sort them
-        cbo = cbo
         Dim alSorted As New ArrayList()
         For Each pp As Object In cbo.Items
             alSorted.Add(pp.ToString)
