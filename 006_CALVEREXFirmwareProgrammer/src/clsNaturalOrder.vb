@@ -111,16 +111,16 @@ Public Class clsNaturalOrder
 
         'sort them
         Dim alSorted As New ArrayList()
-        For Each pp As Object In cbo.Items
-            alSorted.Add(pp.ToString)
+        For Each item As Object In cbo.Items
+            alSorted.Add(item.ToString)
         Next
 
         alSorted.Sort(New CALVEREX.FirmwareProgrammer.clsNaturalOrder)
 
         'put them back
         cbo.Items.Clear()
-        For Each ppp As String In alSorted
-            cbo.Items.Add(ppp)
+        For Each text As String In alSorted
+            cbo.Items.Add(text)
         Next
 
     End Sub
