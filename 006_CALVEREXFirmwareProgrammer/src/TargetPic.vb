@@ -250,19 +250,19 @@ Public Class TargetPic
 
     Public Function GetExternalProgramCommands(hexFile As clsIntelHexFile) As ShellCommandQueue
         Dim result = New ShellCommandQueue
-        Dim selectOption As ShellCommand
+        Dim utilityCommand As ShellCommand
         ' Quoted so that a path with spaces reaches the utility as one argument.
         Dim filename As String = """" & hexFile.FileName & """"
         Dim data As String = """"""
         Dim eof As String = "0"
         Dim verify As String = "0"
 
-        selectOption = New ShellCommand(ExternalUtilityPath)
+        utilityCommand = New ShellCommand(ExternalUtilityPath)
         Dim hexFilePath As String = GetShortPath(hexFile.FileName)
-        selectOption.Arguments = String.Format("-V5 -P16F716 -F{0} -M -Y", filename)
-        selectOption.Message = "Running external utility..."
+        utilityCommand.Arguments = String.Format("-V5 -P16F716 -F{0} -M -Y", filename)
+        utilityCommand.Message = "Running external utility..."
         ' The queue holds only this one command.
-        result.Enqueue(selectOption)
+        result.Enqueue(utilityCommand)
         Return result
     End Function
 
