@@ -98,14 +98,14 @@ Public Class SerialFileLogger
         End If
 
         ' Eighty spaces turned into eighty dashes form the separator line.
-        Dim space As String = Strings.Space(80).Replace(" ", "-")
+        Dim separatorLine As String = Strings.Space(80).Replace(" ", "-")
 
         ' {3,-22} left-aligns the timestamp in 22 characters before ": ", so it lines up with
         ' the "Filename" label below it.
         _logger.Info("{1}{1}{2}{0}{3,-22}: {4}{0}{5,-22}: {6}{0}{2}{0}{0}",
                         vbCrLf,
                         br,
-                        space,
+                        separatorLine,
                         DateTime.Now,
                         "Starting serial port capture",
                         "Filename",
@@ -123,12 +123,12 @@ Public Class SerialFileLogger
             br = vbCrLf
         End If
 
-        Dim space As String = Strings.Space(80).Replace(" ", "-")
+        Dim separatorLine As String = Strings.Space(80).Replace(" ", "-")
 
         _logger.Info("{1}{1}{2}{0}{3,-22}: {4}{0}{2}{0}{0}",
                         vbCrLf,
                         br,
-                        space,
+                        separatorLine,
                         DateTime.Now,
                         message)
 
