@@ -338,16 +338,16 @@ Public Class HexRecord
     End Function
 
     Public Function IsChecksumGood(s As String) As Boolean
-        Dim si As String
-        Dim sic As String
-        si = GetChecksum(s)
-        sic = s.Substring(s.Length - 2, 2)
-        If (sic = si) Then
+        Dim computedChecksum As String
+        Dim lineChecksum As String
+        computedChecksum = GetChecksum(s)
+        lineChecksum = s.Substring(s.Length - 2, 2)
+        If (lineChecksum = computedChecksum) Then
             Return True
         Else
             ' GetChecksum always returns uppercase, so a lowercase checksum in the line is
             ' accepted here.
-            If sic.ToUpper = si Then
+            If lineChecksum.ToUpper = computedChecksum Then
                 Return True
             Else
                 Return False
