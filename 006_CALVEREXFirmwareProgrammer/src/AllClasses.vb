@@ -256,8 +256,7 @@ Public Class EmbeddedResources
     ''' This wraps the passed text itself and does no resource lookup.
     ''' </summary>
     Public Shared Function GetEmbeddedStringReader(ByVal resource As String) As StringReader
-        Dim i As New StringReader(resource)
-        Return i
+        Return New StringReader(resource)
     End Function
 
     Public Shared Function GetEmbeddedIcon(ByVal strName As String) As Icon

@@ -504,8 +504,7 @@ Public Class ChipMemory
     ''' fmt receives four arguments in the order read, write, erase, check. Each is "" or "no".
     ''' </summary>
     Public Function GetPermissionString(ByVal region As MemoryRegion, ByVal fmt As String) As String
-        Dim answer As String = fmt
-        Return String.Format(answer, IIf(region.IsReadable, "", "no"),
+        Return String.Format(fmt, IIf(region.IsReadable, "", "no"),
                              IIf(region.IsWritable, "", "no"),
                              IIf(region.IsErasable, "", "no"),
                              IIf(region.IsCheckable, "", "no"))

@@ -166,11 +166,9 @@ Public Class HexRecord
         End Set
     End Property
     Public Function IsEmptyData() As Boolean
-        Dim returnValue As Boolean = True
         ' True when every data character is F, meaning all bytes are FF, and also when there is no
         ' data. Only uppercase F matches.
-        returnValue = Regex.Match(Data, "^[F]*$").Success
-        Return returnValue
+        Return Regex.Match(Data, "^[F]*$").Success
     End Function
 #End Region
 
