@@ -100,7 +100,6 @@ Public Class ToggleButton
 	<Browsable(False)> Public Overrides Property ForeColor() As Color
 		Set(ByVal Value As Color)
 			MyBase.ForeColor = Value
-			Dim TempColor As Color
 		End Set
 		Get
 			Return (MyBase.ForeColor)
@@ -113,7 +112,6 @@ Public Class ToggleButton
 	<Browsable(False)> Public Overrides Property BackColor() As Color
 		Set(ByVal Value As Color)
 			MyBase.BackColor = Value
-			Dim TempColor As Color
 		End Set
 		Get
 			Return (MyBase.BackColor)
@@ -147,7 +145,6 @@ Public Class ToggleButton
 	''' next check-state change.
 	''' </summary>
 	Private Sub UpdateAppearance()
-		Static Width As Integer = Me.Width
 
 		Select Case CheckState
 			Case CheckState.Checked
