@@ -22,8 +22,8 @@ Public Class AutoUpdateFormTests
             Ui.Run(
                 Sub(form)
                     AutoUpdateForm.CheckForUpdate(form, Url(silent))
-                    WaitFor(Function() statuses.Contains(AutoUpdaterDownloadStatus.Done), 5000)
-                    Assert.Contains(AutoUpdaterDownloadStatus.DownloadUpdateInfoFileTimedOut, statuses)
+                    WaitFor(Function() Seen(statuses, AutoUpdaterDownloadStatus.Done), 5000)
+                    Assert.True(Seen(statuses, AutoUpdaterDownloadStatus.DownloadUpdateInfoFileTimedOut))
                 End Sub)
         Finally
             AutoUpdateForm.Timeout = 5000
@@ -50,16 +50,18 @@ Public Class AutoUpdateFormTests
 
                 AutoUpdateForm.Owner = form
                 AutoUpdateForm.CheckForUpdateWithUserFeedback(nobody)
-                WaitFor(Function() statuses.Contains(AutoUpdaterDownloadStatus.Done), 10000)
+                WaitFor(Function() Seen(statuses, AutoUpdaterDownloadStatus.Done), 10000)
                 Assert.Single(shown)
                 Assert.StartsWith("An error occurred with the download: " & vbLf, shown(0).Replace(vbCr, ""))
                 Assert.DoesNotContain("\n", shown(0))
 
-                statuses.Clear()
+                SyncLock statuses
+                    statuses.Clear()
+                End SyncLock
                 AutoUpdateForm.CheckForUpdate(form, nobody)
-                WaitFor(Function() statuses.Contains(AutoUpdaterDownloadStatus.Done), 10000)
+                WaitFor(Function() Seen(statuses, AutoUpdaterDownloadStatus.Done), 10000)
                 Ui.Pump(500)
-                Assert.Contains(AutoUpdaterDownloadStatus.DownloadUpdateInfoFileFailed, statuses)
+                Assert.True(Seen(statuses, AutoUpdaterDownloadStatus.DownloadUpdateInfoFileFailed))
                 Assert.Single(shown)
                 user.Stop()
             End Sub)
@@ -74,6 +76,15 @@ Public Class AutoUpdateFormTests
                 End SyncLock
             End Sub
         Return statuses
+    End Function
+
+    ''' <summary>
+    ''' Whether the status was reported; the list is filled from the check's own thread.
+    ''' </summary>
+    Private Shared Function Seen(ByVal statuses As List(Of AutoUpdaterDownloadStatus), ByVal status As AutoUpdaterDownloadStatus) As Boolean
+        SyncLock statuses
+            Return statuses.Contains(status)
+        End SyncLock
     End Function
 
     ''' <summary>
