@@ -53,9 +53,11 @@ Public Module Ui
                 Dim f = Global.CALVEREX.FirmwareProgrammer.My.MyProject.Forms.frmMain
                 If Not f.Visible Then Return
                 RemoveHandler Application.Idle, onIdle
-                ' Set after Startup's settings upgrade, before the window's own idle checks run.
+                ' Set after Startup's settings upgrade, before the window's own idle checks run. Dev
+                ' mode makes the frequency daily, so there the last check is today.
                 Global.CALVEREX.FirmwareProgrammer.My.MySettings.Default.DontAskAssociatedWithHexFiles = True
                 Global.CALVEREX.FirmwareProgrammer.My.MySettings.Default.CheckForUpdatesFrequency = ELLARIO.Utility.ApplicationUtility.UpdateFrequency.Never
+                If Startup.RunningInDevMode Then Global.CALVEREX.FirmwareProgrammer.My.MySettings.Default.LastCheckedForUpdate = Date.Today
                 Try
                     body(f)
                 Catch ex As Exception
