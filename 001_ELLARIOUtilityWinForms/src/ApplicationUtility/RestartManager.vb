@@ -26,11 +26,11 @@ Namespace ApplicationUtility
 
         <DebuggerStepThrough()>
         Public Shared Function RestartMessageReceived(ByRef msg As Message) As Boolean
-            ' True only when LParam is exactly ENDSESSION_CLOSEAPP, so an ordinary shutdown or
+            ' True only when LParam has the ENDSESSION_CLOSEAPP bit set, so an ordinary shutdown or
             ' logoff message returns False.
             If ((msg.Msg = WM_QUERYENDSESSION) _
                 Or (msg.Msg = WM_ENDSESSION)) _
-                AndAlso (msg.LParam.ToInt64() = ENDSESSION_CLOSEAPP) Then
+                AndAlso ((msg.LParam.ToInt64() And ENDSESSION_CLOSEAPP) <> 0) Then
 
                 Return True
             End If
