@@ -54,7 +54,7 @@ formatflags Or Windows.Forms.TextFormatFlags.ModifyString)
             End If
 
             ' t2 is used only when the swap happened. Otherwise the "..." result in t1 is kept.
-            If t2.Contains("…") Then t1 = t2
+            If t2.Contains("…" & vbNullChar) Then t1 = t2
         End If
 
         Return t1
