@@ -92,6 +92,7 @@ Public Class FileBox
         Set(value As String)
             _filter = value
             OpenFileDialog.Filter = value
+            SaveFileDialog.Filter = value
             OnPropertyChanged("Filter")
         End Set
     End Property
@@ -375,6 +376,7 @@ Public Class FileBox
         Dim result As DialogResult = SaveFileDialog.ShowDialog
         If result = Windows.Forms.DialogResult.OK Then
             txtFile.Text = CompactString(SaveFileDialog.FileName, txtFile.ClientSize.Width, txtFile.Font, TextFormatFlags.EndEllipsis Or TextFormatFlags.PathEllipsis)
+            OpenFileDialog.FileName = ""
             _validateDialog = True
             ValidateChildren()
             OnSaveFileSelected(EventArgs.Empty)
