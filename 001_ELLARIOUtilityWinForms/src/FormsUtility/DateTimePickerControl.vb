@@ -85,9 +85,9 @@ Public Class DateTimePickerControl
     End Sub
 
     Private Sub cal_DateSelected(sender As System.Object, e As System.Windows.Forms.DateRangeEventArgs) Handles cal.DateSelected
-        ' SelectionStart carries no time of day, so choosing a day in the calendar sets the time
-        ' to 00:00:00.
-        dtp.Value = cal.SelectionStart
+        ' SelectionStart carries no time of day, so the time already shown in the picker is
+        ' kept and only the date is replaced.
+        dtp.Value = cal.SelectionStart.Date + dtp.Value.TimeOfDay
     End Sub
 
 
