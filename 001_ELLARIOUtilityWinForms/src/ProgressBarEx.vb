@@ -598,10 +598,13 @@ Public Class ProgressBarEx
             New Single() {0.0!, 0.5! * alpha, 1.0! * alpha}, _
             Me.PeakColor)
 
-        g.FillRectangle(Me.GetHorizBrush(rectPeak, gradientBlendPeak), rectPeak)
+        Using brushPeak As LinearGradientBrush = Me.GetHorizBrush(rectPeak, gradientBlendPeak)
+            g.FillRectangle(brushPeak, rectPeak)
+        End Using
 
         Dim penPeak As Pen = New Pen(Color.FromArgb(80, Color.White))
         g.DrawLine(penPeak, rectPeak.Right, rectPeak.Top, rectPeak.Right, rectPeak.Bottom)
+        penPeak.Dispose()
 
         Dim rectPeakCap As Rectangle = _
             New Rectangle(rectPeak.X, rectPeak.Y, rectPeak.Width, Math.Truncate(rectPeak.Height * 0.45))
@@ -609,7 +612,9 @@ Public Class ProgressBarEx
             New Single() {0.0!, 0.3!, 1.0!}, _
             New Single() {0.0!, 0.4! * alpha, 0.5! * alpha}, _
             Color.White)
-        g.FillRectangle(Me.GetHorizBrush(rectPeakCap, gradientBlendPeakCap), rectPeakCap)
+        Using brushPeakCap As LinearGradientBrush = Me.GetHorizBrush(rectPeakCap, gradientBlendPeakCap)
+            g.FillRectangle(brushPeakCap, rectPeakCap)
+        End Using
 
     End Sub
 
@@ -617,7 +622,7 @@ Public Class ProgressBarEx
         ' Switches the timer to 15 percent of MarqueeAnimationSpeed. At the default of 100
         ' that is 15 ms after the first 100 ms tick. The Double result is rounded to the
         ' Integer interval.
-        _animationTimer.Interval = Me.MarqueeAnimationSpeed * 0.15
+        _animationTimer.Interval = Math.Max(1, CInt(Me.MarqueeAnimationSpeed * 0.15))
         ' 4 px per tick, about 267 px per second at 15 ms.
         _pulsePos += 4
         If _peakDecayTimer.Enabled Then
@@ -668,6 +673,7 @@ Public Class ProgressBarEx
 
                 Dim brushBackground As SolidBrush = New SolidBrush(Color.FromArgb(251, 251, 251))
                 g.FillRectangle(brushBackground, rectBackground)
+                brushBackground.Dispose()
 
                 ' Draw the mask to enable both peak highlighting outside the rect, as wel as peak decay highlight:
                 Dim rectBar As Rectangle = New Rectangle(0, 0, Me.Width, Me.Height)
@@ -698,9 +704,13 @@ Public Class ProgressBarEx
                         New Color() {Me.ForeColor, Me.BackColor, Me.BackColor, Me.ForeColor})
 
                     ' Draw bottom background:
-                    g.FillRectangle(Me.GetVertBrush(rectBar, gradientBlendMain), rectBar)
+                    Using brushMain As LinearGradientBrush = Me.GetVertBrush(rectBar, gradientBlendMain)
+                        g.FillRectangle(brushMain, rectBar)
+                    End Using
 
-                    g.FillRectangle(Me.GetHorizBrush(rectBar, gradientBlendCap), rectBar)
+                    Using brushCap As LinearGradientBrush = Me.GetHorizBrush(rectBar, gradientBlendCap)
+                        g.FillRectangle(brushCap, rectBar)
+                    End Using
 
                     DrawHighlights(g, rectBar, True, True, True, True)
 
@@ -723,7 +733,9 @@ Public Class ProgressBarEx
                                 New Single() {0.0!, 0.35!, 0.35!, 0.0!}, _
                                 New Color() {Color.White, Color.White, Color.White, Color.White})
 
-                            g.FillRectangle(Me.GetHorizBrush(rectPulse, gradientBlendPulse), rectPulse)
+                            Using brushPulse As LinearGradientBrush = Me.GetHorizBrush(rectPulse, gradientBlendPulse)
+                                g.FillRectangle(brushPulse, rectPulse)
+                            End Using
                         End If
                     End If
 
@@ -776,6 +788,7 @@ Public Class ProgressBarEx
         Dim pen As Pen = New Pen(Color.FromArgb(80, Color.White))
         If left Then g.DrawLine(pen, rect.Left, rect.Top, rect.Left, rect.Bottom)
         If right Then g.DrawLine(pen, rect.Right, rect.Top, rect.Right, rect.Bottom)
+        pen.Dispose()
         If top Then
             ' The gloss covers the top 45 percent, so a 20 px bar gets a 9 px strip.
             Dim rectGloss As Rectangle = New Rectangle(rect.X, rect.Y, rect.Width, Math.Truncate(rect.Height * 0.45))
@@ -783,7 +796,9 @@ Public Class ProgressBarEx
                 New Single() {0.0!, 0.3!, 1.0!}, _
                 New Single() {0.5!, 0.4!, 0.3!}, _
                 Color.White)
-            g.FillRectangle(Me.GetHorizBrush(rectGloss, gradientBlendGloss), rectGloss)
+            Using brushGloss As LinearGradientBrush = Me.GetHorizBrush(rectGloss, gradientBlendGloss)
+                g.FillRectangle(brushGloss, rectGloss)
+            End Using
         End If
 
     End Sub
