@@ -18,6 +18,8 @@ Public Class UnTabControl
 
 #Region "Instance Members"
     Private m_ShowTabHeaders As Boolean = False
+    ' True while the hidden headers hold Multiline forced to True.
+    Private m_MultiLineForced As Boolean
 #End Region
 
 #Region "Properties"
@@ -39,9 +41,11 @@ Public Class UnTabControl
                 ' The last assignment wins, so Multiline ends at the saved value. The first
                 ' assignment only forces the change.
                 Multiline = oldMultiLine
+                m_MultiLineForced = False
             Else
                 'store the current multiline setting
-                oldMultiLine = Multiline
+                If Not m_MultiLineForced Then oldMultiLine = Multiline
+                m_MultiLineForced = True
                 'set multiline =true then false to ensure header row is redrawn
                 Multiline = False
                 ' While the headers are hidden, Multiline stays True.
