@@ -267,7 +267,7 @@ Public Class EmbeddedResources
             ' reported here as an ArgumentException that names the icon.
             ico = New Icon(GetEmbeddedResource(strName))
         Catch ex As ArgumentException
-            Throw New ArgumentException("Could not find icon '" & strName & "'", ex.InnerException)
+            Throw New ArgumentException("Could not find icon '" & strName & "'", ex)
         End Try
 
         Return ico
@@ -285,7 +285,7 @@ Public Class EmbeddedResources
             img = Image.FromStream(stream1)
 
         Catch ex As ArgumentException
-            Throw New ArgumentException("Could not find image" & strName, ex.InnerException)
+            Throw New ArgumentException("Could not find image" & strName, ex)
         End Try
         Return img
     End Function

@@ -159,6 +159,7 @@ Namespace ApplicationUtility
             ' An existing file is returned as it is and never overwritten, even if the embedded
             ' resource has changed.
             If File.Exists(path) Then
+                fromStream.Close()
                 Return path
             End If
 
@@ -183,8 +184,12 @@ Namespace ApplicationUtility
                 fromStream.Read(buffer, 0, length)
                 writer.Write(buffer)
             Catch ex As Exception
-                ' Failures are only written to the console. The path is still returned.
+                ' Failures are written to the console, the partial file is removed and an empty
+                ' string is returned.
                 Console.WriteLine("Could not extract resource: " & ex.Message)
+                writer.Close()
+                File.Delete(path)
+                path = ""
             Finally
                 fromStream.Close()
                 writer.Close()
@@ -267,9 +272,8 @@ Namespace ApplicationUtility
             Try
                 icon = New Drawing.Icon(EmbeddedResources.GetEmbeddedResource(iconName))
             Catch ex As ArgumentException
-                ' Only the inner exception of the caught one is passed on, not the caught
-                ' exception itself.
-                Throw New ArgumentException("Could not find icon '" & iconName & "'", ex.InnerException)
+                ' The caught exception is passed on as the inner exception.
+                Throw New ArgumentException("Could not find icon '" & iconName & "'", ex)
             End Try
             Return icon
         End Function
@@ -300,8 +304,8 @@ Namespace ApplicationUtility
                 image = Drawing.Image.FromStream(stream)
 
             Catch ex As ArgumentException
-                ' As in GetEmbeddedIcon, only the inner exception is kept.
-                Throw New ArgumentException("Could not find image " & imageName, ex.InnerException)
+                ' As in GetEmbeddedIcon, the caught exception is kept as the inner exception.
+                Throw New ArgumentException("Could not find image " & imageName, ex)
             End Try
             Return image
         End Function
