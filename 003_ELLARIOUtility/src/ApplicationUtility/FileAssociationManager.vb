@@ -21,6 +21,7 @@ Namespace ApplicationUtility
                 Dim hkey As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey(keyStr, True)
                 ' Only the default value is cleared. The extension key and its other values stay.
                 If Not hkey Is Nothing Then hkey.SetValue("", "", Microsoft.Win32.RegistryValueKind.String)
+                If Not hkey Is Nothing Then hkey.Close()
                 keyStr = "Software\Classes\" & progID
                 ' DeleteSubKeyTree throws when the key is missing, so the result is False even
                 ' though the extension was already cleared above.
@@ -50,6 +51,7 @@ Namespace ApplicationUtility
                 If hkey Is Nothing Then hkey = My.Computer.Registry.CurrentUser.CreateSubKey(keyStr)
                 ' The extension key's default value names the ProgID that handles it.
                 hkey.SetValue("", progID, Microsoft.Win32.RegistryValueKind.String)
+                hkey.Close()
 
                 keyStr = "Software\Classes\" & progID
 
@@ -58,6 +60,7 @@ Namespace ApplicationUtility
                 ' For example "C:\App\App.exe" "%1" with a trailing space. The shell replaces %1
                 ' with the path of the opened file.
                 hkey.SetValue("", """" + ApplicationInfo.ExecutablePath + """ ""%1"" ", Microsoft.Win32.RegistryValueKind.String)
+                hkey.Close()
 
                 hkey = My.Computer.Registry.CurrentUser.OpenSubKey(keyStr & "\DefaultIcon", True)
                 If hkey Is Nothing Then hkey = My.Computer.Registry.CurrentUser.CreateSubKey(keyStr & "\DefaultIcon")
@@ -67,11 +70,13 @@ Namespace ApplicationUtility
                 ' Without an index, the path is stored unquoted. With one, it is stored as
                 ' "C:\x.ico",0. A Nothing index counts as empty in Visual Basic.
                 hkey.SetValue("", iconPath)
+                hkey.Close()
 
                 ' This key exists because the subkeys under it were created above.
                 hkey = My.Computer.Registry.CurrentUser.OpenSubKey(keyStr, True)
                 hkey.SetValue("FriendlyTypeName", friendlyName)
                 hkey.SetValue("PerceivedType", friendlyName)
+                hkey.Close()
 
                 ' Every error is swallowed, so the return value is the only sign of failure.
                 success = True
@@ -88,17 +93,19 @@ Namespace ApplicationUtility
         Private Shared Function CheckFileAssociationClassesRoot(ByVal ext As String, ByVal progID As String) As Boolean
 
             Try
-                Dim hkey As Microsoft.Win32.RegistryKey = My.Computer.Registry.ClassesRoot.OpenSubKey(ext, False)
+                Using hkey As Microsoft.Win32.RegistryKey = My.Computer.Registry.ClassesRoot.OpenSubKey(ext, False)
 
-                ' A missing key or default value throws NullReferenceException, which is caught
-                ' and gives False.
-                If Not hkey.GetValue("").ToString = progID Then Return False
+                    ' A missing key or default value throws NullReferenceException, which is caught
+                    ' and gives False.
+                    If Not hkey.GetValue("").ToString = progID Then Return False
+                End Using
 
-                hkey = My.Computer.Registry.ClassesRoot.OpenSubKey(progID & "\shell\open\command")
+                Using hkey As Microsoft.Win32.RegistryKey = My.Computer.Registry.ClassesRoot.OpenSubKey(progID & "\shell\open\command")
 
-                ' A substring match, so any command containing the executable path passes. The
-                ' comparison is case-sensitive.
-                If Not hkey.GetValue("").ToString.Contains(ApplicationInfo.ExecutablePath) Then Return False
+                    ' A substring match, so any command containing the executable path passes. The
+                    ' comparison is case-sensitive.
+                    If Not hkey.GetValue("").ToString.Contains(ApplicationInfo.ExecutablePath) Then Return False
+                End Using
                 Return True
             Catch ex As Exception
                 ' Return False
@@ -111,15 +118,17 @@ Namespace ApplicationUtility
         Private Shared Function CheckFileAssociationCurrentUser(ByVal ext As String, ByVal progID As String) As Boolean
 
             Try
-                Dim hkey As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey("Software\Classes\" & ext, False)
+                Using hkey As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey("Software\Classes\" & ext, False)
 
-                ' Same handling as the classes-root check: any missing key or value ends in False.
-                If Not hkey.GetValue("").ToString = progID Then Return False
+                    ' Same handling as the classes-root check: any missing key or value ends in False.
+                    If Not hkey.GetValue("").ToString = progID Then Return False
+                End Using
 
-                hkey = My.Computer.Registry.CurrentUser.OpenSubKey("Software\Classes\" & progID & "\shell\open\command")
+                Using hkey As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey("Software\Classes\" & progID & "\shell\open\command")
 
-                ' Same case-sensitive substring test as in CheckFileAssociationClassesRoot.
-                If Not hkey.GetValue("").ToString.Contains(ApplicationInfo.ExecutablePath) Then Return False
+                    ' Same case-sensitive substring test as in CheckFileAssociationClassesRoot.
+                    If Not hkey.GetValue("").ToString.Contains(ApplicationInfo.ExecutablePath) Then Return False
+                End Using
                 Return True
             Catch ex As Exception
                 ' Return False
