@@ -563,9 +563,8 @@ Namespace Settings
                 Using ms As New System.IO.MemoryStream
                     xs.Serialize(ms, prop.PropertyValue, ns)
                     ms.Seek(0, IO.SeekOrigin.Begin)
-                    Dim utf As New System.Text.UTF8Encoding
                     Dim xml As New XmlDocument
-                    xml.LoadXml(utf.GetString(ms.GetBuffer))
+                    xml.Load(ms)
 
 
                     Element.Value.ValueXml.InnerXml = xml.DocumentElement.OuterXml
@@ -599,11 +598,10 @@ Namespace Settings
                 Using ms As New System.IO.MemoryStream
                     xs.Serialize(ms, settingValue.PropertyValue, ns)
                     ms.Seek(0, IO.SeekOrigin.Begin)
-                    Dim utf As New System.Text.UTF8Encoding
                     Dim xml As New XmlDocument
                     ' Reparsing and taking the document element's OuterXml drops the XML
                     ' declaration, so the stored text is a fragment that fits inside <value>.
-                    xml.LoadXml(utf.GetString(ms.GetBuffer))
+                    xml.Load(ms)
                     value = xml.DocumentElement.OuterXml
                 End Using
 
@@ -636,6 +634,14 @@ Namespace Settings
                         ' Writes only keys present in both the cache and the passed collection.
                         ' Cached keys with no matching property value are left as they are in the
                         ' file.
+                        If collection Is Nothing Then
+                            If appSection.Settings(ElementKey) IsNot Nothing AndAlso _
+                                ConfigurationManager.AppSettings(ElementKey) IsNot Nothing Then
+                                appSection.Settings(ElementKey).Value = Me._userAppSettings.Get(ElementKey)
+                            End If
+                            Continue For
+                        End If
+
                         prop = collection.Item(ElementKey)
 
                         If prop Is Nothing Then
