@@ -73,7 +73,7 @@ Friend Class WindowsVersion
                         Case 0
                             GetVersion = Versions.WIN95
                         Case 10
-                            If .Version.Revision.ToString() = "2222A" Then
+                            If (.Version.Build And &HFFFF) = 2222 Then
                                 GetVersion = Versions.WIN98SE
                             Else
                                 GetVersion = Versions.WIN98

@@ -209,7 +209,7 @@ Public Module WindowsVersion
 			If v.Minor = 0 Then
 				version = WindowsVersions.Windows95
 			ElseIf v.Minor = 10 Then
-				If v.Revision.ToString() = "2222A" Then
+				If (v.Build And &HFFFF) = 2222 Then
 					version = WindowsVersions.Windows98SE
 				Else
 					version = WindowsVersions.Windows98
