@@ -183,7 +183,7 @@ namespace MelbeLia
             }
             catch (ArgumentException ex)
             {
-                throw new ArgumentException("Could not find icon '" + strName + "'", ex.InnerException);
+                throw new ArgumentException("Could not find icon '" + strName + "'", ex);
             }
             return icon;
         }
@@ -201,7 +201,7 @@ namespace MelbeLia
             }
             catch (ArgumentException ex)
             {
-                throw new ArgumentException("Could not find image " + strName, ex.InnerException);
+                throw new ArgumentException("Could not find image " + strName, ex);
             }
             return img;
         }

@@ -133,7 +133,7 @@ Public Class Company
         Dim ns As String = GetNamespace(assy)
 
         'nsTried is a comma-separated list of the namespaces already tried.
-        If nsTried.Contains(ns) Then
+        If (nsTried & ",").Contains("," & ns & ",") Then
             Trace.WriteLine("The namespace '" & ns & "' has already been tried. Skipping.")
             Return Nothing
         End If
@@ -197,6 +197,7 @@ Public Class Company
             ' The tried list is cleared per pass so the debug pass can search the same namespaces
             ' again.
             nsTried = ""
+            assy = Assembly.GetEntryAssembly
 
             'Try to find the resource file in the currently assembly.
             resStream = GetEmbeddedResource(assy, resourceName, debug)
@@ -268,7 +269,7 @@ Public Class Company
         Try
             retval = New Icon(GetEmbeddedResource(strName))
         Catch ex As ArgumentException
-            Throw New ArgumentException("Could not find icon '" & strName & "'", ex.InnerException)
+            Throw New ArgumentException("Could not find icon '" & strName & "'", ex)
         End Try
         Return retval
     End Function
@@ -284,7 +285,7 @@ Public Class Company
             Dim sr As New StreamReader(stream)
             retval = System.Drawing.Image.FromStream(stream)
         Catch ex As ArgumentException
-            Throw New ArgumentException("Could not find image " & strName, ex.InnerException)
+            Throw New ArgumentException("Could not find image " & strName, ex)
         End Try
         Return retval
     End Function
