@@ -92,19 +92,23 @@ Public Class AbortRetryIgnoreBox
     End Sub
 
     ''' <summary>
-    ''' Doubles the width while the text needs over twice the button height, then grows the form by
-    ''' the remaining shortfall; the button's four-side anchor makes it follow. E.g. height 40, text
-    ''' 60: form grows 20, the next pass fits.
+    ''' Doubles the width while the text needs over twice the button height and a doubled width would
+    ''' need fewer lines, then grows the form by the remaining shortfall; the button's four-side anchor
+    ''' makes it follow. E.g. height 40, text 60: form grows 20 and the text fits.
     ''' </summary>
     Private Shared Sub AdjustSize(ByVal msg As String)
         Dim go As Boolean
+        Dim wide As Boolean = True
         With _instance.btnMessage
             While Not go
                 Dim size As SizeF = TextRenderer.MeasureText(msg, .Font, .Size, TextFormatFlags.WordBreak Or TextFormatFlags.NoPadding)
-                If size.Height > 2 * .Height Then
-                    .Width = .Width * 2
+                If wide AndAlso size.Height > 2 * .Height AndAlso TextRenderer.MeasureText(msg, .Font, New System.Drawing.Size(.Width * 2, .Height), TextFormatFlags.WordBreak Or TextFormatFlags.NoPadding).Height < size.Height Then
+                    Dim oldWidth As Integer = .Width
+                    _instance.Width += .Width
+                    wide = .Width > oldWidth
                 ElseIf size.Height > .Height Then
                     _instance.Height += CInt(size.Height) - .Height
+                    go = True
                 Else
                     go = True
                 End If
