@@ -314,9 +314,9 @@ Public Class ChipLoader
 			Chip = Target.Chip
 		End If
 
-		' And evaluates both operands, so the second pass is called whether or not a cancel
+		' Or evaluates both operands, so the second pass is called whether or not a cancel
 		' arrived.
-		If Not _abort And loader.LoadFileToChip(Chip, Hexfile, True) Is Nothing Then
+		If loader.LoadFileToChip(Chip, Hexfile, True) Is Nothing Or _abort Then
 			loader.Dispose()
 			Return False
 		End If
