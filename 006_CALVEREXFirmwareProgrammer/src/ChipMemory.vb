@@ -24,6 +24,7 @@ Public Class ChipMemory
                    ByVal initValue As Integer,
                     ByVal bitArchitecture As BitArchitecture)
         ReDim _banks(0)
+        _bitArchitecture = bitArchitecture
         _banks(0) = New MemoryBank(startAddress, endAddress, bitArchitecture)
         ' The range string uses decimal addresses, e.g. 0 and 4095 give "0-4095".
         _ranges = New RangeSet(String.Format("{0}-{1}", startAddress, endAddress))
@@ -265,6 +266,7 @@ Public Class ChipMemory
                 Exit Sub
             End If
         Catch ex As Exception
+            op.FailRemaining(WriteErrorCode.Unknown)
         End Try
     End Sub
     Public Function Write(ByVal startAddress As String, ByVal sHexBytes As String) As Integer

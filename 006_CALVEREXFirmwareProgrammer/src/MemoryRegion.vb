@@ -322,6 +322,7 @@ Public Class MemoryRegion
                 End Select
                 op.Successes += numBytesPerLoc
             Catch ex As Exception
+                op.AddError(WriteErrorCode.Unknown)
             End Try
         End If
     End Sub
