@@ -4,11 +4,13 @@ Partial Class CommPortControl
 
     'UserControl overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()> _
-    Protected Overloads Sub Dispose(ByVal disposing As Boolean)
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         Try
-            RemoveHandler _comm.Opened, AddressOf comm_Changed
-            RemoveHandler _comm.BaudRateChanged, AddressOf comm_Changed
-            RemoveHandler _comm.Closed, AddressOf comm_Changed
+            If _comm IsNot Nothing Then
+                RemoveHandler _comm.Opened, AddressOf comm_Changed
+                RemoveHandler _comm.BaudRateChanged, AddressOf comm_Changed
+                RemoveHandler _comm.Closed, AddressOf comm_Changed
+            End If
 
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
