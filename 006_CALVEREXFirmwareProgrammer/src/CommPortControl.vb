@@ -84,7 +84,9 @@ Public Class CommPortControl
                     GC.Collect()
                     _comm.Close()
                 End If
-            Catch
+            Catch ex As Exception
+                MsgBox("The port could not be closed: " & ex.Message)
+                RefreshInfo()
             End Try
         Else
             ' The selected rate is written to the port only when opening, since the selector is
@@ -193,10 +195,11 @@ Public Class CommPortControl
     Private Sub ValidateBaudRate(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
         Dim baud As String = GetSelectedBaud()
         Dim value As Integer
-        ' The value is rejected only if an exception is thrown, either by an unknown "B" name or
-        ' by a number outside the Int32 range in CInt.
+        ' The value is rejected if an exception is thrown, either by an unknown "B" name or
+        ' by a number outside the Int32 range in CInt, or if the conversion gives no positive rate.
         Try
             value = ConvertBaudRate(baud)
+            If value <= 0 Then Throw New ArgumentOutOfRangeException("baud")
 
         Catch ex As Exception
             MsgBox("Please enter a valid value for the baud rate (e.g. 19200)")
