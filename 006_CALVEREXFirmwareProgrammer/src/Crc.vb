@@ -110,6 +110,9 @@ Public Class Crc
     End Sub
     Public Sub Add(ByVal hexString As String)
         Dim bytes() As Byte = HexToBytes(hexString)
+        If bytes Is Nothing Then
+            Throw New ArgumentException("Hex string must contain an even number of digits.", "hexString")
+        End If
         For Each bt As Byte In bytes
             Add(bt)
         Next
@@ -164,7 +167,7 @@ Public Class Crc
         If (_reflectIn) Then
             inner = Reflect(inner, _width)
         End If
-
+        Return CInt(inner And widmask())
     End Function
 
     ''' <summary>
