@@ -53,7 +53,7 @@ Public NotInheritable Class DataGridViewTarget : Inherits TargetWithLayout
     ''' Holds messages until they can be handed to the grid on the grid's own thread.
     ''' SendMessagesToDataGridView empties it.
     ''' </summary>
-    Private _q As Queue(Of LogMessage)
+    Private _q As New Queue(Of LogMessage)
 
 #End Region
 
@@ -207,7 +207,7 @@ Public NotInheritable Class DataGridViewTarget : Inherits TargetWithLayout
         End Get
     End Property
 
-    <ArrayParameter(GetType(DataGridViewRowColoringRule), "word-coloring")> _
+    <ArrayParameter(GetType(DataGridViewWordColoringRule), "word-coloring")> _
     Public ReadOnly Property WordColoringRules() As DataGridViewWordColoringRuleCollection
         Get
             Return _DataGridViewWordColoringRules
@@ -275,7 +275,9 @@ Public NotInheritable Class DataGridViewTarget : Inherits TargetWithLayout
         End If
 
         If _q Is Nothing Then _q = New Queue(Of LogMessage)
-        _q.Enqueue(New LogMessage(dgv, messageText, rule))
+        SyncLock _q
+            _q.Enqueue(New LogMessage(dgv, messageText, rule))
+        End SyncLock
 
         ' On the grid's thread the queue is drained at once. From any other thread the drain is
         ' posted with BeginInvoke, so the logging thread does not wait for the UI.
@@ -297,8 +299,11 @@ Public NotInheritable Class DataGridViewTarget : Inherits TargetWithLayout
 
     Private Sub SendMessagesToDataGridView()
         Dim lm As LogMessage
-        Do While _q.Count > 0
-            lm = _q.Dequeue()
+        Do
+            SyncLock _q
+                If _q.Count = 0 Then Exit Do
+                lm = _q.Dequeue()
+            End SyncLock
 
             SendTheMessageToDataGridView(lm.Grid, lm.Message, lm.Rule)
         Loop
