@@ -363,16 +363,18 @@ namespace MelbeLia
         #region "Toolstrip event handlers"
         private void mnuSave_Click(object sender, System.EventArgs e)
         {
-            var fileDlg = new SaveFileDialog();
-            fileDlg.Filter = "XML file (*.xml)|*.xml";
-            fileDlg.FileName = System.IO.Path.Combine("", string.Format("FACP Log {0}.xml", DateTime.Now.ToString("yyyy-MM-dd")));
-            fileDlg.DefaultExt = "xml";
-            fileDlg.OverwritePrompt = true;
-            DialogResult res = fileDlg.ShowDialog();
-            if (res == System.Windows.Forms.DialogResult.OK)
+            using (var fileDlg = new SaveFileDialog())
             {
-                _folder = System.IO.Path.GetDirectoryName(fileDlg.FileName);
-                _target.Export(fileDlg.FileName);
+                fileDlg.Filter = "XML file (*.xml)|*.xml";
+                fileDlg.FileName = System.IO.Path.Combine("", string.Format("FACP Log {0}.xml", DateTime.Now.ToString("yyyy-MM-dd")));
+                fileDlg.DefaultExt = "xml";
+                fileDlg.OverwritePrompt = true;
+                DialogResult res = fileDlg.ShowDialog();
+                if (res == System.Windows.Forms.DialogResult.OK)
+                {
+                    _folder = System.IO.Path.GetDirectoryName(fileDlg.FileName);
+                    _target.Export(fileDlg.FileName);
+                }
             }
         }
 

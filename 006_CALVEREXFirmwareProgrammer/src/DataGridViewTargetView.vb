@@ -266,20 +266,21 @@ Public Class DataGridViewTargetView
         ' Static, so the last export folder is kept between clicks; the first export starts in the
         ' current file's folder.
         Static CurrentDirectory As String = ""
-        Dim sfd As New SaveFileDialog
-        sfd.Filter = "XML file (*.xml)|*.xml"
+        Using sfd As New SaveFileDialog
+            sfd.Filter = "XML file (*.xml)|*.xml"
 
-        ' Set the current directory based on the directory of the currently loaded file.
-        If CurrentDirectory = "" = True Then CurrentDirectory = Path.GetDirectoryName(My.Forms.frmMain.GetCurrentFilePath(False))
+            ' Set the current directory based on the directory of the currently loaded file.
+            If CurrentDirectory = "" = True Then CurrentDirectory = Path.GetDirectoryName(My.Forms.frmMain.GetCurrentFilePath(False))
 
-        sfd.FileName = Path.Combine(CurrentDirectory, "Firmware Programmer Log.xml")
-        sfd.DefaultExt = "xml"
-        sfd.OverwritePrompt = True
+            sfd.FileName = Path.Combine(CurrentDirectory, "Firmware Programmer Log.xml")
+            sfd.DefaultExt = "xml"
+            sfd.OverwritePrompt = True
 
-        If sfd.ShowDialog = DialogResult.OK Then
-            CurrentDirectory = Path.GetDirectoryName(sfd.FileName)
-            Me._target.Export(sfd.FileName)
-        End If
+            If sfd.ShowDialog = DialogResult.OK Then
+                CurrentDirectory = Path.GetDirectoryName(sfd.FileName)
+                Me._target.Export(sfd.FileName)
+            End If
+        End Using
     End Sub
 
     Private Sub mnuEmail_Click(sender As System.Object, e As System.EventArgs) Handles mnuEmail.Click
