@@ -10,6 +10,7 @@ Public Class DisplayBox
     Private _box As RichTextBox
     Private _useCustomFonts As Boolean = False
     Private _q As Queue(Of BoxMessage)
+    Private ReadOnly _qLock As New Object
     Private _defaultMessageType As MessageType
 
     '''-------------------------------------------------------------------------------
@@ -18,6 +19,7 @@ Public Class DisplayBox
     ''' </summary>
     '''-------------------------------------------------------------------------------
     Public Sub New()
+        _q = New Queue(Of BoxMessage)
     End Sub
 
     '''-------------------------------------------------------------------------------
@@ -26,7 +28,7 @@ Public Class DisplayBox
     ''' </summary>
     '''-------------------------------------------------------------------------------
     Public Sub New(ByRef rtb As RichTextBox)
-        ' Only this constructor creates the queue and hooks Application.Idle. With a Nothing box,
+        ' Only this constructor hooks Application.Idle. With a Nothing box,
         ' DisplayInternal writes to the console instead.
         _box = rtb
         _q = New Queue(Of BoxMessage)
@@ -154,7 +156,7 @@ Public Class DisplayBox
         If msg Is Nothing OrElse msg = "" Then
             Return
         End If
-        Dim guard As New Object
+        Dim guard As Object = _qLock
         SyncLock guard
             _q.Enqueue(New BoxMessage(type, msg))
         End SyncLock
@@ -165,7 +167,7 @@ Public Class DisplayBox
         If msg Is Nothing OrElse msg = "" Then
             Return
         End If
-        Dim guard As New Object
+        Dim guard As Object = _qLock
         SyncLock guard
             ' Formatting happens now, so the queued text holds the argument values as of this
             ' call.
@@ -250,7 +252,7 @@ Public Class DisplayBox
     End Sub
 
     Public Sub SetDefaultMessageType(ByVal messageType As MessageType)
-        Dim guard As New Object
+        Dim guard As Object = _qLock
         SyncLock guard
             ' It is queued like the other actions, so it is handled after the messages queued
             ' before it.
@@ -262,7 +264,7 @@ Public Class DisplayBox
 
 #Region "Queue management" ' ------------------------------------------------
     Private Sub EnqueueAction(ByVal action As MessageAction)
-        Dim guard As New Object
+        Dim guard As Object = _qLock
         SyncLock guard
             _q.Enqueue(New BoxMessage(action))
         End SyncLock
@@ -580,7 +582,7 @@ Public Class DisplayBox
         SyncLock guard
             Dim box = _box
             box.SuspendLayout()
-            box.SelectedText = String.Empty
+            box.SelectionLength = 0
             ' Moving the caret to the end makes SelectionFont and SelectionColor apply to the text
             ' appended afterwards.
             box.Select(box.TextLength, 0)
@@ -640,7 +642,7 @@ Public Class DisplayBox
         SyncLock guard
             Dim box = _box
             box.SuspendLayout()
-            box.SelectedText = String.Empty
+            box.SelectionLength = 0
             box.Select(box.TextLength, 0)
 
             If _useCustomFonts Then
@@ -734,7 +736,7 @@ Public Class DisplayBox
         ' together and in order.
         While _q.Count > 0
             Dim m As BoxMessage
-            Dim guard As New Object
+            Dim guard As Object = _qLock
             SyncLock guard
                 m = _q.Dequeue()
             End SyncLock
@@ -769,7 +771,7 @@ Public Class DisplayBox
                     PerformAction(MessageAction.EndIndent)
 
                 Case MessageAction.SetDefaultMessageType
-                    PerformAction(MessageAction.SetDefaultMessageType)
+                    _defaultMessageType = CType(m.MessageType, MessageType)
 
             End Select
         End While
