@@ -269,7 +269,7 @@ Public Class HexRecord
         line = line.Trim()
 
         ' Check for minimum length
-        If (line.Length > 256) Then
+        If (line.Length > _endOfFile.Length + 255 * 2) Then
             Throw New InvalidDataException("The line was too long for an Intel hex record")
         End If
         If (line.Length < _endOfFile.Length) Then
