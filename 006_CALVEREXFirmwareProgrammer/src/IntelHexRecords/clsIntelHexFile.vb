@@ -164,8 +164,9 @@ Public Class clsIntelHexFile
         _currentRecord = New HexRecord()
         _lineNumber = 0
         _numDataBytesInProcess = 0
-        _lowestaddress = 0
+        _lowestaddress = Integer.MaxValue
         _highestAddress = 0
+        _upperAddress = 0
     End Sub
 
     ''' <summary>
@@ -194,6 +195,7 @@ Public Class clsIntelHexFile
 
     Public Sub ReadFile()
         Open()
+        If Not _isOpen Then Exit Sub
         ' Loop until EOF
         Do Until _streamreader.Peek() = -1 Or _eof = True
             ProcessLine(_streamreader.ReadLine())
