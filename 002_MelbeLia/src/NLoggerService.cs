@@ -51,7 +51,7 @@ namespace MelbeLia
                             rule.DisableLoggingForLevel(NLog.LogLevel.FromOrdinal(Convert.ToInt32(i)));
                      }
                 }
-
+                LogManager.ReconfigExistingLoggers();
             }
         }
 

@@ -48,6 +48,7 @@ Public Class NLoggerService
                     End If
                 Next
             Next
+            LogManager.ReconfigExistingLoggers()
         End Set
     End Property
 
@@ -298,7 +299,9 @@ Public Class NLoggerService
     Public Shared Sub AddCsvTarget()
 
         Dim multitarget As New SplitGroupTarget
-        AddCsvFileTarget(GetConfig(), multitarget)
+        If GetConfig().FindTargetByName("cfile") Is Nothing Then
+            AddCsvFileTarget(GetConfig(), multitarget)
+        End If
         LogManager.ReconfigExistingLoggers()
 
     End Sub
