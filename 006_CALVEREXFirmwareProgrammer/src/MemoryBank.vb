@@ -289,15 +289,15 @@ Public Class MemoryBank
             numBytesPerLoc = 2
         End If
 
-        Dim rv As Byte() = New Byte((([end] - start) * numBytesPerLoc)) {}
+        Dim rv As Byte() = New Byte((([end] - start + 1) * numBytesPerLoc) - 1) {}
         Dim region As MemoryRegion = Nothing
         Dim data As Integer
-        For i = 0 To rv.Length - 1
+        For i = 0 To [end] - start
             region = GetRegion(start + i)
             If region IsNot Nothing Then
                 data = region.ReadData(start + i)
                 For j = 0 To numBytesPerLoc - 1
-                    rv(i + j) = CByte(data And 255)
+                    rv(i * numBytesPerLoc + j) = CByte(data And 255)
                     data = data >> 8
                 Next
             End If
@@ -341,16 +341,16 @@ Public Class MemoryBank
         Dim data As Integer
         Dim region As MemoryRegion = Nothing
 
-        count = (endAddress - startAddress) * numBytesPerLoc
-        Dim buffer As Byte() = New Byte((count)) {}
+        count = (endAddress - startAddress + 1) * numBytesPerLoc
+        Dim buffer As Byte() = New Byte((count - 1)) {}
 
-        For i = 0 To count - 1
+        For i = 0 To endAddress - startAddress
             'store character
             region = GetRegion(startAddress + i)
             If region IsNot Nothing Then
                 data = region.ReadData(startAddress + i)
                 For j = 0 To numBytesPerLoc - 1
-                    buffer(i + j) = CByte(data And 255)
+                    buffer(i * numBytesPerLoc + j) = CByte(data And 255)
                     data = data >> 8
                 Next
             End If

@@ -352,12 +352,12 @@ Public Class MemoryRegion
             numBytesPerLoc = 2
         End If
         Dim data As Integer
-        Dim rv As Byte() = New Byte((([end] - start) * numBytesPerLoc)) {}
+        Dim rv As Byte() = New Byte((([end] - start + 1) * numBytesPerLoc) - 1) {}
 
-        For i = 0 To rv.Length - 1 Step numBytesPerLoc
+        For i = 0 To [end] - start
             data = Me.ReadData(start + i)
             For j = 0 To numBytesPerLoc - 1
-                rv(i) = CByte(data And 255)
+                rv(i * numBytesPerLoc + j) = CByte(data And 255)
                 data = data >> 8
             Next
         Next
@@ -402,7 +402,7 @@ Public Class MemoryRegion
         Dim count = endAddress - startAddress
 
         Dim buffer As Byte() = New Byte((count)) {}
-        For i = 0 To count - 1
+        For i = 0 To count
             buffer(i) = CByte(_values(startAddress + i) And 255)
         Next
         Return Text.Encoding.GetEncoding(1252).GetString(buffer)
