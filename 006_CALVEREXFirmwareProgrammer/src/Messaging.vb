@@ -37,6 +37,7 @@ Public Class MessageType
     Public Sub New(ByVal color As Color, ByVal family As FontFamily, ByVal size As Single, ByVal style As FontStyle)
         _color = color
         _font = New Font(family, size, style)
+        _family = family
         _size = size
         _style = style
         _isStyleExplicit = True
