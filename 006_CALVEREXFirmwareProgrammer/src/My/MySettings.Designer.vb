@@ -47,7 +47,7 @@ Namespace My
             GetConfigurationFileMap()
 
             'Call DirtyTracker constructor; pass settings class so that extension methods will work properly.
-            _dirtyTracker = New DirtyTracker(My.Settings)
+            _dirtyTracker = New DirtyTracker(Me)
 
         End Sub
 #End Region
