@@ -170,7 +170,7 @@ Public Class PicProgrammerToolManager
 
 	Public Shared Sub SetUtilityPath(tool As PicProgrammerTools _
 													, setting As String)
-		' Covers PicKit2, PicKit3 and Icd3; any other tool changes nothing.
+		' Covers PicKit2, PicKit3, Icd3 and UsbProg; any other tool changes nothing.
 		Select Case tool
 			Case PicProgrammerTools.PicKit2
 				My.Settings.PICkit2CmdLocation = setting
@@ -178,6 +178,8 @@ Public Class PicProgrammerToolManager
 				My.Settings.PICkit3CmdLocation = setting
 			Case PicProgrammerTools.Icd3
 				My.Settings.ICD3CmdLocation = setting
+			Case PicProgrammerTools.UsbProg
+				My.Settings.UsbProgLocation = setting
 		End Select
 	End Sub
 
