@@ -61,8 +61,14 @@ Public Class SerialFileLogger
         }
 
         ' The rule and target are added to the live configuration. Reassigning Configuration
-        ' below makes NLog apply them. Each new instance adds another rule and target under
-        ' the same name.
+        ' below makes NLog apply them. Each new instance adds its own rule and target under
+        ' the same name, replacing any rule left by an earlier instance.
+        For i As Integer = config.LoggingRules.Count - 1 To 0 Step -1
+            If config.LoggingRules(i).LoggerNamePattern = LOGGER_NAME Then
+                config.LoggingRules.RemoveAt(i)
+            End If
+        Next
+
         Dim rule As NLog.Config.LoggingRule = New NLog.Config.LoggingRule(LOGGER_NAME, _
                                                           NLog.LogLevel.Debug, _
                                                           fileTarget)
