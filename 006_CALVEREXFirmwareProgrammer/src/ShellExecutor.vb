@@ -82,6 +82,7 @@ Public Class ShellExecutor
             Else
                 If Not _tmr Is Nothing Then
                     _tmr.Dispose()
+                    _tmr = Nothing
                 End If
             End If
             _timeout = value
@@ -108,6 +109,9 @@ Public Class ShellExecutor
 
     Public Sub Start()
 
+        If Not _process Is Nothing Then
+            _process.Dispose()
+        End If
         _process = New Process()
         ' Stream redirection requires UseShellExecute to be False.
         _process.StartInfo.UseShellExecute = False
@@ -124,7 +128,7 @@ Public Class ShellExecutor
             RemoveHandler _process.ErrorDataReceived, AddressOf _process_Error
             AddHandler _process.ErrorDataReceived, AddressOf _process_Error
         End If
-        If EnableRealTimeErrorOutput Or EnableRealTimeErrorOutput Then
+        If EnableRealTimeStandardOutput Or EnableRealTimeErrorOutput Then
             _process.EnableRaisingEvents = True
         End If
         ' The full path starts the file that the callers found relative to the current folder (Mono
@@ -251,9 +255,9 @@ Public Class ShellExecutor
             line = _process.StandardOutput.ReadLine()
             output.AppendLine(line)
             ' ReadLine returns Nothing at the end of the stream, and VB treats that as equal to
-            ' "". Reading therefore stops at the first empty line or at end of stream, whichever
-            ' comes first.
-            While Not line = ""
+            ' "", so the loop tests for Nothing explicitly. Reading therefore continues through
+            ' empty lines until end of stream.
+            While line IsNot Nothing
                 line = _process.StandardOutput.ReadLine()
                 output.AppendLine(line)
             End While
@@ -268,7 +272,7 @@ Public Class ShellExecutor
             Dim output As New StringBuilder
             Dim line As String = _process.StandardError.ReadLine()
             output.AppendLine(line)
-            While Not line = ""
+            While line IsNot Nothing
                 line = _process.StandardError.ReadLine()
                 output.AppendLine(line)
             End While
@@ -282,7 +286,7 @@ Public Class ShellExecutor
     ''' </summary>
     Public Shared Function RemoveBlankLines(ByVal input As String) As String
 
-        Dim separators As String() = {ControlChars.Cr, vbCrLf}
+        Dim separators As String() = {vbCrLf, ControlChars.Cr}
         Dim lines As String() = input.Split(separators,
                                             StringSplitOptions.RemoveEmptyEntries)
         For i As Integer = 0 To lines.Length - 1
