@@ -211,7 +211,8 @@ Public Class TargetModuleCollection
     Public Shared Function GetModulesForTarget(ByVal target As TargetChips) As String
         'Get the number of descriptions.
         Dim results As New List(Of String)
-        ' Reads _list directly, so GetModule must have run first for the list to exist.
+        ' The list is built on first use.
+        If _instance Is Nothing Then _instance = New TargetModuleCollection
         For Each module1 As TargetModule In _list
             If module1.TargetChip = target Then
                 ' Duplicate descriptions are listed once.
