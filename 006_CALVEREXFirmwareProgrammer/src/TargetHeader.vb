@@ -44,11 +44,13 @@ Public Class TargetHeader
                 Dim localBanks(0) As MemoryBank
                 localBanks(0) = New MemoryBank(&H0, &HFF)
                 MyBase.Banks = localBanks
+                _banksInitialized = True
             End If
             Return MyBase.Banks
         End Get
         Set(ByVal value As MemoryBank())
             MyBase.Banks = value
+            _banksInitialized = True
         End Set
     End Property
 
