@@ -124,6 +124,7 @@ Public Class TargetManager
                 Else
                     loader.DisplayInfo()
                 End If
+                result = True
             Catch ex As IO.IOException
                 _box.DisplayLineIfNeeded()
                 _box.DisplayLine(MessageTypes.Error, "The file could not be loaded: " & ex.Message)
@@ -134,6 +135,7 @@ Public Class TargetManager
                 Logging.Log.ErrorException("The file could not be loaded.", ex)
             End Try
         End Using
+        Return result
     End Function
 
 #End Region
