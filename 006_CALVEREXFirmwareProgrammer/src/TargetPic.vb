@@ -234,7 +234,7 @@ Public Class TargetPic
 
         Dim possiblePaths As List(Of String) = New List(Of String)
         possiblePaths.Add(TargetPic.DefaultUtilityPath)
-        possiblePaths.Add(Path.Combine(Application.ExecutablePath, utilityName))
+        possiblePaths.Add(Path.Combine(Path.GetDirectoryName(Application.ExecutablePath), utilityName))
 
         ' The first path that exists wins. If none exists, the field keeps its previous value, and
         ' the saved setting is never updated here.
