@@ -83,6 +83,7 @@ Public Class TimedRegex
     Dim m As Match = Match(input, startat)
     Do While m.Success
       matchList.Add(m)
+      If m.Index >= input.Length Then Exit Do
       Try
         ' The next search starts one character after the previous match's start, so overlapping
         ' matches are returned too. For example, "aa" against "aaa" yields matches at 0 and 1.
@@ -92,6 +93,7 @@ Public Class TimedRegex
         ' This is not fatal, likely be an "evil" regex pattern or data causing
         ' a long running loop in the regular expression.
         Log.ErrorException("Regular expression problem:", ex)
+        Exit Do
       End Try
     Loop
     Return matchList
@@ -100,8 +102,8 @@ Public Class TimedRegex
 #End Region
 
   ''' <summary>
-  ''' Runs on the worker thread. The handle is set only after func returns normally. If func throws,
-  ''' the caller waits out the full interval and then reports a timeout.
+  ''' Runs on the worker thread. The handle is set only after func returns normally. TimedExecute
+  ''' passes a func that catches its own errors, so the caller is signalled and rethrows them.
   ''' </summary>
   Private Function TimedExecute_1(Of T As Class, K) _
                                   (ByVal input As T, _
@@ -123,10 +125,19 @@ Public Class TimedRegex
                                   ByVal func As Lambda_Delegate(Of T, K)) _
                                   As K
     Dim ret As K = Nothing
+    Dim err As Exception = Nothing
+    Dim wrapped As Lambda_Delegate(Of T, K) = Function(s As T)
+                                                Try
+                                                  Return func(s)
+                                                Catch ex As Exception
+                                                  err = ex
+                                                  Return Nothing
+                                                End Try
+                                              End Function
     Using waitHandle As New AutoResetEvent(False)
       ' ret is captured by the lambda and passed ByRef, so the value the worker assigns is the one
       ' returned below.
-      Dim th As New Thread(Sub() TimedExecute_1(Of T, K)(input, func, waitHandle, ret))
+      Dim th As New Thread(Sub() TimedExecute_1(Of T, K)(input, wrapped, waitHandle, ret))
       ' Background, so a match that never ends cannot keep the process alive after the main
       ' threads exit.
       th.IsBackground = True
@@ -145,6 +156,7 @@ Public Class TimedRegex
         End Try
         Throw New TimeoutException(String.Format("Timeout waiting for regex: [{0}] to parse [{1}].", Me.m_pattern, input))
       End If
+      If err IsNot Nothing Then Throw err
     End Using
     Return ret
   End Function
