@@ -85,7 +85,7 @@ Public Class VersionRangeSet
 
   Public Sub Parse(ByVal rangeString As String)
     _string = rangeString
-    rangeString.Replace(" ", "")
+    rangeString = rangeString.Replace(" ", "")
     ' Each comma-separated piece becomes one VersionRange. For example, "1.0-2.0, 3.0+" gives two
     ' ranges.
     Dim rangeStrings As String() = rangeString.Trim.Split(","c)
