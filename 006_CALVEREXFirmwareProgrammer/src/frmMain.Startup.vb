@@ -120,10 +120,10 @@ Partial Public Class frmMain
             _box.DisplayLine(e.Data & " removed")
             Log.Debug("USB device disconnected: " & e.Data)
 
-            ' The combo text is matched against the open port's name, and the open port is torn
-            ' down only when they match. Removing an unrelated VCP device just refreshes the
-            ' controls.
-            If cboPort.Text.Contains(comm.PortName) Then
+            ' The combo text and the removed device are matched against the open port's name, and
+            ' the open port is torn down only when both match. Removing an unrelated VCP device
+            ' just refreshes the controls.
+            If cboPort.Text.Contains(comm.PortName) AndAlso e.Data.Contains(comm.PortName) Then
                 comm.Close()
 
                 lblConnect.Text = ""
