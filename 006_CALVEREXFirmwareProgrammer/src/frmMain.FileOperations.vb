@@ -714,6 +714,14 @@ Partial Public Class frmMain
 
             If isBootloader Then
                 Dim fi As New System.IO.FileInfo(_bootloaderFile.FileName)
+                If _bootloaderfileWatcher IsNot Nothing Then
+                    _bootloaderfileWatcher.EnableRaisingEvents = False
+                    RemoveHandler _bootloaderfileWatcher.Changed, AddressOf HexFile_OnChanged
+                    RemoveHandler _bootloaderfileWatcher.Created, AddressOf HexFile_OnChanged
+                    RemoveHandler _bootloaderfileWatcher.Deleted, AddressOf HexFile_OnChanged
+                    RemoveHandler _bootloaderfileWatcher.Renamed, AddressOf HexFile_OnRenamed
+                    _bootloaderfileWatcher.Dispose()
+                End If
                 _bootloaderfileWatcher = New System.IO.FileSystemWatcher(fi.DirectoryName, fi.Name)
                 AddHandler _bootloaderfileWatcher.Changed, AddressOf HexFile_OnChanged
                 AddHandler _bootloaderfileWatcher.Created, AddressOf HexFile_OnChanged
@@ -729,6 +737,8 @@ Partial Public Class frmMain
                     RemoveHandler _hexfileWatcher.Created, AddressOf HexFile_OnChanged
                     RemoveHandler _hexfileWatcher.Deleted, AddressOf HexFile_OnChanged
                     RemoveHandler _hexfileWatcher.Renamed, AddressOf HexFile_OnRenamed
+                    _hexfileWatcher.EnableRaisingEvents = False
+                    _hexfileWatcher.Dispose()
                 End If
                 Dim fi As New System.IO.FileInfo(_hexfile.FileName)
                 _hexfileWatcher = New System.IO.FileSystemWatcher(fi.DirectoryName, fi.Name)
@@ -766,8 +776,9 @@ Partial Public Class frmMain
             ' and the controls are re-enabled.
             loader.Dispose()
 
-            ' Targets with no connect command only get the controls that do not program.
-            If _target.GetConnectCommand IsNot Nothing Then
+            ' Targets with no connect command only get the controls that do not program. With no
+            ' target yet (a first file that failed to load), the controls come back as at start.
+            If _target Is Nothing OrElse _target.GetConnectCommand IsNot Nothing Then
                 enableControls(btnLoadFile, True)
             Else
                 EnableNonProgrammingControls(True)
