@@ -62,14 +62,14 @@ Partial Public Class frmMain
       Try
         Dim fi As New System.IO.FileInfo(s)
         _box.DisplayLinesIfNeeded(1)
-        If System.IO.File.Exists(fullpath) Then
+        If System.IO.File.Exists(s) Then
           _box.DisplayLine(MessageTypes.Normal, "The file '{0}' has been changed and is being reloaded.", fi.Name)
           ' The reload is posted with BeginInvoke to the form owning the watcher, so LoadFile
           ' runs on that form's thread and this handler does not wait. The casts throw, into the
           ' Catch below, if the source is not a FileSystemWatcher synchronized to a frmMain.
           Dim fsw As System.IO.FileSystemWatcher = CType(source, System.IO.FileSystemWatcher)
           Dim frmMain As frmMain = CType(fsw.SynchronizingObject, frmMain)
-          frmMain.BeginInvoke(New InvokeLoadFileDelegate(AddressOf InvokeLoadFile), New Object() {fullpath})
+          frmMain.BeginInvoke(New InvokeLoadFileDelegate(AddressOf InvokeLoadFile), New Object() {s})
         Else
           _box.DisplayLine(MessageTypes.Warning, "The file '{0}' is no longer accessible.", fi.Name)
         End If
@@ -413,7 +413,7 @@ Partial Public Class frmMain
       End If
     End If
 
-    If gbEscapeKey Then
+    If gbEscapeKey Or _programState = ProgrammingState.Cancel Then
       Log.Debug("Verification of target cancelled.")
       _box.DisplayLineIfNeeded()
       _box.DisplayLine()
@@ -433,10 +433,11 @@ Partial Public Class frmMain
     ' Wait for a cancelled operation to finish
     If _programState = ProgrammingState.Cancel Then
       _box.DisplayLine("Waiting for a previous program/verify operation to finish cancelling...")
-      ' Nothing in this loop pumps messages, so it ends only when another thread changes
-      ' _programState or gbEscapeKey.
+      ' DoEvents pumps messages inside this loop, so the handlers that change _programState or
+      ' gbEscapeKey get to run.
       Do While _programState = ProgrammingState.Cancel
         If gbEscapeKey Then Exit Do
+        System.Windows.Forms.Application.DoEvents()
       Loop
       _box.DisplayLine("Continuing...")
     End If
