@@ -103,11 +103,13 @@ Partial Public Class frmMain
 
           ElseIf rec.Type = "01" Then
             '...End of file record
+            Exit Do
           ElseIf rec.Type = "04" Then
             ' Extended Segment Address Record
             currentBank = rec.Bank * &H10000
           End If
 
+          t.Stop()
           t.Start()
           If bytesReadInFile = totalBytesToRead Then
             Exit Do
@@ -219,6 +221,7 @@ Partial Public Class frmMain
     cmd = _target.GetCheckCRCCommand()
 
     If cmd Is Nothing Then
+      enableControls(btnRead, True)
       Exit Sub
     End If
 
@@ -314,7 +317,7 @@ Partial Public Class frmMain
           If fileTarget.IsCRCMatch(response, strFileCRC, strFileCheckSum) Then
             _box.DisplayLine( _
                 MessageTypes.Success, _
-                strCheckType & " matches: " & strFileCRC _
+                strCheckType & " matches: " & strFileCRC & strFileCheckSum _
             )
             _box.DisplayLine( _
                 MessageTypes.Success, _
@@ -330,7 +333,7 @@ Partial Public Class frmMain
                     strCheckType & " mismatch. Target {0}, File {1} = {2}" _
                     , response _
                     , EnumUtility.EnumDescriptionConverter.GetEnumDescription(_target.CheckType) _
-                    , strFileCRC _
+                    , strFileCRC & strFileCheckSum _
                     ) _
             )
           End If
@@ -471,6 +474,7 @@ Partial Public Class frmMain
               Log.Trace("Invalid record.")
             End If
 
+            t.Stop()
             t.Start()
           End If
 
@@ -488,6 +492,7 @@ Partial Public Class frmMain
         _box.DisplayLine(MessageTypes.Warning, "There was an error accessing the file: " & exIO.Message)
       Catch ex As Exception
         rtn = False
+        Log.Error("Could not read target: " & ex.Message)
       End Try
 
     Finally
@@ -837,7 +842,7 @@ Partial Public Class frmMain
     sHex = sHex.Replace("&", "")
     sHex = sHex.Replace("H", "")
     If sHex.StartsWith("-") Then
-      CHex = CLng("&H" & sHex) * -1
+      CHex = CLng("&H" & sHex.Substring(1)) * -1
     Else
       CHex = CLng("&H" & sHex)
     End If
