@@ -245,7 +245,7 @@ Partial Public Class frmMain
 
     Private Sub SetUSBHelpFile()
         If Not File.Exists(hlpUSB.HelpNamespace) Then
-            Dim chmFilename As String = System.IO.Path.GetFileName(Application.ExecutablePath)
+            Dim chmFilename As String = System.IO.Path.GetFileName(Application.ExecutablePath).ToLower()
             ' The executable's file name is replaced by the current HelpNamespace value, so that
             ' value must be a bare file name meant to sit beside the executable.
             hlpUSB.HelpNamespace = Application.ExecutablePath.ToLower().Replace(chmFilename, hlpUSB.HelpNamespace)
@@ -322,7 +322,7 @@ Partial Public Class frmMain
 
     Private Sub CopyToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles CopyToolStripMenuItem.Click, CopyToolStripButton.Click
         ' This fixes the bug in the RichEditBox that if you select all the text, but do not select the entire last line of text, the clipboard is set to an empty string.
-        If rtbOutput.SelectedText Is Nothing Then
+        If String.IsNullOrEmpty(rtbOutput.SelectedText) Then
 
             ' The selection is saved and restored so copying everything leaves the user's visible
             ' selection unchanged.
@@ -417,9 +417,10 @@ Partial Public Class frmMain
             If _programState = ProgrammingState.Cancel Then wProgramming.CancelAsync()
 
         Catch ex As Exception
+            Log.ErrorException("Error while pairing programming responses.", ex)
         End Try
 
-        ' True only when the end-of-file response arrived. Any exception above is swallowed and
+        ' True only when the end-of-file response arrived. Any exception above is logged and
         ' leaves False.
         e.Result = didReceiveNonSkippedPacket
     End Sub
@@ -494,6 +495,7 @@ Partial Public Class frmMain
             ' Items still queued stay in _qStatus for the next progress report.
             Exit Sub
         Catch ex As Exception
+            Log.ErrorException("Error while updating programming progress.", ex)
         End Try
     End Sub
 
@@ -606,7 +608,8 @@ Partial Public Class frmMain
         Try
             ' The greedy pattern keeps everything before the last whitespace, e.g. "C8051F130 rev
             ' B" becomes "C8051F130 rev".
-            chipFilenameBase = Regex.Match(chipFilenameBase, "(.*)\s.*").Groups.Item(1).Value
+            Dim chipMatch As Match = Regex.Match(chipFilenameBase, "(.*)\s.*")
+            If chipMatch.Success Then chipFilenameBase = chipMatch.Groups.Item(1).Value
         Catch ex As Exception
             chipFilenameBase = "hexfile"
         End Try
