@@ -304,7 +304,7 @@ Partial Public Class frmMain
         With dlg
             .Title = "Set capture file"
             .DefaultExt = ".txt"
-            If comm.SerialFileLog IsNot Nothing Then .InitialDirectory = comm.SerialFileLog.Filename
+            If comm.SerialFileLog IsNot Nothing Then .InitialDirectory = IO.Path.GetDirectoryName(comm.SerialFileLog.Filename)
             ' The suggested name is always SerialCapture.txt, whatever file is currently set.
             .FileName = "SerialCapture.txt"
             .Filter = "Text files (*.txt)|*.txt"
