@@ -62,9 +62,20 @@ Partial Public Class frmOptions
     ''' </summary>
     Private Sub Form_Options_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim bmp As New System.Drawing.Bitmap(My.Resources.tbrOptions_16)
-        Me.Icon = System.Drawing.Icon.FromHandle(bmp.GetHicon())
+        Dim hIcon As IntPtr = bmp.GetHicon()
+        Using tmpIcon As System.Drawing.Icon = System.Drawing.Icon.FromHandle(hIcon)
+            Me.Icon = CType(tmpIcon.Clone(), System.Drawing.Icon)
+        End Using
+        ' Only Windows has user32; elsewhere (Mono) the handle is left to the runtime.
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then DestroyIcon(hIcon)
         bmp.Dispose()
     End Sub
+    ''' <summary>
+    ''' Destroys a native icon handle.
+    ''' </summary>
+    <System.Runtime.InteropServices.DllImport("user32.dll")> _
+    Private Shared Function DestroyIcon(ByVal hIcon As IntPtr) As Boolean
+    End Function
     ''' <summary>
     ''' Initializes the controls on the frmOptions instance.
     ''' </summary>
