@@ -56,6 +56,11 @@ Public Class JobTests
         File.Copy(McFile, copy, True)
         Ui.RunProgram(New String() {},
             Sub(f)
+                ' A bad first file is reported and gives the controls back.
+                f.frmMain_DragDrop(f.txtFile, New DragEventArgs(New DataObject(DataFormats.FileDrop, New String() {Path.Combine(Ui.DataFolder, "bad-checksum.hex")}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
+                Ui.PumpUntil(Function() f.rtbOutput.Text.Contains("checksum"))
+                Assert.True(f.btnOpenFile.Enabled AndAlso f.btnConnect.Enabled)
+                f.rtbOutput.Clear()
                 f.frmMain_DragDrop(f.txtFile, New DragEventArgs(New DataObject(DataFormats.FileDrop, New String() {copy}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
                 Ui.PumpUntil(Function() f.lblLoadFile.Text = "Success")
                 Assert.Equal("Success", f.lblLoadFile.Text)
@@ -108,6 +113,11 @@ Public Class JobTests
                 Assert.Equal(Not wrap, f.rtbOutput.WordWrap)
                 f.tbrEcho_ReceiveAll.PerformClick()
                 Assert.True(comm.EchoReceive)
+                ' New output leaves the text the user has selected in the box.
+                f.DisplayBox.DisplayLine("keep-me")
+                f.rtbOutput.Select(f.rtbOutput.Text.IndexOf("keep-me"), 7)
+                f.DisplayBox.DisplayLine("more")
+                Assert.Contains("keep-me", f.rtbOutput.Text)
                 f.tbrClear.PerformClick()
                 Assert.Equal("", f.rtbOutput.Text)
             End Sub)

@@ -17,12 +17,16 @@ Public Class ToolStandInJobsTests
         RunWithTools("bootloader-1.2.hex",
             Sub(f)
                 Assert.Equal(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "FlashUtilCL.exe"), f.txtBLPath.Text)
+                Assert.Contains("0010 to 1800F", f.rtbOutput.Text)
+                f.tbrEcho_BootloaderCommands.Checked = True
                 f.btnBLProgram.PerformClick()
                 WaitFor(Function() f.lblBLProgram.Text <> "Running...", 60000)
                 Dim text = f.rtbOutput.Text
                 Assert.Contains("Version 3.40", text)
                 Assert.Contains("Verifying (bank 3)...", text)
                 Assert.Contains("Programmed", text)
+                ' The tool's output goes on past its blank lines.
+                Assert.Contains("Usage: FlashUtilCL flasheraseusb", text)
                 Assert.Contains(":10800000000102030405060708090A0B0C0D0E0FF8", File.ReadAllText(Environment.GetEnvironmentVariable("FLASHUTIL_STATE")))
             End Sub)
     End Sub

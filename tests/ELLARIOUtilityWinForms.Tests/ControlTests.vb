@@ -29,6 +29,9 @@ Public Class ControlTests
                 ' Decreases jump at once by default (no decrease time).
                 bar.Value = 10
                 Assert.Equal(10, bar.SoftValue)
+                ' A slow marquee still gets a timer interval of at least 1 ms.
+                bar.MarqueeAnimationSpeed = 3
+                Ui.Pump(300)
             End Sub)
     End Sub
 
@@ -50,6 +53,16 @@ Public Class ControlTests
                 Assert.False(tabs.Multiline)
                 Ui.Pump(100)
                 Assert.InRange(tabs.TabPages(1).Top, 10, 40)
+                ' Hiding twice, or hiding at the start, keeps the Multiline the headers come back with.
+                tabs.ShowTabHeaders = False
+                tabs.ShowTabHeaders = False
+                tabs.ShowTabHeaders = True
+                Assert.False(tabs.Multiline)
+                Dim multi As New UnTabControl With {.Multiline = True}
+                form.Controls.Add(multi)
+                multi.ShowTabHeaders = False
+                multi.ShowTabHeaders = True
+                Assert.True(multi.Multiline)
             End Sub)
     End Sub
 
@@ -106,7 +119,11 @@ Public Class ControlTests
                 For Each buttonText In New String() {"OK", "Cancel"}
                     grid.UserAction =
                         Sub(ctl)
-                            Find(Of DateTimePicker)(ctl)(0).Value = picked
+                            Find(Of DateTimePicker)(ctl)(0).Value = picked.AddDays(-29)
+                            ' A day picked in the calendar keeps the time of day.
+                            Dim cal = Find(Of MonthCalendar)(ctl)(0)
+                            cal.SetDate(picked.Date)
+                            GetType(MonthCalendar).GetMethod("OnDateSelected", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(cal, New Object() {New DateRangeEventArgs(picked.Date, picked.Date)})
                             Find(Of Button)(ctl).Find(Function(b) b.Text.Replace("&", "") = buttonText).PerformClick()
                         End Sub
                     Dim result = editor.EditValue(grid, grid, start)
@@ -162,6 +179,8 @@ Public Class ControlTests
                 Assert.True(shortened.Length < text.Length)
                 Assert.True(shortened.EndsWith("...") OrElse shortened.TrimEnd(ChrW(0)).EndsWith("…"))
                 Assert.Equal("Fits", "Fits".Ellipsize(200, form.Font))
+                Dim withEllipsis = "Wait… a long piece of text that does not fit".Ellipsize(80, form.Font)
+                Assert.True(TextRenderer.MeasureText(withEllipsis.Split(ChrW(0))(0), form.Font).Width <= 80)
             End Sub)
     End Sub
 

@@ -59,6 +59,15 @@ Public Class PathBoxTests
                 Ui.AnswerDialog("Open", dataFile)
                 Assert.Equal(DialogResult.OK, box.ShowOpenFileDialog())
                 Assert.Equal(dataFile, box.Filename)
+
+                ' The save dialog shows the same types, and its file wins over an open dialog left behind.
+                Assert.Equal("Text|*.txt", box.SaveFileDialog.Filter)
+                Dim saved = Path.Combine(dir, "saved.txt")
+                Ui.AnswerDialog("Cancel")
+                box.ShowOpenFileDialog()
+                Ui.AnswerDialog("Save", saved)
+                Assert.Equal(DialogResult.OK, box.ShowSaveFileDialog())
+                Assert.Equal(saved, box.Filename)
             End Sub)
     End Sub
 

@@ -52,6 +52,11 @@ namespace MelbeLia.Tests
             string file = File.ReadAllText(Log.FileName);
             Assert.Contains("Trace\t", file);
             Assert.Equal(7, file.Split(new[] { "lvl-" }, StringSplitOptions.None).Length - 1);
+            // A lower level reaches the loggers that exist already.
+            Log.LogLevel = LogLevel.Info;
+            Log.Info("lvl-c");
+            LogManager.Flush();
+            Assert.Equal(new[] { "Info" }, Levels(target, "lvl-c"));
             Assert.Equal(6, Levels(Start(), "lvl-a").Length);
         }
 
