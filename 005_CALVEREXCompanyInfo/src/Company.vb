@@ -187,7 +187,6 @@ Public Class Company
         Dim debug As Boolean
         nsTried = "" 'Clear out the list of which namespaces were tried each time an Embedded Resource request is made.
         Dim assy As Assembly
-        assy = Assembly.GetEntryAssembly
         Dim resStream As Stream = Nothing 'Iniitialize variable to "Key not found" value (Nothing object reference)
 
         ' The loop runs at most twice. The first pass searches quietly, and only if every assembly

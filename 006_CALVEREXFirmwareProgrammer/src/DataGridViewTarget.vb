@@ -53,7 +53,7 @@ Public NotInheritable Class DataGridViewTarget : Inherits TargetWithLayout
     ''' Holds messages until they can be handed to the grid on the grid's own thread.
     ''' SendMessagesToDataGridView empties it.
     ''' </summary>
-    Private _q As New Queue(Of LogMessage)
+    Private ReadOnly _q As New Queue(Of LogMessage)
 
 #End Region
 
@@ -274,7 +274,6 @@ Public NotInheritable Class DataGridViewTarget : Inherits TargetWithLayout
             dgv.Columns.AddRange(CType(New ArrayList(_columns).ToArray(GetType(DataGridViewColumn)), DataGridViewColumn()))
         End If
 
-        If _q Is Nothing Then _q = New Queue(Of LogMessage)
         SyncLock _q
             _q.Enqueue(New LogMessage(dgv, messageText, rule))
         End SyncLock

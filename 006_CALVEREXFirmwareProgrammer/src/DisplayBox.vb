@@ -9,8 +9,7 @@ Public Class DisplayBox
     Private _echoTransmit As Boolean = True
     Private _box As RichTextBox
     Private _useCustomFonts As Boolean = False
-    Private _q As Queue(Of BoxMessage)
-    Private ReadOnly _qLock As New Object
+    Private ReadOnly _q As New Queue(Of BoxMessage)
     Private _defaultMessageType As MessageType
 
     '''-------------------------------------------------------------------------------
@@ -19,7 +18,6 @@ Public Class DisplayBox
     ''' </summary>
     '''-------------------------------------------------------------------------------
     Public Sub New()
-        _q = New Queue(Of BoxMessage)
     End Sub
 
     '''-------------------------------------------------------------------------------
@@ -31,7 +29,6 @@ Public Class DisplayBox
         ' Only this constructor hooks Application.Idle. With a Nothing box,
         ' DisplayInternal writes to the console instead.
         _box = rtb
-        _q = New Queue(Of BoxMessage)
         ' Application.Idle is raised on the thread running the message loop, so the drain handler
         ' can use the box without Invoke.
         AddHandler Application.Idle, AddressOf Display_ApplicationIdle
@@ -156,8 +153,7 @@ Public Class DisplayBox
         If msg Is Nothing OrElse msg = "" Then
             Return
         End If
-        Dim guard As Object = _qLock
-        SyncLock guard
+        SyncLock _q
             _q.Enqueue(New BoxMessage(type, msg))
         End SyncLock
     End Sub
@@ -167,8 +163,7 @@ Public Class DisplayBox
         If msg Is Nothing OrElse msg = "" Then
             Return
         End If
-        Dim guard As Object = _qLock
-        SyncLock guard
+        SyncLock _q
             ' Formatting happens now, so the queued text holds the argument values as of this
             ' call.
             _q.Enqueue(New BoxMessage(type, String.Format(msg, args)))
@@ -252,8 +247,7 @@ Public Class DisplayBox
     End Sub
 
     Public Sub SetDefaultMessageType(ByVal messageType As MessageType)
-        Dim guard As Object = _qLock
-        SyncLock guard
+        SyncLock _q
             ' It is queued like the other actions, so it is handled after the messages queued
             ' before it.
             _q.Enqueue(New BoxMessage(messageType, MessageAction.SetDefaultMessageType))
@@ -264,8 +258,7 @@ Public Class DisplayBox
 
 #Region "Queue management" ' ------------------------------------------------
     Private Sub EnqueueAction(ByVal action As MessageAction)
-        Dim guard As Object = _qLock
-        SyncLock guard
+        SyncLock _q
             _q.Enqueue(New BoxMessage(action))
         End SyncLock
     End Sub
@@ -736,8 +729,7 @@ Public Class DisplayBox
         ' together and in order.
         While _q.Count > 0
             Dim m As BoxMessage
-            Dim guard As Object = _qLock
-            SyncLock guard
+            SyncLock _q
                 m = _q.Dequeue()
             End SyncLock
 
