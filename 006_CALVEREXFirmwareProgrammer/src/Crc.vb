@@ -171,8 +171,8 @@ Public Class Crc
     End Function
 
     ''' <summary>
-    ''' Runs Init on the ASCII digits "123456789" and compares result with the raw register, before
-    ''' output reflection and the final XOR.
+    ''' Runs Init on the ASCII digits "123456789" and compares result with Total, after output
+    ''' reflection and the final XOR.
     ''' </summary>
     Public Function Test(ByVal result As Integer) As Boolean
         Dim bytes() As Byte = New Byte(8) {CByte(AscW("1")), _
@@ -187,7 +187,7 @@ Public Class Crc
         'Check result...
         Me.Init()
         Me.Add(bytes)
-        If _reg = result Then
+        If Total = result Then
             Return True
         Else
             Return False

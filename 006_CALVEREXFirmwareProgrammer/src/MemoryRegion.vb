@@ -215,7 +215,7 @@ Public Class MemoryRegion
         If Not IsErasable Then Return
 
         start -= _offset
-        For i = 0 To [end]
+        For i = 0 To [end] - _offset - start
             index = i + start
             If index <= _values.Length - 1 Then
                 _values(i + start) = Me.BlankLocationValue

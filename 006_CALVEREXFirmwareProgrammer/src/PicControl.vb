@@ -70,7 +70,7 @@ Partial Public Class PicControl
             Return _hexfile
         End Get
         Set(ByVal value As clsIntelHexFile)
-            _instance._hexfile = value
+            _hexfile = value
             txtHexFile.Text = _hexfile.FileName
         End Set
     End Property
@@ -129,7 +129,7 @@ Partial Public Class PicControl
     Public Sub New(ByVal frm As frmMain, ByVal box As DisplayBox)
         MyBase.New()
         GetInstance()
-        If _instance Is Nothing Then
+        If _instance IsNot Me Then
             InitializeComponent()
         End If
 

@@ -21,6 +21,8 @@ Public Class ShellExecutor
     Private _successExitCode As Integer = 0
     Private _timeout As Integer = 0
     Private _hasExited As Boolean
+    Private _standardOutputText As Threading.Tasks.Task(Of String)
+    Private _standardErrorText As Threading.Tasks.Task(Of String)
 
     #End Region
 
@@ -170,9 +172,15 @@ Public Class ShellExecutor
         If EnableRealTimeStandardOutput Then
             ' Asynchronous reading can begin only after the process has started.
             _process.BeginOutputReadLine()
+        Else
+            ' Without real-time output the streams are still read while the process runs, so a
+            ' full pipe never blocks it.
+            _standardOutputText = _process.StandardOutput.ReadToEndAsync()
         End If
         If EnableRealTimeErrorOutput Then
             _process.BeginErrorReadLine()
+        Else
+            _standardErrorText = _process.StandardError.ReadToEndAsync()
         End If
 
         Dim WaitForExitTimeInMilliseconds As Integer = 100
@@ -252,13 +260,14 @@ Public Class ShellExecutor
         Else
             Dim output As New StringBuilder
             Dim line As String = ""
-            line = _process.StandardOutput.ReadLine()
+            Dim reader As New IO.StringReader(_standardOutputText.Result)
+            line = reader.ReadLine()
             output.AppendLine(line)
             ' ReadLine returns Nothing at the end of the stream, and VB treats that as equal to
             ' "", so the loop tests for Nothing explicitly. Reading therefore continues through
             ' empty lines until end of stream.
             While line IsNot Nothing
-                line = _process.StandardOutput.ReadLine()
+                line = reader.ReadLine()
                 output.AppendLine(line)
             End While
             Return output.ToString()
@@ -270,10 +279,11 @@ Public Class ShellExecutor
             Return ""
         Else
             Dim output As New StringBuilder
-            Dim line As String = _process.StandardError.ReadLine()
+            Dim reader As New IO.StringReader(_standardErrorText.Result)
+            Dim line As String = reader.ReadLine()
             output.AppendLine(line)
             While line IsNot Nothing
-                line = _process.StandardError.ReadLine()
+                line = reader.ReadLine()
                 output.AppendLine(line)
             End While
             Return output.ToString()

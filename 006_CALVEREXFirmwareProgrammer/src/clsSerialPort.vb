@@ -846,9 +846,9 @@ Public Class clsSerialPort
                             dataBytes = Me.StringToBytes(msg)
                         End If
 
-                        ' HexToByte is the only code that sets _writeEnabled, so this flag
-                        ' reflects the last hex conversion.
-                        If Not _writeEnabled Then
+                        ' HexToByte is the only code that sets _writeEnabled, so the flag is
+                        ' read in Hex mode only.
+                        If _transType = TransmissionType.Hex AndAlso Not _writeEnabled Then
                             _box.Display(_type, _msg)
                             Exit Sub
                         End If

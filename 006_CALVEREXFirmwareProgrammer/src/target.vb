@@ -705,7 +705,7 @@ Public Class TargetC8051F130Bootloader
 #Region "Properties"
     Public Overrides ReadOnly Property IsBootloader() As Boolean
         Get
-            Return False
+            Return True
         End Get
     End Property
     Public Overrides ReadOnly Property TargetChip() As TargetChips

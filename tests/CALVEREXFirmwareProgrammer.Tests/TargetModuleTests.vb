@@ -352,6 +352,13 @@ Public Class TargetModuleTests
                     Next
                     Ui.PumpUntil(Function() f.rtbOutput.Text.Contains("CRC = 858C"))
                     Assert.Contains("CRC = 858C", f.rtbOutput.Text)
+                    ' After a hex write with an odd digit count, Normal mode still sends. Replies show as hex.
+                    comm.TransmissionMode = clsSerialPort.TransmissionType.Hex
+                    comm.WriteData("4")
+                    comm.TransmissionMode = clsSerialPort.TransmissionType.Normal
+                    comm.WriteData("C" & vbCr)
+                    Ui.PumpUntil(Function() f.rtbOutput.Text.Contains("43 52 43 20 3D 20 38 35 38 43"))
+                    Assert.Contains("43 52 43 20 3D 20 38 35 38 43", f.rtbOutput.Text)
                     f.rdoTerminalFileCaptureOff.Checked = True
                     Assert.Contains("CRC = 858C", File.ReadAllText(capture))
                     Assert.Contains("Capturing to file is OFF", f.rtbOutput.Text)

@@ -28,6 +28,16 @@ Public Class ToolStandInJobsTests
                 ' The tool's output goes on past its blank lines.
                 Assert.Contains("Usage: FlashUtilCL flasheraseusb", text)
                 Assert.Contains(":10800000000102030405060708090A0B0C0D0E0FF8", File.ReadAllText(Environment.GetEnvironmentVariable("FLASHUTIL_STATE")))
+                ' A utility that writes more than a pipe holds before it exits still finishes.
+                Dim loud = Path.Combine(Path.GetDirectoryName(Environment.GetEnvironmentVariable("FLASHUTIL_STATE")), "loud", "FlashUtilCL.exe")
+                Directory.CreateDirectory(Path.GetDirectoryName(loud))
+                File.WriteAllText(loud, "#!/bin/sh" & vbLf & "seq 1 20000; seq 1 20000 >&2" & vbLf & "[ -n ""$1"" ]" & vbLf)
+                Process.Start("chmod", "+x " & loud).WaitForExit()
+                CType(Ui.GetField(f, "_bootloaderTarget"), TargetC8051F130Bootloader).BootLoaderUtilityPath = loud
+                f.tbrEcho_BootloaderCommands.Checked = False
+                f.btnBLProgram.PerformClick()
+                WaitFor(Function() f.lblBLProgram.Text <> "Running...", 60000)
+                Assert.Equal("Success", f.lblBLProgram.Text)
             End Sub)
     End Sub
 
@@ -174,6 +184,10 @@ Public Class ToolStandInJobsTests
                 AnswerFileDialog(hex, "Open")
                 PicControl.GetInstance().btnOpenHexFile.PerformClick()
                 Assert.Equal(hex, PicControl.GetInstance().txtHexFile.Text)
+                ' A control built apart from the shared one shows its own file.
+                Dim other As New PicControl(f, f.DisplayBox)
+                other.HexFile = PicControl.GetInstance().HexFile
+                Assert.Equal(hex, other.txtHexFile.Text)
             End Sub)
     End Sub
 
