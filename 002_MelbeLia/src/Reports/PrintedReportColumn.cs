@@ -270,7 +270,8 @@ namespace MelbeLia.Reports
         {
             Button btn = new Button();
             btn.Text = oCell.Value.ToString();
-            btn.Size = new Size(Convert.ToInt32(this.Width), Convert.ToInt32(rect.Height)); 
+            this.Width = Math.Max(this.Width, btn.PreferredSize.Width);
+            btn.Size = new Size(Convert.ToInt32(this.Width), oCell.OwningRow.Height); 
             Bitmap bm = new Bitmap(btn.Width, btn.Height); 
             btn.DrawToBitmap(bm,new Rectangle(0,0,bm.Width,bm.Height));
             if(bDoPrint) e.Graphics.DrawImage(bm, new Point(Convert.ToInt32(this.Left), Convert.ToInt32(rect.Top)));
@@ -389,18 +390,19 @@ namespace MelbeLia.Reports
         }
 
         /// <summary>
-        /// Draws the image at its own size, centred in the cell with no scaling, so a larger image
-        /// extends past the cell. Value must be an Image. The returned rectangle is the image's,
-        /// not the cell's. Example: for a cell 61 wide and an image 40 wide, the offset is 21 / 2 =
-        /// 10 by integer division.
+        /// Draws the image at its own size, centred in the cell with no scaling; the column widens
+        /// to the widest image, and an image taller than the row extends past it. Value must be an
+        /// Image. The returned rectangle is the image's, not the cell's. Example: for a cell 61
+        /// wide and an image 40 wide, the offset is 21 / 2 = 10 by integer division.
         /// </summary>
         private RectangleF PrintImageCell(DataGridViewCell oCell, bool bDoPrint, RectangleF rect, PrintPageEventArgs  e)
         {
             Image bm = (Image)oCell.Value;
+            this.Width = Math.Max(this.Width, bm.Width);
             Rectangle rectCell = new Rectangle(Convert.ToInt32(this.Left), 
                                                Convert.ToInt32(rect.Top), 
                                                Convert.ToInt32(this.Width), 
-                                               Convert.ToInt32(rect.Height));
+                                               oCell.OwningRow.Height);
 
             Rectangle rectImage = new Rectangle(Convert.ToInt32(this.Left + (rectCell.Width  - bm.Width)  / 2),
                                                 Convert.ToInt32(rect.Top  + (rectCell.Height - bm.Height) / 2),
