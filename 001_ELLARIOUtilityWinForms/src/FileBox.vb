@@ -431,6 +431,9 @@ Public Class FileBox
             OpenFileDialog.FileName = ""
             SaveFileDialog.FileName = ""
             _validateDialog = False
+        ElseIf Not String.IsNullOrEmpty(_filename) AndAlso newFile = CompactString(_filename) Then
+            ' The box shows Filename shortened, as it does while unfocused, so Filename is validated.
+            newFile = _filename
         End If
 
         'If we have gotten here, validation is successful and the text is lexically correct.

@@ -329,6 +329,9 @@ Public Class FolderBox : Implements System.ComponentModel.INotifyPropertyChanged
             ' rather than on a stale choice.
             FolderBrowserDialog.SelectedPath = ""
             _validateDialog = False
+        ElseIf Not String.IsNullOrEmpty(_folder) AndAlso _text = Me.CompactString(_folder) Then
+            ' The box shows Folder shortened, as it does while unfocused, so Folder is validated.
+            _text = _folder
         End If
         Dim success As Boolean = False
         success = Directory.Exists(_text)
