@@ -301,10 +301,13 @@ Public Class MemoryRegion
 
         If maddr <= _values.Length - 1 Then
             Try
-                ' A location that is blank, or that already equals the byte at op.Data(index), is
-                ' accepted. Rewriting identical data is therefore not a NonBlank error.
-                If _values(maddr) <> Me.BlankLocationValue AndAlso _values(maddr) <> op.Data(index) Then
-                    Console.WriteLine("Error at hex address {0} to memory location {1} with value {2}", op.MappedAddress, addr, _values(index))
+                ' A location that is blank, or that already holds the data being written (for Bits14,
+                ' the word of op.Data(index) and op.Data(index + 1)), is accepted. Rewriting
+                ' identical data is therefore not a NonBlank error.
+                data = op.Data(index)
+                If numBytesPerLoc = 2 Then data += CInt(op.Data(index + 1)) << 8
+                If _values(maddr) <> Me.BlankLocationValue AndAlso _values(maddr) <> data Then
+                    Console.WriteLine("Error at hex address {0} to memory location {1} with value {2}", op.MappedAddress, addr, _values(maddr))
                     op.AddError(WriteErrorCode.NonBlank)
                     Return
                 End If
@@ -332,13 +335,13 @@ Public Class MemoryRegion
         If Me.BitArchitecture = BitArchitecture.Bits14 Then
             numBytesPerLoc = 2
         End If
-        Dim rv(numBytesPerLoc) As Byte
+        Dim rv(numBytesPerLoc - 1) As Byte
         Dim data As Integer
 
         For i = 0 To rv.Length - 1 Step numBytesPerLoc
             data = Me.ReadData(address + i)
             For j = 0 To numBytesPerLoc - 1
-                rv(i) = CByte(data And 255)
+                rv(i + j) = CByte(data And 255)
                 data = data >> 8
             Next
         Next

@@ -440,6 +440,8 @@ Partial Public Class PicControl
             StartShellCommandQueue(_shellCommandQueue)
         Catch ex As Exception
             _box.DisplayLine(MessageTypes.Error, String.Format("Could not start the external utility: {0}", ex.Message))
+            _bootloaderFailures += 1
+            EndShellCommandQueue()
         End Try
     End Sub
 
@@ -542,9 +544,10 @@ Partial Public Class PicControl
 
     ''' <summary>
     ''' While the download link is shown, neither the success nor the failure line is printed and
-    ''' the status label is cleared.
+    ''' the status label is cleared. Ending the queue ends the run, so the next one can start.
     ''' </summary>
     Private Sub EndShellCommandQueue()
+        _shellCommandsRunning = 0
         'Notify if Done or Error has occurred
         If lnkDownloadUtility.Visible Then
             lblProgram.Text = ""
@@ -658,7 +661,7 @@ Partial Public Class PicControl
 
                 If _shellCommandQueue.Count > 0 Then
                     ' Waits 2000 ms before starting the next queued command.
-                    _box.DisplayLine() : _shellCommandsRunning -= 1 : frmMain.Delay(2000) : RunAShellCommand()
+                    _box.DisplayLine() : frmMain.Delay(2000) : RunAShellCommand()
                 Else
                     _shellCommandsRunning = 0
                     EndShellCommandQueue()
@@ -667,6 +670,7 @@ Partial Public Class PicControl
                 Dim errorMessage As String = "An error occurred while trying to display the information."
                 _box.DisplayLine(errorMessage)
                 Log.ErrorException(errorMessage, ex)
+                EndShellCommandQueue()
             End Try
 
         End If

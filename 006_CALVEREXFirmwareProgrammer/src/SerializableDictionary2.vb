@@ -236,8 +236,9 @@ Public Class SerializableDictionary2(Of TKey, TValue)
     ''' </summary>
     ''' <param name="xml">XML containing the new dictionary to hydrate from.</param>
     Public Sub Parse(xml As String)
-        ' This reads into the current instance rather than creating a new one.
-        Dim xmlTextReader As New Global.System.Xml.XmlTextReader(xml, Global.System.Xml.XmlNodeType.Document, Nothing)
+        ' This reads into the current instance rather than creating a new one. The Entry elements
+        ' that Serialize writes have no root, so they are read inside one.
+        Dim xmlTextReader As New Global.System.Xml.XmlTextReader("<root>" & xml & "</root>", Global.System.Xml.XmlNodeType.Document, Nothing)
         xmlTextReader.XmlResolver = Nothing
         xmlTextReader.MoveToContent()
 

@@ -718,9 +718,6 @@ Public Class clsSerialPort
         'Attemps to close the port
         Dim sErrorMsg As String = "Could not close " & _portName & ": "
         Dim lockObject As Object = New Object
-        ' This runs outside the Try and needs _port to exist. The steps below only clean up what
-        ' this Close left open.
-        _port.Close()
         Try
             'Set the status variables to closed
             _abort = True
@@ -757,6 +754,9 @@ Public Class clsSerialPort
                     End Try
                 End SyncLock
             End If
+            ' Closed after the cleanup above, which needs the port still open, and inside the Try,
+            ' so a close error is shown and the Finally still follows.
+            _port.Close()
 
         Catch appEx As System.AppDomainUnloadedException
             _msg = sErrorMsg & appEx.Message
@@ -893,10 +893,13 @@ Public Class clsSerialPort
         '//Clear Message.
         _msg = ""
         WriteData(msg)
-        ' Busy-waits, without pumping messages, until something sets _msg to a non-empty string,
-        ' such as the echo in WriteData or a received chunk.
-        While _msg = ""
-            'Wait
+        ' Waits, pumping messages, until something sets _msg to a non-empty string, such as the echo
+        ' in WriteData or a received chunk, or until 5000 ms pass, as ReadLine does.
+        Dim waitTimer As New Timers.Timer(5000.0)
+        waitTimer.AutoReset = False
+        waitTimer.Start()
+        While _msg = "" And waitTimer.Enabled
+            Application.DoEvents()
         End While
     End Sub
 
@@ -909,7 +912,8 @@ Public Class clsSerialPort
                 _msg = msg
             Case TransmissionType.Hex
                 Try
-                    _msg = HexToString(msg)
+                    ' An odd digit count gives no bytes and leaves HexToByte's "Invalid format" error.
+                    If HexToByte(msg) IsNot Nothing Then _msg = HexToString(msg)
                 Catch fEx As FormatException
                     _type = MessageTypes.Error
                     _msg = fEx.Message
@@ -944,8 +948,7 @@ Public Class clsSerialPort
         If _incomingLines.Count > 0 Then
             bytes.Append(_incomingLines.Dequeue) 'IMPORTANT This removes the line from IncomingLines
         Else
-            ' An empty result means either the 5 s passed or an empty entry was dequeued. In Lines
-            ' mode every receive event ends by queuing one empty string.
+            ' Nothing arrived within the 5 s.
             Return ""
         End If
 
@@ -1320,10 +1323,10 @@ Public Class clsSerialPort
 
                                 ' Check of the string is empty
                                 If byteIn = "" Then ' wandering NL
-                                    ' The loop ends on the first pass that reads nothing, and that
-                                    ' pass still queues an empty line and raises DataReceived with
-                                    ' an empty string.
+                                    ' The loop ends on the first pass that reads nothing, without
+                                    ' queuing an empty line or raising DataReceived.
                                     sDone = True
+                                    Exit While
                                 End If
 
                                 'Set the mType to incoming and the msg to what ever is Read from the buffer

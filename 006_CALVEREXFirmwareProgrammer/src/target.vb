@@ -282,8 +282,9 @@ Public Class TargetBase
     End Function
 
     Public Overridable Function GetDumpCommand(ByVal start As Integer, ByVal [end] As Integer) As Command Implements ITarget.GetDumpCommand
-        ' Send D start end, and response Example "CRC = 623D" or "CHK = 623D"
-        Dim cmd As String = String.Format("D {0} {1}", start, [end])
+        ' Send D start end in hex, as the check command does, and response Example "CRC = 623D" or
+        ' "CHK = 623D"
+        Dim cmd As String = String.Format("D {0:X4} {1:X4}", start, [end])
 
         If CheckType = CheckTypes.Checksum Then
             Return New Command(cmd, "CHK = .{4}", "CHK = ([A-F]|\d){4}", 5000)

@@ -94,7 +94,14 @@ Public Class ToolStandInJobsTests
                 Assert.Contains("Erase Succeeded", f.rtbOutput.Text)
                 Assert.Contains("Target released from reset.", f.rtbOutput.Text)
                 Assert.Contains(":100020005034543455344D342034463469347234A9", File.ReadAllText(Environment.GetEnvironmentVariable("PICTOOL_STATE")))
-            End Sub)
+                ' A button clicked while the queued program step runs waits for the run to end. The
+                ' step's own line is the third "Programming...", as the tool prints one too.
+                pic.btnProgram.PerformClick()
+                WaitFor(Function() f.rtbOutput.Text.Split({"Programming..."}, StringSplitOptions.None).Length = 4, 30000)
+                pic.btnHoldReset.PerformClick()
+                WaitFor(Function() Text.RegularExpressions.Regex.IsMatch(f.rtbOutput.Text, "(?m)^Holding in reset\s*$"), 30000)
+                Assert.Equal(3, f.rtbOutput.Text.Split({"Running utility..."}, StringSplitOptions.None).Length)
+            End Sub, silentMs:=1000)
     End Sub
 
     <Fact>
@@ -201,7 +208,9 @@ Public Class ToolStandInJobsTests
             Sub(f)
                 Dim pic = PicControl.GetInstance()
                 pic.btnHoldReset.PerformClick()
-                WaitFor(Function() f.rtbOutput.Text.Contains("Target held in reset."), 20000)
+                ' Release is clicked once the hold has ended, so each run reports its own line.
+                WaitFor(Function() Text.RegularExpressions.Regex.IsMatch(f.rtbOutput.Text, "(?m)^Holding in reset\s*$"), 20000)
+                Assert.Contains("Target held in reset.", f.rtbOutput.Text)
                 pic.btnReleaseReset.PerformClick()
                 WaitFor(Function() f.rtbOutput.Text.Contains("Target released from reset."), 20000)
                 Ui.Pump(500)
