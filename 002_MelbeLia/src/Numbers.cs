@@ -4,8 +4,8 @@ using MelbeLia;
 namespace MelbeLia
 {
 	/// <summary>
-	/// Formatting helpers. Negative input is rejected only by WithSpaces; the other methods take
-	/// any value.
+	/// Formatting helpers. WithSpaces rejects negative input and GetMagnitude needs a value above
+	/// zero, which has a logarithm; the other methods take any value.
 	/// </summary>
 	public class Numbers
 	{

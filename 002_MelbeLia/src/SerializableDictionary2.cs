@@ -200,7 +200,8 @@ namespace MelbeLia
         }
         public void Parse(string xml)
         {
-            XmlTextReader tr = new XmlTextReader(xml, XmlNodeType.Document, null);
+            // The Entry elements that Serialize writes have no root, so they are read inside one.
+            XmlTextReader tr = new XmlTextReader("<root>" + xml + "</root>", XmlNodeType.Document, null);
             // As in Deserialize, external references are not resolved.
             tr.XmlResolver = null;
             tr.MoveToContent();

@@ -45,6 +45,15 @@ namespace MelbeLia.Tests
         }
 
         [Fact]
+        public void SerializableDictionaryParsesWhatItSerializes()
+        {
+            var ports = new SerializableDictionary2<string, int> { { "COM1", 1 }, { "COM10", 10 } };
+            var read = new SerializableDictionary2<string, int>();
+            read.Parse(ports.Serialize());
+            Assert.Equal(ports, read);
+        }
+
+        [Fact]
         public void PluralFormatProviderPicksTheWordForTheCount()
         {
             var plural = new PluralFormatProvider();

@@ -317,10 +317,11 @@ namespace MelbeLia.Reports
             {
                 DrawCellGraphics(oCell, rectangle, e);
 
-                // Value must be a bool or a CheckState; anything else fails the cast.
+                // Value must be a bool or a CheckState, or unset (null or DBNull), which leaves the
+                // box unchecked; anything else fails the cast.
                 if(oCell.Value is bool)
                     chk.Checked = Convert.ToBoolean(oCell.Value);
-                else
+                else if(oCell.Value != null && oCell.Value != DBNull.Value)
                     chk.CheckState = (CheckState) oCell.Value;
                 Rectangle rectCheck = new Rectangle(0, 0, chk.Width, chk.Height);
 
