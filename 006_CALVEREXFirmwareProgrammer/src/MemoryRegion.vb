@@ -285,7 +285,6 @@ Public Class MemoryRegion
         Dim addr As Integer
         Dim maddr As Integer
         Dim data As Integer
-        Dim data1, data2 As Integer
         Dim numBytesPerLoc = 1
         If Me.BitArchitecture = BitArchitecture.Bits14 Then
             numBytesPerLoc = 2
@@ -313,16 +312,7 @@ Public Class MemoryRegion
                 End If
 
                 'write data
-                Select Case numBytesPerLoc
-                    Case 1
-                        _values(maddr) = op.Data(index)
-                    Case 2
-                        data2 = op.Data(index + 1)
-                        data2 = data2 << 8
-                        data1 = op.Data(index)
-                        data = data2 + data1
-                        _values(maddr) = data
-                End Select
+                _values(maddr) = data
                 op.Successes += numBytesPerLoc
             Catch ex As Exception
                 op.AddError(WriteErrorCode.Unknown)
